@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports System.DirectoryServices
 Imports System.Collections.ObjectModel
 Imports Activation
