@@ -14,7 +14,8 @@ Public Module TestSupport
 
     ''' <summary>
     ''' Runs the action on the calling thread while a timer closes every message box it opens.
-    ''' Returns "caption: text" of each box, in order.
+    ''' Returns "caption: text" of each box, in order, and "Unhandled: message" of each exception that
+    ''' reaches the message loop (without a handler Mono's WinForms would exit the application).
     ''' </summary>
     Public Function AnswerMessageBoxes(ByVal action As Action, Optional ByVal answer As DialogResult = DialogResult.OK) As List(Of String)
         Dim lstSeen As New List(Of String)
@@ -29,13 +30,24 @@ Public Module TestSupport
                                      End If
                                  Next
                              End Sub
+        Dim onUnhandled As New Threading.ThreadExceptionEventHandler(Sub(sender, e) lstSeen.Add("Unhandled: " & e.Exception.Message))
+        AddHandler Application.ThreadException, onUnhandled
         tmr.Start()
         Try
             action()
         Finally
             tmr.Stop()
             tmr.Dispose()
+            RemoveHandler Application.ThreadException, onUnhandled
         End Try
         Return lstSeen
     End Function
+
+    ''' <summary>
+    ''' Raises a shown form's Activated event, as the window manager does. Mono's X11 driver raises it
+    ''' only when a window manager reports the active window, and Xvfb runs none.
+    ''' </summary>
+    Public Sub RaiseActivated(ByVal frm As Form)
+        GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {EventArgs.Empty})
+    End Sub
 End Module

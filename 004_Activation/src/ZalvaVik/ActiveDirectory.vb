@@ -42,7 +42,7 @@ Public Class ActiveDirectory
                             finds = AddressTextBox.SelectionStart + AddressTextBox.SelectionLength
                             AddressTextBox.SelectionColor = System.Drawing.Color.Red
                             AddressTextBox.SelectionFont = fontNonValidDisplayName
-                            fontNonValidDisplayName.Dispose()
+                            ' The fonts are not disposed: Mono's RichTextBox keeps the Font it is given and draws with it.
                         End If
                     End If 'If ((Not String.IsNullOrEmpty(strSplitCharacters(I))) = True) Then
                 Next
@@ -83,14 +83,12 @@ Public Class ActiveDirectory
                             AddressTextBox.SelectionLength = strSingleDisplayName.Length
                             AddressTextBox.SelectionColor = SystemColors.WindowText
                             AddressTextBox.SelectionFont = fontValidDisplayName
-                            fontValidDisplayName.Dispose()
 
                             ' Moving the caret to the end with a regular font keeps later typing
                             ' from inheriting the underline.
                             AddressTextBox.SelectionStart = AddressTextBox.Text.Length
                             fontValidDisplayName = New Font(Control.DefaultFont, FontStyle.Regular)
                             AddressTextBox.SelectionFont = fontValidDisplayName
-                            fontValidDisplayName.Dispose()
 
                             blnIsInvalidEmailorUserName = True
                         Else

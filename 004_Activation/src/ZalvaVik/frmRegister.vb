@@ -36,7 +36,7 @@ Public Class frmRegister
         Dim oException As Exception
 
         'Form Validations
-        strTo = "sales@licensing.example"
+        strTo = "sales@licensing.example.com"
 
         If IsMailFormValid() Then
 

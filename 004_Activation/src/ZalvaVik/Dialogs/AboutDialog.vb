@@ -46,7 +46,7 @@ Public Class AboutDialog
         cmdChangeFolder.Enabled = handler IsNot Nothing
         cmdUpgrade.Enabled = UpgradeHandler IsNot Nothing
         If showAppDataFolderChangeTooltip Then tipFolder.SetToolTip(cmdChangeFolder, "Change the folder where " & appDataFolderName & " keeps its data.")
-        lblCopyright.Text = "Copyright " & ChrW(169) & " " & LicenseManager.gstrCopyright
+        lblCopyright.Text = LicenseManager.gstrCopyright
         Me.Controls.AddRange(New Control() {picLogo, lblProduct, lblLicense, lblDataFolder, lblCopyright, cmdRegister, cmdRequestKey, cmdUpgrade, cmdClose, cmdChangeFolder})
         Me.AcceptButton = cmdClose
         Me.CancelButton = cmdClose
