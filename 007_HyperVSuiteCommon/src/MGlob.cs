@@ -95,7 +95,8 @@ namespace Hyper_V_Suite_Common
 			// Summary:
 			//     Default. Uses a server-side cursor. Server-side cursors are supplied
 			//     by the database.
-			adUseServer = 2
+			adUseServer = 2,
+			CLUseClient = 3
 		}
 		public enum CursorTypeEnum
 		{
@@ -122,7 +123,9 @@ namespace Hyper_V_Suite_Common
 			//     Uses a static cursor. A static copy of a set of records that you can
 			//     use to find data or generate reports. Additions, changes, or deletions
 			//     by other users are not visible.
-			adOpenStatic = 3
+			adOpenStatic = 3,
+			// The provider's default cursor (ADO's adOpenUnspecified).
+			CTUseODBCSettings = -1
 		}
 		public enum DatabaseOption
 		{
@@ -143,7 +146,9 @@ namespace Hyper_V_Suite_Common
 			adLockReadOnly = 1,
 			adLockPessimistic = 2,
 			adLockOptimistic = 3,
-			adLockBatchOptimistic = 4
+			adLockBatchOptimistic = 4,
+			LTReadOnly = 1,
+			LTOptimistic = 3
 		}
 		public enum MoudlesShowOption
 		{
@@ -166,7 +171,10 @@ namespace Hyper_V_Suite_Common
 		public enum SQLDatabaseCreation
 		{
 			SingleDB,
-			MultipleDB
+			MultipleDB,
+			StorePerComputer = MultipleDB,
+			ePropertyBased = SingleDB,
+			eConstant = MultipleDB
 		}
 		public enum ServerEnumeration
 		{
@@ -2267,7 +2275,7 @@ namespace Hyper_V_Suite_Common
 			try
 			{
 				Fennodex_LicEvaluation.CReturn cReturn = licenseStatus;
-				if (((Fennodex_LicEvaluation.CReturn.eEval == cReturn || Fennodex_LicEvaluation.CReturn.eNFREval == cReturn) || Fennodex_LicEvaluation.CReturn.eCorporateEval == cReturn))
+				if (((Fennodex_LicEvaluation.CReturn.Appeval == cReturn || Fennodex_LicEvaluation.CReturn.AppNFRLicense == cReturn) || Fennodex_LicEvaluation.CReturn.AppMultiServer == cReturn))
 				{
 				}
 			}
