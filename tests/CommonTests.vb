@@ -10,15 +10,12 @@ Imports Xunit
 <Collection("Common")>
 Public Class CommonTests
     Private Const APP_FOLDER As String = "Pelvera Virtualization Management Suite"
-    Private ReadOnly m_Folder As String = NewTempFolder()
+    Private ReadOnly m_Folder As String
     Private ReadOnly m_DataFolder As String
 
     Public Sub New()
-        mGlob.CommonAppDataPath = m_Folder
-        ConfigurationManager.ProductConfig.CommonAppPath = Path.Combine(m_Folder, "Data")
-        ConfigurationManager.Serialize()
+        m_Folder = UseNewDataFolder()
         m_DataFolder = mGlob.CurrentPath()
-        Directory.CreateDirectory(m_DataFolder)
         ADConnectionManager.BackEndDatabase = 0
         mGlob.IsSchedule = False
     End Sub

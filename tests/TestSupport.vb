@@ -50,4 +50,37 @@ Public Module TestSupport
     Public Sub RaiseActivated(ByVal frm As Form)
         GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {EventArgs.Empty})
     End Sub
+
+    ''' <summary>
+    ''' Points 007's connection settings at the SQL Server stand-in that tests/run starts
+    ''' (SQLSTUB_PORT, default 14330), with SQL authentication, and creates the database when a name
+    ''' is given.
+    ''' </summary>
+    Public Sub UseSqlServerStandIn(Optional ByVal strDatabase As String = "")
+        Dim strPort As String = If(Environment.GetEnvironmentVariable("SQLSTUB_PORT"), "14330")
+        Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1
+        Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1
+        Hyper_V_Suite_Common.ADConnectionManager.SQLServerName = "127.0.0.1," & strPort
+        Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName = "sa"
+        Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword = "stand-in"
+        If strDatabase <> "" Then
+            Using cn As New SqlClient.SqlConnection("Data Source=127.0.0.1," & strPort & ";Initial Catalog=master;User ID=sa;Password=stand-in")
+                cn.Open()
+                Call New SqlClient.SqlCommand("CREATE DATABASE [" & strDatabase & "]", cn).ExecuteNonQuery()
+            End Using
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Puts the suite's data folder (mGlob.CurrentPath) under a new temporary folder through the
+    ''' suite's own configuration file, creates it and returns it.
+    ''' </summary>
+    Public Function UseNewDataFolder() As String
+        Dim strFolder As String = NewTempFolder()
+        Hyper_V_Suite_Common.mGlob.CommonAppDataPath = strFolder
+        ProductConfiguration.ConfigurationManager.ProductConfig.CommonAppPath = Path.Combine(strFolder, "Data")
+        ProductConfiguration.ConfigurationManager.Serialize()
+        Directory.CreateDirectory(Hyper_V_Suite_Common.mGlob.CurrentPath())
+        Return strFolder
+    End Function
 End Module
