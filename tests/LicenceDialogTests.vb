@@ -47,8 +47,11 @@ Public Class LicenceDialogTests
 
     <Fact>
     Public Sub AboutShowsTheEvaluationAndLeadsToRegisteringAndRequestingAKey()
-        ' Set up as 007's mGlob.ShowAboutDialog does: evaluate, then open the About dialog.
-        Dim objEval As Fennodex_LicEvaluation = InstallEvaluation()
+        ' 007's mGlob.ShowAboutDialog evaluates the evaluation installed in its application data
+        ' folder, then opens the About dialog.
+        UseNewDataFolder()
+        InstallEvaluation()
+        Hyper_V_Suite_Common.mGlob.CommonAppDataPath = m_Folder
         Dim strProduct As String = Nothing, strLicence As String = Nothing
         Dim lstOpened As New List(Of String)
         Dim tmrAbout As New Timer With {.Interval = 100}, tmrDialogs As New Timer With {.Interval = 100}
@@ -72,15 +75,12 @@ Public Class LicenceDialogTests
         tmrAbout.Start()
         tmrDialogs.Start()
         Try
-            Assert.Empty(AnswerMessageBoxes(Sub()
-                                                Assert.Equal(Fennodex_LicEvaluation.CReturn.Appeval, objEval.Evaluation(PRODUCT, "2.0.0", 1))
-                                                objEval.ShowAboutDialog(Nothing, False, Nothing, m_Folder, m_Folder, m_Folder, PRODUCT, False, Nothing, Nothing, Nothing)
-                                            End Sub))
+            Assert.Empty(AnswerMessageBoxes(Sub() Hyper_V_Suite_Common.mGlob.ShowAboutDialog(Nothing, Nothing)))
         Finally
             tmrAbout.Dispose()
             tmrDialogs.Dispose()
         End Try
-        Assert.Equal(LONG_NAME & Environment.NewLine & "Version 2.0.0", strProduct)
+        Assert.Equal(LONG_NAME & Environment.NewLine & "Version " & Hyper_V_Suite_Common.mGlob.VersionNumber, strProduct)
         Assert.Equal("Evaluation: day 3 of 30", strLicence)
         Assert.Equal({"Register " & LONG_NAME, "Request License Key"}, lstOpened)
     End Sub

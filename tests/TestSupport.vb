@@ -1,6 +1,9 @@
 Imports System.IO
 Imports System.Threading
 
+' The suite keeps its settings in shared (module) state, so the tests run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Shared test plumbing: a fresh temporary folder, and an answerer for the message boxes that the
 ''' code under test shows (it records each box's caption and text and closes it).
