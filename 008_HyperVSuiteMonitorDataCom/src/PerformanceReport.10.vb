@@ -105,7 +105,7 @@ Partial Public Class PerformanceReport
                                                    " Where [Host Name] = @HostName AND [Instance Name]=@InstanceName AND [Week] =@Week"
                                     End If
 
-                                    If ADConnectionManager.BackEndDatabase = BACKENDDATABASE.ACCESS Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         ' The Jet provider string takes _connectionString as its
                                         ' data source, and the adapter opens and closes its own
                                         ' connection for Fill.
@@ -114,7 +114,7 @@ Partial Public Class PerformanceReport
                                         AddWeekParameters(dataAd.SelectCommand, boolVMIncluded, strHostName, strVMName, objCounterinstance.InstanceName, strWeek)
                                         cBuilder = New OleDbCommandBuilder(dataAd)
                                         dataAd.Fill(dtWeekValues)
-                                    ElseIf ADConnectionManager.BackEndDatabase = BACKENDDATABASE.SQLSERVER Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         ' One SQL connection is opened and closed around each
                                         ' counter query.
                                         OpenSQLConnection(sqlCn, ADConnectionManager.GetSQLDBName())
@@ -203,7 +203,7 @@ Partial Public Class PerformanceReport
                                            " Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Week] =@Week"
                             End If
 
-                            If ADConnectionManager.BackEndDatabase = BACKENDDATABASE.ACCESS Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 strSourceTable = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                 dataAd = New OleDbDataAdapter(strQuery, strSourceTable)
                                 ' With no counter instances the instance filter is a single space,
@@ -211,7 +211,7 @@ Partial Public Class PerformanceReport
                                 AddWeekParameters(dataAd.SelectCommand, boolVMIncluded, strHostName, strVMName, " ", strWeek)
                                 cBuilder = New OleDbCommandBuilder(dataAd)
                                 dataAd.Fill(dtWeekValues)
-                            ElseIf ADConnectionManager.BackEndDatabase = BACKENDDATABASE.SQLSERVER Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 OpenSQLConnection(sqlCn, ADConnectionManager.GetSQLDBName())
                                 cmd = New SqlCommand(strQuery, sqlCn)
                                 AddWeekParameters(cmd, boolVMIncluded, strHostName, strVMName, " ", strWeek)

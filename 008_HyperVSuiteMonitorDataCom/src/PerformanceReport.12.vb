@@ -116,7 +116,7 @@ Partial Public Class PerformanceReport
                 For Each VMHardDiskName As String In VMHardDiskNames
                     ' Each disk is registered once across collections. VM reports key it by VM
                     ' name, and host reports by host name.
-                    If Not IsThisChildVMAlreadyExists(VMHardDiskName, CurrentVMName, CurrentHostName) Then
+                    If Not checkInstanceNameDuplication(VMHardDiskName, CurrentVMName, CurrentHostName) Then
                         If _isVmReport Then
                             CounterInstance.Add(New CounterInstance() With {
                                         .InstanceName = VMHardDiskName,

@@ -95,7 +95,7 @@ Partial Public Class PerformanceReport
                 End If
                 GetHardDiskNames(_collectorPath, strHardDiskINRange, objlist)
                 For Each strHardDisk As String In objlist
-                    If IsAvailableHostNameCollectionCounterInstanceValue(strHardDisk, strVMName, objServerhostname) = False Then
+                    If checkInstanceNameDuplication(strHardDisk, strVMName, objServerhostname) = False Then
                         CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = strHardDisk, .VMName = strVMName})
                     End If
                 Next

@@ -58,17 +58,17 @@ Partial Public Class PerformanceReport
                     counterName = counterName.Replace("/", " ")
                 End If
 
-                If ADConnectionManager.BackEndDatabase = BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     ' The trailing comma is required because the fixed text columns are appended
                     ' below.
                     columnDefinitions = columnDefinitions & "[" & counterName & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.SQLSERVER Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     columnDefinitions = columnDefinitions & "[" & counterName & "] Float,"
                 End If
 
             Next
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 summaryTableName = "tblPerformanceDayofHour"
 
                 columnDefinitions = columnDefinitions & "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[HourDay] Text(255)"
@@ -76,7 +76,7 @@ Partial Public Class PerformanceReport
 
                 CreateTableForMdb(_connectionString, summaryTableName, columnDefinitions)
 
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.SQLSERVER Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 summaryTableName = ADConnectionManager.GetSQLTablesName & "tblPerformanceDayofHour"
 
                 columnDefinitions = columnDefinitions & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[HourDay] nvarchar(255)"
@@ -124,22 +124,22 @@ Partial Public Class PerformanceReport
 
                 Dim hardDiskQuery As String = ""
 
-                If ADConnectionManager.BackEndDatabase = BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     tableName = GetMonitorTableName(monitorType)
 
                     _collectorPath = CStr(GetListFilePath(currentTaskName, "DataCollector", mGlob.CurrentPath()))
 
 
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.SQLSERVER Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     tableName = GetMonitorTableFullName(monitorType, currentTaskName)
 
                 End If
 
                 Dim hardDiskNames As New List(Of String)
 
-                If ADConnectionManager.BackEndDatabase = BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     hardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.SQLSERVER Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     hardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
@@ -151,7 +151,7 @@ Partial Public Class PerformanceReport
                 For Each hardDiskName As String In hardDiskNames
 
                     ' Registers each disk once so the aggregation step can group by instance.
-                    If Not CounterInstanceExists(hardDiskName, currentVMName, currentHostName) Then
+                    If Not checkInstanceNameDuplication(hardDiskName, currentVMName, currentHostName) Then
                         CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = hardDiskName, .VMName = currentVMName})
                     End If
 
@@ -201,12 +201,12 @@ Partial Public Class PerformanceReport
                                 resultTable = New DataTable
 
 
-                                If ADConnectionManager.BackEndDatabase = BackEndDatabase.Access Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
 
                                     ' Both bounds are inclusive, so a sample stamped exactly on
                                     ' the hour counts in both adjacent buckets.
                                     avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Hard Disk Name] =" & SqlText(instance) & " AND [Time Stamped Recorded] >= #" & intervalStart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & intervalEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.SQLSERVER Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Hard Disk Name] =" & SqlText(instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
 
@@ -265,10 +265,10 @@ Partial Public Class PerformanceReport
                             resultTable = New DataTable
 
 
-                            If ADConnectionManager.BackEndDatabase = BackEndDatabase.Access Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
 
                                 avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= #" & intervalStart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & intervalEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.SQLSERVER Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 

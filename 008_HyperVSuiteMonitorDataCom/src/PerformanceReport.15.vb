@@ -11,24 +11,6 @@ Partial Public Class PerformanceReport
 
   
 
-#Region "Properties"
-
-
-
-    Public Property HostName As String
-
-
-    Public Property VMName As String
-
-    Public Property Counters As Dictionary(Of String, String)
-    Public Property CounterInstance As List(Of CounterInstance)
-
-    Public Property TaskName As String
-
-#End Region
-
-
-    Private Property objProcessingDlg As ProcessingDialog
 
     Private Sub CollectVMSummaryMonthReport(ByVal reportName As String, ByVal monitorType As String, ByVal forVMs As Boolean, ByVal collections As List(Of PerformanceCollection))
         Dim tableName As String = ""
@@ -111,7 +93,7 @@ Partial Public Class PerformanceReport
                 GetHardDiskNames(_collectorPath, diskQuery, hardDiskNames)
 
                 For Each diskName As String In hardDiskNames
-                    If Not uKSFD(diskName, currentVM, currentHost) Then
+                    If Not checkInstanceNameDuplication(diskName, currentVM, currentHost) Then
                         If _isVmReport Then
                             Dim instance As New CounterInstance
                             instance.InstanceName = diskName

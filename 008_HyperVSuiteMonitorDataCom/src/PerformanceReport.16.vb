@@ -34,18 +34,18 @@ Partial Public Class PerformanceReport
                     strCounterInstances = strCounterInstances.Replace(".", " ")
                     strCounterInstances = strCounterInstances.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strInsertQuery = strInsertQuery & "[" & strCounterInstances & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strInsertQuery = strInsertQuery & "[" & strCounterInstances & "] Float,"
                 End If
 
             Next
-            If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strCounterTableName = "tblPerformanceWeekly"
                 strInsertQuery = strInsertQuery & "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[Week] Text(255)"
                 CreateTableForMdb(_connectionString, strCounterTableName, strInsertQuery)
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strCounterTableName = ADConnectionManager.GetSQLTablesName & "tblPerformanceWeekly"
                 strInsertQuery = strInsertQuery & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[Week] nvarchar(255)"
                 CreateTableForSql(_connectionString, strCounterTableName, strInsertQuery)
@@ -72,21 +72,21 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetReportDescription("Collecting Weekly summarize report for Host " & mGlob.Quotes(strHardDiskHostName) & Space(1) & "...")
                 End If
                 strSelectSQL = ""
-                If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strTempTableName = GetMonitorTableName(strFilePrefix)
                     _collectorPath = CStr(GetListFilePath(strHardDiskTaskName, "DataCollector", mGlob.CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strTempTableName = GetMonitorTableFullName(strFilePrefix, strHardDiskTaskName)
                 End If
                 lstInstance = New List(Of String)
-                If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strSelectSQL = "Select Distinct [Hard Disk Name]  From " & strTempTableName & " Where [Host Name] =" & mGlob.Quotes(strHardDiskHostName) & " AND [VM Name]= " & mGlob.Quotes(strHardDiskVMName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strSelectSQL = "Select Distinct [Hard Disk Name]  From " & strTempTableName & " Where [Host Name] =" & mGlob.Quotes(strHardDiskHostName) & " AND [VM Name]= " & mGlob.Quotes(strHardDiskVMName) & " AND [Time Stamped Recorded] >=" & mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
                 GetHardDiskNames(_collectorPath, strSelectSQL, lstInstance)
                 For Each strCounterInstance In lstInstance
-                    If CheckCounterInstance(strCounterInstance, strHardDiskVMName, strHardDiskHostName) Then
+                    If checkInstanceNameDuplication(strCounterInstance, strHardDiskVMName, strHardDiskHostName) Then
                         Continue For
                     Else
                         If _isVmReport Then
@@ -101,7 +101,7 @@ Partial Public Class PerformanceReport
                 Dim intCounter = 0
                 For intKeyCounter = intCounter To intdays
                     If mblnReportCollectionCanceled Then Exit For
-                    intWeek = calendar.GetWeekOfYear(dt, objDateFormat.CalendarWeekRule, DayOfWeek.Sunday)
+                    intWeek = calendar.GetWeekOfYear(dt, objDateFormat.CalendarWeekRule, System.DayOfWeek.Sunday)
                     objProcessingDlg.SetProgress(KeyCounter, tempintdays)
                     strStartDate = dt.ToShortDateString & " 00:00:00"
                     strEndTime = dt.ToShortDateString & " 23:59:59"
@@ -121,9 +121,9 @@ Partial Public Class PerformanceReport
                                     strCounterName = strCounterName.Replace("/", " ")
                                 End If
                                 objdt = New DataTable
-                                If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strSQL = "Select AVG([" & objItemCounter & "]) AS TEST From  " & strTempTableName & " Where [Host Name] =" & mGlob.Quotes(strHardDiskHostName) & " AND [VM Name]= " & mGlob.Quotes(strHardDiskVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strSQL = "Select AVG([" & objItemCounter & "]) AS TEST From  " & strTempTableName & " Where [Host Name] =" & mGlob.Quotes(strHardDiskHostName) & " AND [VM Name]= " & mGlob.Quotes(strHardDiskVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 FillChartDataFromDB(objdt, strSQL, HostName)
@@ -151,9 +151,9 @@ Partial Public Class PerformanceReport
                                 strCounterName = strCounterName.Replace("/", " ")
                             End If
                             objdt = New DataTable
-                            If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 strSQL = "Select AVG([" & objItemCounter & "]) AS TEST From  " & strTempTableName & " Where [Host Name] =" & mGlob.Quotes(strHardDiskHostName) & " AND [VM Name]= " & mGlob.Quotes(strHardDiskVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQLServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 strSQL = "Select AVG([" & objItemCounter & "]) AS TEST From  " & strTempTableName & " Where [Host Name] =" & mGlob.Quotes(strHardDiskHostName) & " AND [VM Name]= " & mGlob.Quotes(strHardDiskVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             FillChartDataFromDB(objdt, strSQL, HostName)

@@ -25,22 +25,22 @@ Partial Public Class PerformanceReport
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = SQLType.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strCreateQueryCount = String.Concat(strCreateQueryCount, "[", strColName, "]", " Double,")
-                ElseIf ADConnectionManager.BackEndDatabase = SQLType.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strCreateQueryCount = String.Concat(strCreateQueryCount, "[", strColName, "]", " Float,")
 
                 End If
 
             Next
 
-            If ADConnectionManager.BackEndDatabase = SQLType.Access Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strNewTableName = "tblPerformanceDayofWeek"
 
                 strCreateQueryCount = String.Concat(strCreateQueryCount, "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[WeekDay] Text(255)")
 
                 CreateTableForMdb(_connectionString, strNewTableName, strCreateQueryCount)
-            ElseIf ADConnectionManager.BackEndDatabase = SQLType.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strNewTableName = ADConnectionManager.GetSQLTablesName & "tblPerformanceDayofWeek"
                 strCreateQueryCount = String.Concat(strCreateQueryCount, "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[WeekDay] nvarchar(255)")
 
@@ -61,24 +61,24 @@ Partial Public Class PerformanceReport
                 nameValue = objHyperV.TaskName
                 objProcessingDlg.SetReportDescription("Collecting Day of week summarize report for VM " + Quotes(VMName) + Space(1) + "in" + Space(1) + Quotes(HostName) + "...")
                 strFullQuery = ""
-                If ADConnectionManager.BackEndDatabase = SQLType.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strTableName = GetMonitorTableName(strSQLTableName)
                     _collectorPath = CStr(GetListFilePath(nameValue, "DataCollector", CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = SQLType.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strTableName = GetMonitorTableFullName(strSQLTableName, nameValue)
                 End If
 
                 objCounterInstance = New List(Of String)
-                If ADConnectionManager.BackEndDatabase = SQLType.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strFullQuery = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = SQLType.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strFullQuery = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & "AND [Time Stamped Recorded] <= " & Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
                 GetHardDiskNames(_collectorPath, strFullQuery, objCounterInstance)
 
                 For Each instance In objCounterInstance
-                    If Not CheckExistCounterStatistics(instance, VMName, HostName) Then
+                    If Not checkInstanceNameDuplication(instance, VMName, HostName) Then
                         If _isVmReport Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = instance, .VMName = VMName})
                         Else
@@ -115,9 +115,9 @@ Partial Public Class PerformanceReport
 
                                 dtTable = New DataTable
 
-                                If ADConnectionManager.BackEndDatabase = SQLType.Access Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strValueQuery = "Select AVG([" & strColName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Hard Disk Name] =" & Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & sqlStartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & sqlEnddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = SQLType.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strValueQuery = "Select AVG([" & strColName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Hard Disk Name] =" & Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & Quotes(sqlStartdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(sqlEnddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 FillChartDataFromDB(dtTable, strValueQuery, HostName)
@@ -150,9 +150,9 @@ Partial Public Class PerformanceReport
 
                             dtTable = New DataTable
 
-                            If ADConnectionManager.BackEndDatabase = SQLType.Access Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 strValueQuery = "Select AVG([" & strColName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & sqlStartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & sqlEnddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = SQLType.SQLServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 strValueQuery = "Select AVG([" & strColName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Quotes(sqlStartdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(sqlEnddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             FillChartDataFromDB(dtTable, strValueQuery, HostName)

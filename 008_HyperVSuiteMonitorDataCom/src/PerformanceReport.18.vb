@@ -115,14 +115,14 @@ Partial Public Class PerformanceReport
                                     ' AddFilterParameters must follow the order of the
                                     ' placeholders: host, VM, disk, slot.
                                     strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [FifteenMinutesofDay] = @p3"
-                                    If ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                         Dim dadapter As New OleDbDataAdapter(strSQL, strConnection)
                                         AddFilterParameters(dadapter.SelectCommand, strHostName, strVMName, iname.InstanceName, interval)
                                         Dim da As OleDbCommandBuilder = New OleDbCommandBuilder(dadapter)
                                         dadapter.Fill(dtResult)
 
-                                    ElseIf ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         ' A connection is opened and closed around every single
                                         ' query, that is, once per counter, instance and slot.
                                         OpenSQLConnection(ln, ADConnectionManager.GetSQLDBName)
@@ -193,14 +193,14 @@ Partial Public Class PerformanceReport
                             ' values to match.
                             strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND " & " " & " [FifteenMinutesofDay] = @p2"
 
-                            If ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                 Dim dadapter As New OleDbDataAdapter(strSQL, strConnection)
                                 AddFilterParameters(dadapter.SelectCommand, strHostName, strVMName, interval)
                                 Dim da As OleDbCommandBuilder = New OleDbCommandBuilder(dadapter)
                                 dadapter.Fill(dtResult)
 
-                            ElseIf ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.SQLServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 OpenSQLConnection(ln, ADConnectionManager.GetSQLDBName)
 
                                 Dim Adp As SqlCommand = New SqlCommand(strSQL, ln)
@@ -238,7 +238,7 @@ Partial Public Class PerformanceReport
             Next
             ' Reached only if no step threw. Any exception jumps to the Catch, which logs it, and
             ' then no report is written.
-            DecorateExcelFile(dattemp, _connectionString, ReportFullPath)
+            FillDataTableInDB(dattemp, _connectionString, ReportFullPath)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByHalfanHourofDay")
         End Try
@@ -311,14 +311,14 @@ Partial Public Class PerformanceReport
                                     End If
                                     dtResult = New DataTable
                                     strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [HalfanHour] = @p3"
-                                    If ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                         Dim dadapter As New OleDbDataAdapter(strSQL, strConnection)
                                         AddFilterParameters(dadapter.SelectCommand, strHostName, strVMName, iname.InstanceName, interval)
                                         Dim da As OleDbCommandBuilder = New OleDbCommandBuilder(dadapter)
                                         dadapter.Fill(dtResult)
 
-                                    ElseIf ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         OpenSQLConnection(ln, ADConnectionManager.GetSQLDBName)
 
                                         Dim Adp As SqlCommand = New SqlCommand(strSQL, ln)
@@ -366,7 +366,7 @@ Partial Public Class PerformanceReport
                             dtResult = New DataTable
                             strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [HalfanHour] = @p3"
 
-                            If ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                 Dim dadapter As New OleDbDataAdapter(strSQL, strConnection)
                                 ' String.Empty fills the disk placeholder @p2, so the four values
@@ -375,7 +375,7 @@ Partial Public Class PerformanceReport
                                 Dim da As OleDbCommandBuilder = New OleDbCommandBuilder(dadapter)
                                 dadapter.Fill(dtResult)
 
-                            ElseIf ADConnectionManager.BackEndDatabase = VDataLayer.enumBackendServer.SQLServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 OpenSQLConnection(ln, ADConnectionManager.GetSQLDBName)
 
                                 Dim Adp As SqlCommand = New SqlCommand(strSQL, ln)
@@ -411,7 +411,7 @@ Partial Public Class PerformanceReport
                     RowsAffected = RowsAffected + 1
                 Next
             Next
-            DecorateExcelFile(dattemp, _connectionString, ReportFullPath)
+            FillDataTableInDB(dattemp, _connectionString, ReportFullPath)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByHalfanHourofDay")
         End Try

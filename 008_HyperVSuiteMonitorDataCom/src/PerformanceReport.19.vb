@@ -87,7 +87,7 @@ Partial Public Class PerformanceReport
                                     ' parameterized.
                                     Dim strQ As String = "Select AVG([" & strKey & "]) AS TEST From  [" & TableName & "] " & " Where [Host Name] = @HostName AND [VM Name] = " _
                                                 & "@VMName AND [Hard Disk Name] = @HardDiskName AND  [HourDay] = @HourDay"
-                                    If ADConnectionManager.BackEndDatabase = enuBackEndDB.Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         VMQuery = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                         Dim FromCommand As New OleDbDataAdapter(strQ, VMQuery)
                                         Dim CommandBuilder As New OleDbCommandBuilder(FromCommand)
@@ -101,7 +101,7 @@ Partial Public Class PerformanceReport
                                         ' only rows stored with an empty string, never NULL.
                                         FromCommand.SelectCommand.Parameters.AddWithValue("@HourDay", If(Col, String.Empty))
                                         FromCommand.Fill(RepTable)
-                                    ElseIf ADConnectionManager.BackEndDatabase = enuBackEndDB.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         ' The connection is opened and closed around every single
                                         ' query.
                                         OpenSQLConnection(SQLcon, ADConnectionManager.GetSQLDBName())
@@ -170,7 +170,7 @@ Partial Public Class PerformanceReport
                             RepTable = New DataTable
                             Dim strQ As String = "Select AVG([" & strKey & "]) AS TEST From  [" & TableName & "] " & " Where [Host Name] = @HostName AND [VM Name] = " _
                                         & "@VMName AND  [HourDay] = @HourDay"
-                            If ADConnectionManager.BackEndDatabase = enuBackEndDB.Access Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 VMQuery = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                 Dim FromCommand As New OleDbDataAdapter(strQ, VMQuery)
                                 Dim CommandBuilder As New OleDbCommandBuilder(FromCommand)
@@ -178,7 +178,7 @@ Partial Public Class PerformanceReport
                                 FromCommand.SelectCommand.Parameters.AddWithValue("@VMName", If(ReportDescription, String.Empty))
                                 FromCommand.SelectCommand.Parameters.AddWithValue("@HourDay", If(Col, String.Empty))
                                 FromCommand.Fill(RepTable)
-                            ElseIf ADConnectionManager.BackEndDatabase = enuBackEndDB.SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 OpenSQLConnection(SQLcon, ADConnectionManager.GetSQLDBName())
                                 Dim strSQLCommand As SqlCommand = New SqlCommand(strQ, SQLcon)
                                 strSQLCommand.Parameters.AddWithValue("@HostName", If(HostDescription, String.Empty))
@@ -219,7 +219,7 @@ Partial Public Class PerformanceReport
             Next
 
             ' The export runs once, after every VM and hour has been aggregated.
-            ExportRowstoTable(repTable2, _connectionString, ReportName)
+            FillDataTableInDB(repTable2, _connectionString, ReportName)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByHourofDay")
         End Try

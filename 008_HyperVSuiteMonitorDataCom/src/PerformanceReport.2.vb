@@ -33,9 +33,9 @@ Partial Public Class PerformanceReport
                     CounterInfo = CounterInfo.Replace(".", " ")
                     CounterInfo = CounterInfo.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strFieldsList = strFieldsList & "[" & CounterInfo & "] " & "Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strFieldsList = strFieldsList & "[" & CounterInfo & "] " & "Float,"
                 End If
 
@@ -48,7 +48,7 @@ Partial Public Class PerformanceReport
 
             intTotalIterations = intIterationCount
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strCollectionTable = "tblPerformanceMontly"
 
                 If VMWiseCollection = True Then
@@ -58,7 +58,7 @@ Partial Public Class PerformanceReport
                 End If
                 CreateTableForMdb(_connectionString, strCollectionTable, strFieldsList)
 
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strCollectionTable = ADConnectionManager.GetSQLTablesName & "tblPerformanceMontly"
                 If VMWiseCollection = True Then
                     strFieldsList = strFieldsList & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[Month] nvarchar(255)"
@@ -87,32 +87,32 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetReportDescription("Collecting Monthly Report for Selected Host " & mGlob.Quotes(strHostName) & Space(1) & "...")
                 End If
                 Dim strCounterInstanceQuery As String = ""
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CollectionTableName = GetMonitorTableName(CounterCategoryName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     CollectionTableName = GetMonitorTableFullName(CounterCategoryName, strTaskName)
                 End If
                 Dim lstInstances As New List(Of String)
                 If _isVmReport = True Then
-                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         strCounterInstanceQuery = "Select Distinct [Instance Name]  From " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         strCounterInstanceQuery = "Select Distinct [Instance Name]  From " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                     GetInstanceNames(_collectorPath, strCounterInstanceQuery, lstInstances)
                 Else
 
 
-                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         strCounterInstanceQuery = "Select Distinct [Instance Name]  From " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         strCounterInstanceQuery = "Select Distinct [Instance Name]  From " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                     GetInstanceNames(_collectorPath, strCounterInstanceQuery, lstInstances)
                 End If
                 For Each strInstanceNameValue In lstInstances
-                    If IsExcludedItem(strInstanceNameValue, strVMName, strHostName) = False Then
+                    If checkInstanceNameDuplication(strInstanceNameValue, strVMName, strHostName) = False Then
                         If _isVmReport = True Then
                             CounterInstance.Add(New CounterInstance() With {.InstanceName = strInstanceNameValue, .VMName = strVMName})
                         Else
@@ -150,16 +150,16 @@ Partial Public Class PerformanceReport
 
                                 dtMonthlyReport = New DataTable()
                                 If VMWiseCollection Then
-                                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                                     End If
@@ -193,16 +193,16 @@ Partial Public Class PerformanceReport
                             End If
                             dtMonthlyReport = New DataTable()
                             If VMWiseCollection Then
-                                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.Access Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
 

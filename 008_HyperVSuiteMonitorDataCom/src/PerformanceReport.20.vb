@@ -63,29 +63,29 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetReportDescription("Collecting Daily summarize report for Host " & Quotes(strHostName) & Space(1) & "...")
                 End If
                 Dim strQuery As String = ""
-                If ADConnectionManager.BackEndDatabase = BackEndDB.MS_Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strTableName = GetMonitorTableName(str_InputRptName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MS_SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strTableName = GetMonitorTableFullName(str_InputRptName, strTaskName)
                 End If
                 objColList = New List(Of String)
                 If _isVmReport Then
-                    If ADConnectionManager.BackEndDatabase = BackEndDB.MS_Access Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         strQuery = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMname) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MS_SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         strQuery = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMname) & " AND [Time Stamped Recorded] >=" & Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = BackEndDB.MS_Access Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         strQuery = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MS_SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         strQuery = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [Time Stamped Recorded] >=" & Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
                 GetHardDiskNames(_collectorPath, strQuery, objColList)
                 For Each strColArray1 As String In objColList
-                    If Not FindItem(strColArray1, strVMname, strHostName) Then
+                    If Not checkInstanceNameDuplication(strColArray1, strVMname, strHostName) Then
                         If _isVmReport Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = strColArray1, .VMName = strVMname})
                         Else
@@ -122,15 +122,15 @@ Partial Public Class PerformanceReport
                                 End If
                                 sourceDataTable = New DataTable
                                 If bln_IsAllVMs Then
-                                    If ADConnectionManager.BackEndDatabase = BackEndDB.MS_Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strSqlQry = "Select AVG([" & strcounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMname) & " AND [Hard Disk Name] =" & Quotes(strColArray) & " AND [Time Stamped Recorded] >= #" & dtLastDateRecorded.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtCollectedDateStde.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MS_SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strSqlQry = "Select AVG([" & strcounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMname) & " AND [Hard Disk Name] =" & Quotes(strColArray) & " AND [Time Stamped Recorded] >= " & Quotes(dtLastDateRecorded.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtCollectedDateStde.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = BackEndDB.MS_Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strSqlQry = "Select AVG([" & strcounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [Hard Disk Name] =" & Quotes(strColArray) & " AND [Time Stamped Recorded] >= #" & dtLastDateRecorded.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtCollectedDateStde.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MS_SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strSqlQry = "Select AVG([" & strcounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [Hard Disk Name] =" & Quotes(strColArray) & " AND [Time Stamped Recorded] >= " & Quotes(dtLastDateRecorded.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtCollectedDateStde.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
@@ -178,9 +178,9 @@ Partial Public Class PerformanceReport
                                 dataTblFullDsrc.Columns.Add(strcounterName1, GetType(System.Double))
                             End If
                             sourceDataTable = New DataTable
-                            If ADConnectionManager.BackEndDatabase = BackEndDB.MS_Access Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 strSqlQry = "Select AVG([" & strcounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMname) & " AND [Time Stamped Recorded] >= #" & dtLastDateRecorded.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtCollectedDateStde.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MS_SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 strSqlQry = "Select AVG([" & strcounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMname) & " AND [Time Stamped Recorded] >= " & Quotes(dtLastDateRecorded.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtCollectedDateStde.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             FillChartDataFromDB(sourceDataTable, strSqlQry, strHostName)
@@ -218,7 +218,7 @@ Partial Public Class PerformanceReport
                 Next
             Next
 
-            DataGridFill(dataTblFullDsrc, _connectionString, str_VirtHostName)
+            FillDataTableInDB(dataTblFullDsrc, _connectionString, str_VirtHostName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByDaily")
         End Try

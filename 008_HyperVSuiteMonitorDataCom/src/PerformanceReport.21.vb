@@ -93,7 +93,7 @@ Partial Public Class PerformanceReport
 
                 For Each SQLdr In lstHDDNames
 
-                    If Not objColumnExists(SQLdr, strVmName, Host) Then
+                    If Not checkInstanceNameDuplication(SQLdr, strVmName, Host) Then
                         If _isVmReport Then
 
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = SQLdr, .VMName = strVmName})
@@ -273,7 +273,7 @@ Partial Public Class PerformanceReport
 
             Next
 
-            GenerateReportInExcel(dtresult2, _connectionString, htWhere)
+            FillDataTableInDB(dtresult2, _connectionString, htWhere)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByhalfanHour")

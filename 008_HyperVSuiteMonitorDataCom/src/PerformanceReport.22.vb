@@ -2,12 +2,6 @@ Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
-    Public Property Valuelist As List(Of KeyValuePair(Of String, Double))
-    Public Property HostName As String
-    Public Property VMName As String
-    Public Property Counters As Dictionary(Of String, String)
-    Public Property CounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance)
-    Public Property TaskName As String
 
 
     Private Function SummarizeVmReport(ByVal BS_Database As String, ByVal SrcTable As String, ByVal FileName As String, ByVal PieChart As Boolean, ByVal ChartType As String, _
@@ -46,21 +40,21 @@ Partial Public Class PerformanceReport
                     diskname = pcinfo.TaskName
                 End If
 
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SuiteDatabase Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     TempTable = GetMonitorTableName(BS_Database)
                     _collectorPath = CStr(Me.GetListFilePath(diskname, "DataCollector", CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQLDatabase Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     TempTable = GetMonitorTableFullName(BS_Database, diskname)
                 End If
                 lstdiskNames = New List(Of String)
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SuiteDatabase Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strSQLVMName = "Select Distinct [Hard Disk Name]  From " & TempTable & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQLDatabase Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strSQLVMName = "Select Distinct [Hard Disk Name]  From " & TempTable & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
                 GetHardDiskNames(_collectorPath, strSQLVMName, lstdiskNames)
                 For Each InstanceName As String In lstdiskNames
-                    If uKSFD(InstanceName, strVMName, strHostName) = False Then
+                    If checkInstanceNameDuplication(InstanceName, strVMName, strHostName) = False Then
                         CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = InstanceName, .VMName = strVMName})
                     End If
                 Next
@@ -79,9 +73,9 @@ Partial Public Class PerformanceReport
                                 dtSummary.Columns.Add(HardDiskName, GetType(Double))
                             End If
                             dtHardDisk = New DataTable
-                            If ADConnectionManager.BackEndDatabase = DatabaseType.SuiteDatabase Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 StrSQL = "Select Distinct [" & CounterName & "],[Time Stamped Recorded]  From  " & TempTable & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Hard Disk Name] =" & Quotes(diskName2) & " AND [Time Stamped Recorded] >= #" & StarDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & EndDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQLDatabase Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 StrSQL = "Select Distinct [" & CounterName & "],[Time Stamped Recorded]  From  " & TempTable & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Hard Disk Name] =" & Quotes(diskName2) & " AND [Time Stamped Recorded] >= " & Quotes(StarDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(EndDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             FillChartDataFromDB(dtHardDisk, StrSQL, strHostName)
@@ -123,9 +117,9 @@ Partial Public Class PerformanceReport
                             dtSummary.Columns.Add(HardDiskName, GetType(Double))
                         End If
                         dtHardDisk = New DataTable
-                        If ADConnectionManager.BackEndDatabase = DatabaseType.SuiteDatabase Then
+                        If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                             StrSQL = "Select [" & CounterName & "],[Time Stamped Recorded]  From  " & TempTable & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & StarDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & EndDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                        ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQLDatabase Then
+                        ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                             StrSQL = "Select [" & CounterName & "],[Time Stamped Recorded]  From  " & TempTable & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & Quotes(StarDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(EndDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                         End If
                         FillChartDataFromDB(dtHardDisk, StrSQL, strHostName)
@@ -155,7 +149,7 @@ Partial Public Class PerformanceReport
                 End If
 
             Next
-            da(dtSummary, _connectionString, ChartType)
+            FillDataTableInDB(dtSummary, _connectionString, ChartType)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "SummarizeVMSummaryReport")
         End Try

@@ -272,7 +272,7 @@ Partial Public Class PerformanceReport
                 Next
                 RecordNumber = 0
             Next
-            DisposeReportDataTable(overallreport, _connectionString, dtname)
+            FillDataTableInDB(overallreport, _connectionString, dtname)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByMonth")
         End Try
@@ -526,7 +526,7 @@ Partial Public Class PerformanceReport
                 Next
                 c = 0
             Next
-            DisposeReportDataTable(overallreport, _connectionString, dtname)
+            FillDataTableInDB(overallreport, _connectionString, dtname)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByWeek")
         End Try

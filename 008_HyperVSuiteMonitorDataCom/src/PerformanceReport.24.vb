@@ -343,7 +343,7 @@ Partial Public Class PerformanceReport
             Next
 
             'storing the summary by day of week results in DB
-            StoreVMSummaryOfDayOfWeekIntoDB(objTempVMDT, _connectionString, linkedServer)
+            FillDataTableInDB(objTempVMDT, _connectionString, linkedServer)
         Catch ex As Exception
             ' Logged under the name AggregateVMSummaryByDayOfWeek, not this method's name.
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByDayOfWeek")

@@ -23,7 +23,7 @@ Partial Public Class PerformanceReport
         Dim rsDB As Object = Nothing
         Dim sSQL As String = ""
         Try
-            If (ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.Access) Then
+            If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                 If (mGlob.OpenConnection(dbcon, ConnectionString)) Then
 
                     ' The filter 1=2 matches no rows, so the recordset opens empty with only the
@@ -98,7 +98,7 @@ Partial Public Class PerformanceReport
         Dim sSQL As String = ""
         Try
 
-            If (ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.Access) Then
+            If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
 
                 If (mGlob.OpenConnection(dbcon, ConnectionString)) Then
 
@@ -158,7 +158,7 @@ Partial Public Class PerformanceReport
         Dim rsDB As Object = Nothing
         Dim sSQL As String = ""
         Try
-            If (ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.Access) Then
+            If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
 
                 If (mGlob.OpenConnection(dbcon, ConnectionString)) Then
 

@@ -297,7 +297,7 @@ Partial Public Class PerformanceReport
                         ' Builds the column and placeholder lists. For three columns A, B and C
                         ' this gives "([A],[B],[C]) Values (@p0,@p1,@p2)".
                         strSql3 = strSql3 + "[" & dtData.Columns(i).ColumnName & "]" + ","
-                        strSql4 = strSql4 + "@p" & i + ","
+                        strSql4 = strSql4 + "@p" & i & ","
                     Next
                     strSql3 = strSql3.TrimEnd(","c)
                     strSql4 = strSql4.TrimEnd(","c)
@@ -454,6 +454,13 @@ Partial Public Class PerformanceReport
         Dim strSchedulerFilePath As String = strPath & strComputerName & "_HyperVCollector.lst"
 
         Return strSchedulerFilePath
+    End Function
+    ''' <summary>
+    ''' True when CounterInstance already lists the instance for this VM (VM reports) or this host.
+    ''' </summary>
+    Private Function checkInstanceNameDuplication(ByVal strInstanceName As String, ByVal strVMName As String, ByVal strHostName As String) As Boolean
+        Return CounterInstance.Exists(Function(objInstance) objInstance.InstanceName = strInstanceName AndAlso
+                                          If(_isVmReport, objInstance.VMName = strVMName, objInstance.HostName = strHostName))
     End Function
 
 #End Region

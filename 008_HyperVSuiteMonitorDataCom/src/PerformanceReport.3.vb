@@ -4,15 +4,6 @@ Imports Hyper_V_Suite_Common
 Imports System.Windows.Forms
 Partial Public Class PerformanceReport
     Inherits DataCollectionBase
-#Region "Variable Declaration"
-    Public Property HostName As String
-    Public Property VMName As String
-    Public Property Counters As Dictionary(Of String, String)
-    Public Property CounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance)
-    Public Property TaskName As String
-    Public Property SelectedCounterCategory As String
-    Private Property objProcessingDlg As ProcessingDialog
-#End Region
 
 
     Private Sub CollectWeeklyReport(ByVal strReportName As String, ByVal strTitle As String, ByVal bln As Boolean, ByVal pc As List(Of PerformanceCollection))
@@ -121,7 +112,7 @@ Partial Public Class PerformanceReport
                 GetInstanceNames(_collectorPath, strSqlReportText, strInstanceList)
 
                 For Each strInstance In strInstanceList
-                    If Me.IsBlankOrSystemVM(strInstance, strVMName, strHostName) = False Then
+                    If Me.checkInstanceNameDuplication(strInstance, strVMName, strHostName) = False Then
                         If _isVmReport = True Then
                             Me.CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = strInstance, .VMName = strVMName})
                         Else
@@ -135,7 +126,7 @@ Partial Public Class PerformanceReport
                         Exit For
                     Else
                         Dim intWeekOfYear = objCalendar.GetWeekOfYear(dtStartDate, objDateFormatInfo.CalendarWeekRule,
-                                           DayOfWeek.Sunday)                                                                                                            '0.2.1      Before Default Calendar -- Changed  5.1.4
+                                           System.DayOfWeek.Sunday)                                                                                                            '0.2.1      Before Default Calendar -- Changed  5.1.4
                         objProcessingDlg.SetProgress(intProgressValue, intRDB)
                         strStartDate = dtStartDate.ToShortDateString & " 00:00:00"                                          '0.1.2 
                         strEndDate = dtStartDate.ToShortDateString & " 23:59:59"                                            '0.1.2

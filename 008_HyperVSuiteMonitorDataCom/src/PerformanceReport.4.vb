@@ -44,14 +44,14 @@ Partial Public Class PerformanceReport
                     strFldName = strFldName.Replace(".", " ")
                     strFldName = strFldName.Replace("/", " ")
                 End If
-                If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                     strCountColumns = strCountColumns & "[" & strFldName & "]" & " " & "Double" & ","
-                ElseIf (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB)) Then
+                ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                     strCountColumns = strCountColumns & "[" & strFldName & "]" & " " & "Float" & ","
                 End If
             Next
 
-            If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+            If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                 strPerfTblName = "tblPerformanceDayofWeek"
                 If (ByVMName = True) Then
                     strCountColumns = strCountColumns + "[Host Name] Text(255)," +
@@ -65,7 +65,7 @@ Partial Public Class PerformanceReport
                 End If
 
                 CreateTableForMdb(_connectionString, strPerfTblName, strCountColumns)
-            ElseIf (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB)) Then
+            ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                 strPerfTblName = ADConnectionManager.GetSQLTablesName() + "tblPerformanceDayofWeek"
                 If (ByVMName = True) Then
                     strCountColumns = strCountColumns &
@@ -112,24 +112,24 @@ Partial Public Class PerformanceReport
 
                 Dim strInstanceQry As String = ""
 
-                If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                     strTableName = GetMonitorTableName(sdate)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
-                ElseIf (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB)) Then
+                ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                     strTableName = GetMonitorTableFullName(sdate, strTaskName)
                 End If
 
                 tmpList = New List(Of String)
 
                 If _isVmReport = True Then
-                    If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                    If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                         strInstanceQry = "Select Distinct [Instance Name] " _
                                          & " From " & strTableName & _
                                          " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                         & " AND [VM Name]= " & mGlob.Quotes(strVMName) _
                         & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") _
                         & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB)) Then
+                    ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                         strInstanceQry = "Select Distinct [Instance Name] " _
                                        & " From " & strTableName & _
                                        " Where [Host Name] =" & mGlob.Quotes(strHostName) _
@@ -138,14 +138,14 @@ Partial Public Class PerformanceReport
                                        & "AND [Time Stamped Recorded] <= " & mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                    If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                         strInstanceQry = "Select Distinct [Instance Name] " _
                         & " From " & strTableName & _
                         " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                         & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) _
                         & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") _
                         & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB)) Then
+                    ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                         strInstanceQry = "Select Distinct [Instance Name] " _
                         & " From " & strTableName & _
                         " Where [Host Name] =" & mGlob.Quotes(strHostName) _
@@ -158,7 +158,7 @@ Partial Public Class PerformanceReport
                 GetInstanceNames(_collectorPath, strInstanceQry, tmpList)
 
                 For Each Item As String In tmpList
-                    If (IsInstanceExist(Item, strVMName, strHostName) = False) Then
+                    If (checkInstanceNameDuplication(Item, strVMName, strHostName) = False) Then
                         If _isVmReport = True Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance() With {.InstanceName = Item, .VMName = strVMName})
                         Else
@@ -202,13 +202,13 @@ Partial Public Class PerformanceReport
                                 dtISExist = New DataTable
 
                                 If ByVMName = True Then
-                                    If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                                    If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                                         strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                         & " AND [VM Name]= " & mGlob.Quotes(strVMName) _
                                               & " AND [Instance Name] =" & mGlob.Quotes(itm) _
                                               & " AND [Time Stamped Recorded] >= #" & objStartTime.ToString("yyyy-MM-dd HH:mm:ss") _
                                               & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB)) Then
+                                    ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                                         strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                             & " AND [VM Name]= " & mGlob.Quotes(strVMName) _
                                    & " AND [Instance Name] =" & mGlob.Quotes(itm) _
@@ -216,12 +216,12 @@ Partial Public Class PerformanceReport
                                    & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                                    If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                                         strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                       & " AND [Instance Name] = " & mGlob.Quotes(itm) _
                                              & " AND [Time Stamped Recorded] >= #" & objStartTime.ToString("yyyy-MM-dd HH:mm:ss") _
                                              & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB) Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                       & " AND [Instance Name] = " & mGlob.Quotes(itm) _
                                       & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartTime.ToString("yyyy-MM-dd HH:mm:ss")) _
@@ -270,13 +270,13 @@ Partial Public Class PerformanceReport
                             dtISExist = New DataTable
 
                             If ByVMName = True Then
-                                If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                                If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                                     strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                     & " AND [VM Name]= " & mGlob.Quotes(strVMName) _
                                      & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) _
                                           & " AND [Time Stamped Recorded] >= #" & objStartTime.ToString("yyyy-MM-dd HH:mm:ss") _
                                           & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB)) Then
+                                ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                                     strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                     & " AND [VM Name]= " & mGlob.Quotes(strVMName) _
                                 & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) _
@@ -284,12 +284,12 @@ Partial Public Class PerformanceReport
                                 & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
-                                If (ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.AccessDB)) Then
+                                If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                                     strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                      & " AND [Instance Name] = " & mGlob.Quotes(String.Empty) _
                                      & " AND [Time Stamped Recorded] >= #" & objStartTime.ToString("yyyy-MM-dd HH:mm:ss") _
                                      & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = CInt(Enumerations.DataStore.SQLServerDB) Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                  & " AND [Instance Name] = " & mGlob.Quotes(String.Empty) _
                                  & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartTime.ToString("yyyy-MM-dd HH:mm:ss")) _

@@ -129,7 +129,7 @@ Partial Public Class PerformanceReport
                                         " AND [Instance Name] = " & FifteenMinutesParameter("InstanceName") & " AND  [FifteenMinutesofDay] =" & FifteenMinutesParameter("FifteenMinutesofDay") & ""
                                     End If
 
-                                    If ADConnectionManager.BackEndDatabase = Backend.Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim accessConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _
                                                  _connectionString
                                         ' For Access, _connectionString is the database file
@@ -138,7 +138,7 @@ Partial Public Class PerformanceReport
                                         AddFifteenMinutesParameters(adapter.SelectCommand, HostName, VMName, c.InstanceName, d, ByVM)
                                         Dim builder As New OleDb.OleDbCommandBuilder(adapter)
                                         adapter.Fill(dt)
-                                    ElseIf ADConnectionManager.BackEndDatabase = Backend.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         ' A connection is opened and closed for every query.
                                         ' With 96 slots, 2 instances and 10 counters, that is
                                         ' 1920 queries per item.
@@ -232,14 +232,14 @@ Partial Public Class PerformanceReport
                                 " AND [Instance Name] = " & FifteenMinutesParameter("InstanceName") & " AND  [FifteenMinutesofDay] =" & FifteenMinutesParameter("FifteenMinutesofDay") & ""
                             End If
 
-                            If ADConnectionManager.BackEndDatabase = Backend.Access Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim accessConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _
                                          _connectionString
                                 Dim adapter As New OleDb.OleDbDataAdapter(strSQL, accessConnection)
                                 AddFifteenMinutesParameters(adapter.SelectCommand, HostName, VMName, String.Empty, d, ByVM)
                                 Dim builder As New OleDb.OleDbCommandBuilder(adapter)
                                 adapter.Fill(dt)
-                            ElseIf ADConnectionManager.BackEndDatabase = Backend.SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 OpenSQLConnection(SqlCon, ADConnectionManager.GetSQLDBName)
                                 DBCommand1 = New SqlClient.SqlCommand(strSQL, SqlCon)
                                 AddFifteenMinutesParameters(DBCommand1, HostName, VMName, String.Empty, d, ByVM)
@@ -308,7 +308,7 @@ Partial Public Class PerformanceReport
     ''' parameters.
     ''' </summary>
     Private Function FifteenMinutesParameter(ByVal name As String) As String
-        If ADConnectionManager.BackEndDatabase = Backend.Access Then
+        If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
             Return "?"
         End If
         Return "@" & name

@@ -106,14 +106,14 @@ Partial Public Class PerformanceReport
                                         CmdString = "Select AVG([" + val + "]) AS TEST From  [" + tableName + "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
                                     End If
 
-                                    If ADConnectionManager.BackEndDatabase = Database.MSACCESS Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim oledbconnection As String
                                         oledbconnection = "Provider=" & "Microsoft.Jet.OLEDB.4.0" & ";" & "Data Source=" & _connectionString & ""
                                         Dim DBCmd = New OleDbDataAdapter(CmdString, oledbconnection)
                                         AddHourDayParameters(DBCmd.SelectCommand, boolVMReport, hostname, VMNAME, Instanceval.InstanceName, list)
                                         Dim DBCmdBuilder As OleDbCommandBuilder = New OleDbCommandBuilder(DBCmd)
                                         DBCmd.Fill(dt)
-                                    ElseIf ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         ' The SQL Server connection is opened and closed around
                                         ' every single AVG query.
                                         mGlob.OpenSQLConnection(objconn, ADConnectionManager.GetSQLDBName())
@@ -189,14 +189,14 @@ Partial Public Class PerformanceReport
                                 CmdString = "Select AVG([" + val + "]) AS TEST From  [" + tableName + "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
                             End If
 
-                            If ADConnectionManager.BackEndDatabase = Database.MSACCESS Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim oledbconnection As String
                                 oledbconnection = "Provider=" & "Microsoft.Jet.OLEDB.4.0" & ";" & "Data Source=" & _connectionString & ""
                                 Dim DBCmd = New OleDbDataAdapter(CmdString, oledbconnection)
                                 AddHourDayParameters(DBCmd.SelectCommand, boolVMReport, hostname, VMNAME, String.Empty, list)
                                 Dim DBCmdBuilder As OleDbCommandBuilder = New OleDbCommandBuilder(DBCmd)
                                 DBCmd.Fill(dt)
-                            ElseIf ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 mGlob.OpenSQLConnection(objconn, ADConnectionManager.GetSQLDBName())
                                 Dim DBCmd = New SqlCommand(CmdString, objconn)
                                 AddHourDayParameters(DBCmd, boolVMReport, hostname, VMNAME, String.Empty, list)

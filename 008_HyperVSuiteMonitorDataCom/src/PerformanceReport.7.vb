@@ -116,7 +116,7 @@ Partial Public Class PerformanceReport
                 End If
                 Me.GetInstanceNames(_collectorPath, instanceQuery, instanceNames)
                 For Each instanceName In instanceNames
-                    If InstanceExists(instanceName, currentVm, currentHost) = False Then
+                    If checkInstanceNameDuplication(instanceName, currentVm, currentHost) = False Then
                         If _isVmReport = True Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = instanceName, .VMName = currentVm})
                         Else

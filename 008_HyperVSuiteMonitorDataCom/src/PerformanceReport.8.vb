@@ -88,7 +88,7 @@ Partial Public Class PerformanceReport
                 End If
                 GetInstanceNames(_collectorPath, instanceQuery, instanceNames)
                 For Each foundInstance As String In instanceNames
-                    If CounterInstanceExists(foundInstance, currentVm, currentHost) = False Then
+                    If checkInstanceNameDuplication(foundInstance, currentVm, currentHost) = False Then
                         If _isVmReport = True Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = foundInstance, .VMName = currentVm})
                         Else

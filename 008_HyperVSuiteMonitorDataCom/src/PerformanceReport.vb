@@ -42,13 +42,13 @@ Partial Public Class PerformanceReport
                     strCounterName = strCounterName.Replace(".", " ")
                     strCounterName = strCounterName.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strColumnNames += "[" & strCounterName & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strColumnNames += "[" & strCounterName & "] Float,"
                 End If
             Next
-            If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strSqlTable = "tblPerformanceFifteenMinutesofDay"
                 If pBlnVM = True Then
                     strColumnNames += "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[FifteenMinutesofDay] Text(255)"
@@ -56,7 +56,7 @@ Partial Public Class PerformanceReport
                     strColumnNames += "[Host Name] Text(255),[Instance Name] Text(255),[FifteenMinutesofDay] Text(255)"
                 End If
                 CreateTableForMdb(_connectionString, strSqlTable, strColumnNames)
-            ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strSqlTable = ADConnectionManager.GetSQLTablesName & "tblPerformanceFifteenMinutesofDay"
                 If pBlnVM = True Then
                     strColumnNames += "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[FifteenMinutesofDay] nvarchar(255)"
@@ -83,23 +83,23 @@ Partial Public Class PerformanceReport
                 End If
                 objProcessingDlg.SetMaxProgressBarValue(intTotalRecordsCount)
                 Dim Instencename As String = ""
-                If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strdbtable = GetMonitorTableName(strReportTables)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strdbtable = GetMonitorTableFullName(strReportTables, strTaskName)
                 End If
                 colReportDet = New List(Of String)
                 If _isVmReport = True Then
-                    If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         Instencename = "Select Distinct [Instance Name]  From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         Instencename = "Select Distinct [Instance Name]  From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         Instencename = "Select Distinct [Instance Name]  From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Counter Category]= " & Hyper_V_Suite_Common.mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         Instencename = "Select Distinct [Instance Name]  From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Counter Category]= " & Hyper_V_Suite_Common.mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
@@ -136,15 +136,15 @@ Partial Public Class PerformanceReport
                                 End If
                                 objDatatable = New DataTable
                                 If pBlnVM = True Then
-                                    If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= #" & RepDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dsThValues.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From  " & strdbtable & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(RepDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dsThValues.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= #" & RepDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dsThValues.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(RepDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dsThValues.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
@@ -177,15 +177,15 @@ Partial Public Class PerformanceReport
                             End If
                             objDatatable = New DataTable
                             If pBlnVM = True Then
-                                If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & RepDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dsThValues.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(RepDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dsThValues.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = BackEnd.Database Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & RepDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dsThValues.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(RepDateTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dsThValues.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If

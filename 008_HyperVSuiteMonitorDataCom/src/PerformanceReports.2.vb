@@ -12,7 +12,7 @@ Partial Public Class PerformanceReport
 
 #Region "Private Functions"
 
-    Private Sub CollectHourofDay(ByVal Source As String, ByVal DataCollection As String, ByVal TaskType As Boolean, ByVal PerformanceData As List(Of PerformanceCollection))
+    Private Sub CollectHalfHourofDay(ByVal Source As String, ByVal DataCollection As String, ByVal TaskType As Boolean, ByVal PerformanceData As List(Of PerformanceCollection))
         Dim strCreateSQLQuery As String = ""
         Dim objDS As Object = Nothing
         Dim objConn As Object = Nothing
@@ -55,13 +55,13 @@ Partial Public Class PerformanceReport
                     ct = ct.Replace(".", " ")
                     ct = ct.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strColumns = strColumns & "[" & ct & "] " & "Double" & ","
-                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strColumns = strColumns & "[" & ct & "] " & "Float" & ","
                 End If
             Next
-            If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strTableName = "tblPerformanceHalfanHour"
                 If TaskType Then
                     strColumns = strColumns & "[Host Name] " & "Text(255)" & "," & "[VM Name] " & "Text(255)" & "," & "[Instance Name] " & "Text(255)" & "," & "[HalfanHour] " & "Text(255)"
@@ -69,7 +69,7 @@ Partial Public Class PerformanceReport
                     strColumns = strColumns & "[Host Name] " & "Text(255)" & "," & "[Instance Name] " & "Text(255)" & "," & "[HalfanHour] " & "Text(255)"
                 End If
                 CreateTableForMdb(_connectionString, strTableName, strColumns)
-            ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strTableName = ADConnectionManager.GetSQLTablesName() & "tblPerformanceHalfanHour"
                 If TaskType Then
                     strColumns = strColumns & "[Host Name] " & "nvarchar(255)" & "," & "[VM Name] " & "nvarchar(255)" & "," & "[Instance Name] " & "nvarchar(255)" & "," & "[HalfanHour] " & "nvarchar(255)"
@@ -97,29 +97,29 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetMaxProgressBarValue(intTotal)
                 strSQLQuery = ""
                 'Get the Instance names
-                If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strCreateSQLQuery = GetMonitorTableName(DataCollection)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strCreateSQLQuery = GetMonitorTableFullName(DataCollection, strTaskName)
                 End If
                 objCounter = New List(Of String)
                 If _isVmReport Then
-                    If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         strSQLQuery = "Select Distinct [Instance Name]  From " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         strSQLQuery = "Select Distinct [Instance Name]  From " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss"))
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         strSQLQuery = "Select Distinct [Instance Name]  From " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                         strSQLQuery = "Select Distinct [Instance Name]  From " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss"))
                     End If
                 End If
                 GetInstanceNames(_collectorPath, strSQLQuery, objCounter)
                 For Each Instance As String In objCounter
-                    If Not CheckCounterExists(Instance, strVM, strHost) Then
+                    If Not checkInstanceNameDuplication(Instance, strVM, strHost) Then
                         If _isVmReport Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = Instance, .VMName = strVM})
                         Else
@@ -148,15 +148,15 @@ Partial Public Class PerformanceReport
                                 End If
                                 objDTPerfData = New DataTable
                                 If TaskType Then
-                                    If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                     End If
                                 End If
@@ -189,15 +189,15 @@ Partial Public Class PerformanceReport
                             End If
                             objDTPerfData = New DataTable
                             If TaskType Then
-                                If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = BackEnd.DB_Access Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEnd.DB_SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                     strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                 End If
                             End If

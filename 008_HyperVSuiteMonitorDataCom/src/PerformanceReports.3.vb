@@ -132,7 +132,7 @@ Partial Public Class PerformanceReport
                 GetInstanceNames(_collectorPath, strDailyInstanceCondition, dvcCollection)
 
                 For Each VMinstrow As String In dvcCollection
-                    If Not (Exist(VMinstrow, strVMName, strHostName)) Then
+                    If Not (checkInstanceNameDuplication(VMinstrow, strVMName, strHostName)) Then
                         If (_isVmReport) Then
                             CounterInstance.Add(New CounterInstance() With {.InstanceName = VMinstrow, .VMName = strVMName})
                         Else

@@ -101,7 +101,7 @@ ByVal sourceTable As String, ByVal halfHours As List(Of String))
                                         query = "Select AVG([" + instCounterColumn + "]) AS TEST From  [" + sourceTable + "]  Where [Host Name] = @p0 AND [Instance Name] = @p1 AND  [HalfanHour] = @p2"
                                         queryValues.AddRange(New String() {instHostName, insCounter.InstanceName, strHalfHour})
                                     End If
-                                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseManager.MSACCESS Then
+                                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim connAccess As String = _
                                         "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + _connectionString
                                         Dim daAccess As New OleDbDataAdapter(query, connAccess)
@@ -114,7 +114,7 @@ ByVal sourceTable As String, ByVal halfHours As List(Of String))
                                             daAccess.SelectCommand.Parameters.AddWithValue("@p" & intIndex, If(queryValues(intIndex), String.Empty))
                                         Next
                                         daAccess.Fill(dtResult)
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseManager.MSSQLSERVER Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                         ' A connection is opened and closed around every single
                                         ' query, once per counter, instance and half-hour.
                                         OpenSQLConnection(objSQLConnection, ADConnectionManager.GetSQLDBName)
@@ -196,7 +196,7 @@ ByVal sourceTable As String, ByVal halfHours As List(Of String))
                                 query = "Select AVG([" + instCounterColumn + "]) AS TEST From  [" + sourceTable + "]  Where [Host Name] = @p0 AND [Instance Name] = @p1 AND  [HalfanHour] = @p2"
                                 queryValues.AddRange(New String() {instHostName, String.Empty, strHalfHour})
                             End If
-                            If ADConnectionManager.BackEndDatabase = BackEndDatabaseManager.MSACCESS Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim connAccess As String = _
                                 "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + _connectionString
                                 Dim daAccess As New OleDbDataAdapter(query, connAccess)
@@ -205,7 +205,7 @@ ByVal sourceTable As String, ByVal halfHours As List(Of String))
                                     daAccess.SelectCommand.Parameters.AddWithValue("@p" & intIndex, If(queryValues(intIndex), String.Empty))
                                 Next
                                 daAccess.Fill(dtResult)
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseManager.MSSQLSERVER Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 OpenSQLConnection(objSQLConnection, ADConnectionManager.GetSQLDBName)
                                 Dim daSQL As New SqlCommand(query, objSQLConnection)
                                 For intIndex As Integer = 0 To queryValues.Count - 1

@@ -100,7 +100,7 @@ Partial Public Class PerformanceReport
                 Me.GetInstanceNames(Me._collectorPath, Question, InstanceList)
 
                 For Each strInstanceName As String In InstanceList
-                    If Not Me.IsInstanceExists(strInstanceName, TempVMName, StrHostName) Then
+                    If Not Me.checkInstanceNameDuplication(strInstanceName, TempVMName, StrHostName) Then
                         If (Me._isVmReport = True) Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance() With {.InstanceName = strInstanceName, .VMName = TempVMName})
                         Else

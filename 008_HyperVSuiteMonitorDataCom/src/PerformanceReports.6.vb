@@ -140,7 +140,7 @@ Partial Public Class PerformanceReport
 
                 Me.GetInstanceNames(Me._collectorPath, strSQL, instancelst)
                 For Each iz In instancelst
-                    If Not CheckForInstanceVM(iz, strVMName, strHostName) Then
+                    If Not checkInstanceNameDuplication(iz, strVMName, strHostName) Then
 
                         If _isVmReport Then
                             CounterInstance.Add(New CounterInstance With {.InstanceName = iz, .VMName = strVMName})

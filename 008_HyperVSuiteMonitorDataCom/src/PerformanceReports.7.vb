@@ -6,13 +6,6 @@ Imports System.Management.Automation
 Partial Public Class PerformanceReport
     Inherits DataCollectionBase
 
-    Public Property Valuelist() As List(Of KeyValuePair(Of String, Double))
-    Public Property HostName() As String
-    Public Property VMName() As String
-    Public Property Counters() As Dictionary(Of String, String)
-    Public Property CounterInstance() As List(Of Hyper_V_Suite_Common.CounterInstance)
-    Public Property TaskName() As String
-    Private Property objProcessingDlg As ProcessingDialog
 
     Private Function BuildHourlyReport(ByVal mTableName As String, ByVal VtblName As String, ByVal DstblName As String, ByVal mIsGroup As Boolean, ByVal mIsVM As String, ByVal objPerfCollList As List(Of PerformanceCollection))
 
@@ -99,27 +92,27 @@ Partial Public Class PerformanceReport
 
                 Dim strSearch As String = ""
 
-                If ADConnectionManager.BackEndDatabase = DataBase.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strTableName = GetMonitorTableName(mTableName)
                     Dim strPath As String = ""
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath(strPath, True)))
-                ElseIf ADConnectionManager.BackEndDatabase = DataBase.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
 
                     strTableName = GetMonitorTableFullName(mTableName, strTaskName)
 
                 End If
                 instanceList = New List(Of String)
 
-                If ADConnectionManager.BackEndDatabase = DataBase.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strSearch = "Select Distinct [Hard Disk Name]  From " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Time Stamped Recorded] >= #" & _startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = DataBase.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strSearch = "Select Distinct [Hard Disk Name]  From " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Time Stamped Recorded] >= " & Quotes(_startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(_endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
                 GetHardDiskNames(_collectorPath, strSearch, instanceList)
                 For Each strInstance As String In instanceList
 
-                    If Not IsAvgs(strInstance, mVMName, mHostName) Then
+                    If Not checkInstanceNameDuplication(strInstance, mVMName, mHostName) Then
                         If _isVmReport = True Then
                             CounterInstance.Add(New Hyper_V_Suite_Common.CounterInstance With {.InstanceName = strInstance, .VMName = mVMName})
                         Else
@@ -163,11 +156,11 @@ Partial Public Class PerformanceReport
 
                                 dtMay = New DataTable
 
-                                If ADConnectionManager.BackEndDatabase = DataBase.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
 
                                     SQL = "Select AVG([" & strCounter & "]) AS TEST From " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Hard Disk Name] =" & Quotes(strInstanceList) & " AND [Time Stamped Recorded] >= #" & startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & (endTime.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
 
-                                ElseIf ADConnectionManager.BackEndDatabase = DataBase.MSSQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
 
                                     SQL = "Select AVG([" & strCounter & "]) AS TEST From  " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Hard Disk Name] =" & Quotes(strInstanceList) & " AND [Time Stamped Recorded] >= " & Quotes(startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
@@ -230,11 +223,11 @@ Partial Public Class PerformanceReport
 
                             dtMay = New DataTable
 
-                            If ADConnectionManager.BackEndDatabase = DataBase.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
 
                                 SQL = "Select AVG([" & strCounter & "]) AS TEST From  " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Time Stamped Recorded] >= #" & startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & (endTime.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
 
-                            ElseIf ADConnectionManager.BackEndDatabase = DataBase.MSSQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
 
                                 SQL = "Select AVG([" & strCounter & "]) AS TEST From  " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Time Stamped Recorded] >= " & Quotes(startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
@@ -282,7 +275,7 @@ Partial Public Class PerformanceReport
 
             Next
 
-            GetCounterValuesChart(dtValue, _connectionString, mIsVM)
+            FillDataTableInDB(dtValue, _connectionString, mIsVM)
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByHour")

@@ -369,7 +369,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
             ' Name column, and VM Summary uses Hard Disk Name where the others use Instance Name.
             ' If the backend is neither Access nor SQL, no SQL is built and strTableName is left
             ' unchanged.
-            If ADConnectionManager.BackEndDatabase = enumBackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 If ISFromVM = True Then
                     If String.Equals(strReportName, "VM Summary", StringComparison.InvariantCultureIgnoreCase) Then
                         ' ReportTypeFeild is inserted as a column name, for example "Summarize(By
@@ -381,7 +381,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                 Else
                     strSQL = "[Host Name] Text(255), [" & ReportTypeFeild & "] Text(255),[Instance Name] memo,"
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = enumBackEndDatabase.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 If ISFromVM = True Then
                     If String.Equals(strReportName, "VM Summary", StringComparison.InvariantCultureIgnoreCase) Then
                         strSQL = "[Host Name] nvarchar(255),[VM Name] nvarchar(255), [" & ReportTypeFeild & "] nvarchar(255) , [Hard Disk Name] nvarchar(max),"
@@ -409,9 +409,9 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                     strTemp = strTemp.Replace("/", " ")
                 End If
 
-                If ADConnectionManager.BackEndDatabase = enumBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strSQL = strSQL & "[" & strTemp & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = enumBackEndDatabase.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     strSQL = strSQL & "[" & strTemp & "] Float,"
                 End If
             Next
@@ -419,13 +419,13 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
             ' Each column definition ends with a comma, so the last one is trimmed. With no
             ' counters, the list ends after the fixed columns.
             strSQL = strSQL.TrimEnd(",")
-            If ADConnectionManager.BackEndDatabase = enumBackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 ' The name is the report part followed by the interval part. For example, "Host
                 ' Memory" with "Day" gives "tblHostMemoryDaily". If the report name is not
                 ' matched, only the interval part remains.
                 strTableName = GetTableNameForSelectedReport(strReportName) & GetTableNameForReportType(strReportType)
                 CreateTableForMdb(strDatabaseName, strTableName, strSQL)
-            ElseIf ADConnectionManager.BackEndDatabase = enumBackEndDatabase.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 ' SQL Server table names get the prefix from GetSQLTablesName; Access table names
                 ' do not.
                 strTableName = ADConnectionManager.GetSQLTablesName() & GetTableNameForSelectedReport(strReportName) & GetTableNameForReportType(strReportType)

@@ -159,7 +159,7 @@ Partial Public Class VMMonitor
 
                         instances = objPerfCounterCat.GetInstanceNames()
 
-                        For Each vmName In lstActiveVMs
+                        For Each vmName As String In lstActiveVMs
 
                             ' A fresh dictionary per VM, so one VM's counters never carry over to
                             ' the next.

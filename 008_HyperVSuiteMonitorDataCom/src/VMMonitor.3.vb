@@ -60,7 +60,7 @@ Partial Public Class VMMonitor
                 Exit Sub
             End If
 
-            If ADConnectionManager.BackEndDatabase = BackEndEnum.Access Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strHostConnection = ""
                 strHostConnection = CStr(Me.GetCollectorListPath(strHostName, "DataCollector", mGlob.CurrentPath("", True)))
                 blnRetValue = OpenConnection(HYMON_Conn, strHostConnection)
@@ -169,13 +169,13 @@ Partial Public Class VMMonitor
                     Next
                     ' The close calls must match the back end the recordset and connection were
                     ' opened with.
-                    If ADConnectionManager.BackEndDatabase = BackEndEnum.Access Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseRecordset(rs_HYMON_VMMonitor_Storage, True)
                     Else
                         CloseRecordsetEx(rs_HYMON_VMMonitor_Storage)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BackEndEnum.Access Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseConnection(HYMON_Conn)
                 Else
                     CloseDBConnectionEx(HYMON_Conn)
@@ -300,7 +300,7 @@ Partial Public Class VMMonitor
             End Select
             ' Only SQL Server adds "CollectorInfo" to the table prefix; for Access the prefix is
             ' used alone. Any error yields an empty string.
-            strTableConnection = ADConnectionManager.GetSQLTablesName() & IIf(ADConnectionManager.BackEndDatabase = BackEndEnum.SQLServer, strCollectorInfoDBName, "")
+            strTableConnection = ADConnectionManager.GetSQLTablesName() & IIf(ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql, strCollectorInfoDBName, "")
         Catch ex As Exception
         End Try
         Return strTableConnection

@@ -183,9 +183,10 @@ Partial Public Class VMMonitor
         Try
 
             Dim ystr As String
-            ' GetPathRoot treats the sample path as a network path, so the root keeps the host and
-            ' the object with its instance.
-            oRawCounterName = IO.Path.GetPathRoot(ImyCounterName) 'Eg: \Processor(0)\% Processor Time
+            ' The root of the sample path as a network path, as Windows' Path.GetPathRoot gives it
+            ' (Mono on Linux does not split at backslashes), so the root keeps the host and the
+            ' object with its instance.
+            oRawCounterName = Text.RegularExpressions.Regex.Match(ImyCounterName, "^\\\\[^\\]*(\\[^\\]*)?|^\\").Value 'Eg: \Processor(0)\% Processor Time
             oRawCounterName = oRawCounterName.Replace("\\", "")
             oPosition = oRawCounterName.IndexOf("\")
             ystr = oRawCounterName.Substring(oPosition + 1, oRawCounterName.Length - oPosition - 1) 'Eg: Processor(0)
@@ -317,7 +318,7 @@ Partial Public Class VMMonitor
                                 ' The instance is recorded only when the predicate finds no
                                 ' existing entry, so repeated samples of one instance add a single
                                 ' entry.
-                                Dim locVMCounter = HostMemoryInstances.Where(AddressOf matchContext.IsMatchingCounter).ToList()
+                                Dim locVMCounter = HostMemoryInstances.Where(AddressOf matchContext.IsSameCounter).ToList()
 
                                 If locVMCounter.Count <= 0 Then
                                     HostMemoryInstances.Add(New CounterInstance With {.InstanceName = tmpInstanceName, .CounterCategory = tmpCategoryname})
@@ -342,7 +343,7 @@ Partial Public Class VMMonitor
                             VMProcessorCounters.Add(imperfDets)
                             'Added for Getting Recommendation Details
                             If Not (IsNothing(tmpInstanceName)) Then
-                                Dim locVMCounter = HostProcessorInstances.Where(AddressOf matchContext.IsTargetCounter).ToList()
+                                Dim locVMCounter = HostProcessorInstances.Where(AddressOf matchContext.IsSameCounter).ToList()
                                 If locVMCounter.Count <= 0 Then
 
                                     HostProcessorInstances.Add(New CounterInstance With {.InstanceName = tmpInstanceName, .CounterCategory = tmpCategoryname})
@@ -366,7 +367,7 @@ Partial Public Class VMMonitor
                             VMNetworkCounters.Add(imperfDets)
                             'Added for Getting Recommendation Details
                             If Not (IsNothing(tmpInstanceName)) Then
-                                Dim locVMCounter = HostNetworkInstances.Where(AddressOf matchContext.MatchesCounter).ToList()
+                                Dim locVMCounter = HostNetworkInstances.Where(AddressOf matchContext.IsSameCounter).ToList()
                                 If locVMCounter.Count <= 0 Then
 
                                     HostNetworkInstances.Add(New CounterInstance With {.InstanceName = tmpInstanceName, .CounterCategory = tmpCategoryname})
@@ -390,7 +391,7 @@ Partial Public Class VMMonitor
                             VMStorageCounters.Add(imperfDets)
                             'Added for Getting Recommendation Details
                             If Not (IsNothing(tmpInstanceName)) Then
-                                Dim locVMCounter = VMStorageInstances.Where(AddressOf matchContext.MatchesInstanceAndCategory).ToList()
+                                Dim locVMCounter = VMStorageInstances.Where(AddressOf matchContext.IsSameCounter).ToList()
                                 If locVMCounter.Count <= 0 Then
 
                                     VMStorageInstances.Add(New CounterInstance With {.InstanceName = tmpInstanceName, .CounterCategory = tmpCategoryname})

@@ -45,12 +45,12 @@ Partial Public Class VMMonitor
                         If (HostInstanceMap.Count > 0) Then
                             'Loop to get the unique instance values for the memory information
                             For Each objInstance As KeyValuePair(Of String, String) In HostInstanceMap
-                                ' Only counters whose CounterInstance is a key of HostInstanceMap
+                                ' Only counters whose InstanceName is a key of HostInstanceMap
                                 ' are stored; others are dropped. Dictionary keys are unique, so
                                 ' each instance gets at most one row per call.
                                 strInstanceName = objInstance.Key
                                 'Filter the list object based on the instance value
-                                lstCounterValues = HostMemoryCounters.Where(Function(Status As AnalyzerCounter) Status.CounterInstance = strInstanceName).ToList()
+                                lstCounterValues = HostMemoryCounters.Where(Function(Status As AnalyzerCounter) Status.InstanceName = strInstanceName).ToList()
                                 ' ToList runs the filter once, so the count check and the loop
                                 ' below see the same list. Each instance scans the whole counter
                                 ' list, so the work grows with instances times counters.
@@ -171,7 +171,7 @@ Partial Public Class VMMonitor
                             ' empty dictionary writes no storage rows.
                             strInstanceName = objInstance.Key
                             'Filter the list object based on the instance value
-                            lstStorageValues = HostStorageCounters.Where(Function(StatusData As AnalyzerCounter) StatusData.CounterInstance = strInstanceName).ToList()
+                            lstStorageValues = HostStorageCounters.Where(Function(StatusData As AnalyzerCounter) StatusData.InstanceName = strInstanceName).ToList()
                             If (lstStorageValues.Count > 0) Then
                                 objResult.AddNew()
                                 objResult("Domain Name") = DomainName
@@ -263,7 +263,7 @@ Partial Public Class VMMonitor
                             strInstanceName = objInstance.InstanceName
                             strCategory = objInstance.CounterCategory
                             'Filter the performance counter information for each instance
-                            lstCounterValues = HostProcessorCounters.Where(Function(Status As AnalyzerCounter) Status.CounterInstance = strInstanceName AndAlso Status.CounterCategory = strCategory).ToList()
+                            lstCounterValues = HostProcessorCounters.Where(Function(Status As AnalyzerCounter) Status.InstanceName = strInstanceName AndAlso Status.CounterCategory = strCategory).ToList()
                             If (lstCounterValues.Count > 0) Then
                                 'Add new row in the tblHostMonitorProcessor table
                                 objResult.AddNew()
@@ -353,7 +353,7 @@ Partial Public Class VMMonitor
                             ' not saved.
                             strInstanceName = objInstance.Key
                             'Filter the performance counter information for each instance
-                            lstCounterValues = HostNetworkCounters.Where(Function(Status As AnalyzerCounter) Status.CounterInstance = strInstanceName).ToList()
+                            lstCounterValues = HostNetworkCounters.Where(Function(Status As AnalyzerCounter) Status.InstanceName = strInstanceName).ToList()
                             If (lstCounterValues.Count > 0) Then
                                 'Add new row in the tblHostMonitorNetwork table
                                 objResult.AddNew()

@@ -16,8 +16,8 @@ Partial Public Class VMMonitor
 #Region "Storing Data in DB"
     ''' <summary>
     ''' Writes one memory row per VM name and memory instance, but only when some memory counter
-    ''' shares that instance's category. For example, 3 VM names and 2 matching instances give 6
-    ''' rows. The SQL Server and file-based paths differ only in how they open and close.
+    ''' of that VM has that instance and its category. The SQL Server and file-based paths differ
+    ''' only in how they open and close.
     ''' </summary>
     Private Sub StoreMemoryCounters(ByVal strDBPath As String)
         Dim objConn As Object = Nothing
@@ -28,8 +28,8 @@ Partial Public Class VMMonitor
 
         Try
             '{Code added during 2k7 to 2k8 master merge
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
-                ' For SQL Server the strDBPath argument is ignored. The connection path is always
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
+                ' For Access the strDBPath argument is ignored. The connection path is always
                 ' looked up for this host under "DataCollector".
                 strDBPath = ""
                 strDBPath = CStr(GetCollectorListPath(HostName, "DataCollector", CurrentPath("", True)))
@@ -41,7 +41,7 @@ Partial Public Class VMMonitor
                             objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
                 bOpenConn = OpenDBConnectionEx(objConn, strDBPath)
-                ' The file-based table name is built from the collector table name, then
+                ' The SQL Server table name is built from the collector table name, then
                 ' _taskName, then the suffix, with no separator between them. Square brackets keep
                 ' the joined name as one identifier.
                 bOpenRecords = OpenRecordsetEx(objConn, objRs, _
@@ -64,10 +64,9 @@ Partial Public Class VMMonitor
                             strInstanceName = objNICName.InstanceName
                             strCatName = objNICName.CounterCategory
 
-                            ' Counters are picked by category alone. The same list is written for
-                            ' every VM name and every instance with that category.
+                            ' Counters are picked by category, VM and instance.
                             Dim lstCputime As List(Of AnalyzerCounter) = (From objCpu As AnalyzerCounter In VMMemoryCounters _
-                                    Where objCpu.CounterCategory = strCatName).ToList()
+                                    Where objCpu.CounterCategory = strCatName AndAlso objCpu.VMName = strVMName AndAlso objCpu.InstanceName = strInstanceName).ToList()
                             ' Only inserts happen here. An instance whose category has no counters
                             ' adds no row.
                             If lstCputime.Count > 0 Then   ' check for insert or update
@@ -96,16 +95,16 @@ Partial Public Class VMMonitor
                 End If
                 ' The recordset is closed here only when the connection opened. If the recordset
                 ' failed to open, its close is still attempted.
-                If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
             ' The backend type is checked again at each close. The close call has to match the
-            ' kind of open used above: OpenConnection/OpenRecordSet for SQL Server, or the Ex
+            ' kind of open used above: OpenConnection/OpenRecordSet for Access, or the Ex
             ' variants otherwise.
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)   '/* Code added during 2k7 to 2k8 master merge */
             Else
                 CloseDBConnectionEx(objConn)   '/* Code added during 2k7 to 2k8 master merge */
@@ -117,7 +116,7 @@ Partial Public Class VMMonitor
                            "DataCollection-MonitorInfo", "StoreVMMemoryPerformanceCounter", "")
         Finally
             '/* Code added during 2k7 to 2k8 master merge */
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 ' The Finally block runs on every path, including after the closes above. So these
                 ' helpers are reached with objects that are Nothing, never opened, or already
                 ' closed.
@@ -125,7 +124,7 @@ Partial Public Class VMMonitor
             Else
                 CloseRecordsetEx(objRs)
             End If
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -147,7 +146,7 @@ Partial Public Class VMMonitor
         Dim strVMName As String = ""
         Try
             '{Code added during 2k7 to 2k8 master merge
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strDBPath = ""
                 strDBPath = CStr(GetCollectorListPath(HostName, "DataCollector", CurrentPath("", True)))
                 bOpenConn = OpenConnection(objConn, strDBPath)
@@ -174,7 +173,7 @@ Partial Public Class VMMonitor
                             strCatName = objNICName.CounterCategory
 
                             Dim lstCputime As List(Of AnalyzerCounter) = (From objCpu As AnalyzerCounter In VMProcessorCounters _
-                                    Where objCpu.CounterCategory = strCatName).ToList()
+                                    Where objCpu.CounterCategory = strCatName AndAlso objCpu.VMName = strVMName AndAlso objCpu.InstanceName = strInstanceName).ToList()
                             If lstCputime.Count > 0 Then   ' check for insert or update
                                 objRs.AddNew()
                                 objRs("Domain Name") = DomainName
@@ -192,13 +191,13 @@ Partial Public Class VMMonitor
                         Next
                     Next
                 End If
-                If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)   '/* Code added during 2k7 to 2k8 master merge */
             Else
                 CloseDBConnectionEx(objConn)   '/* Code added during 2k7 to 2k8 master merge */
@@ -209,12 +208,12 @@ Partial Public Class VMMonitor
                            "DataCollection-MonitorInfo", "StoreVMProcessorPerformanceCounter", "")
         Finally
             '/* Code added during 2k7 to 2k8 master merge */
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseRecordset(objRs, True)
             Else
                 CloseRecordsetEx(objRs)
             End If
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -235,7 +234,7 @@ Partial Public Class VMMonitor
         Dim strVMName As String = ""
         Try
             '{Code added during 2k7 to 2k8 master merge
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strDBPath = ""
                 strDBPath = CStr(GetCollectorListPath(HostName, "DataCollector", CurrentPath("", True)))
                 bOpenConn = OpenConnection(objConn, strDBPath)
@@ -262,7 +261,7 @@ Partial Public Class VMMonitor
                             strCatName = objNICName.CounterCategory
 
                             Dim lstCputime As List(Of AnalyzerCounter) = (From objCpu As AnalyzerCounter In VMNetworkCounters _
-                                    Where objCpu.CounterCategory = strCatName).ToList()
+                                    Where objCpu.CounterCategory = strCatName AndAlso objCpu.VMName = strVMName AndAlso objCpu.InstanceName = strInstanceName).ToList()
                             If lstCputime.Count > 0 Then   ' check for insert or update
                                 objRs.AddNew()
                                 objRs("Domain Name") = DomainName
@@ -280,13 +279,13 @@ Partial Public Class VMMonitor
                         Next
                     Next
                 End If
-                If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)   '/* Code added during 2k7 to 2k8 master merge */
             Else
                 CloseDBConnectionEx(objConn)   '/* Code added during 2k7 to 2k8 master merge */
@@ -296,12 +295,12 @@ Partial Public Class VMMonitor
                            "DataCollection-MonitorInfo", "StoreVMNetworkPerformanceCounter", "")
         Finally
             '/* Code added during 2k7 to 2k8 master merge */
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseRecordset(objRs, True)
             Else
                 CloseRecordsetEx(objRs)
             End If
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -311,8 +310,8 @@ Partial Public Class VMMonitor
     End Sub
 
     ''' <summary>
-    ''' Same steps as StoreMemoryCounters, using VMStorageInstances and VMStorageCounters. Rows go
-    ''' to whichever table is opened below.
+    ''' Same steps as StoreMemoryCounters, using VMStorageInstances, VMStorageCounters and the
+    ''' storage table.
     ''' </summary>
     Private Sub StoreStorageCounters(strDBPath As String)
         Dim objConn As Object = Nothing
@@ -322,16 +321,16 @@ Partial Public Class VMMonitor
         Dim strVMName As String = ""
         Try
             '{Code added during 2k7 to 2k8 master merge
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strDBPath = ""
                 strDBPath = CStr(GetCollectorListPath(HostName, "DataCollector", CurrentPath("", True)))
                 bOpenConn = OpenConnection(objConn, strDBPath)
-                bOpenRecords = OpenRecordSet(objRs, "select * from tblVMMonitorNetwork where 1=2", _
+                bOpenRecords = OpenRecordSet(objRs, "select * from tblVMMonitorStorage where 1=2", _
                             objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
                 bOpenConn = OpenDBConnectionEx(objConn, strDBPath)
                 bOpenRecords = OpenRecordsetEx(objConn, objRs, _
-                      "select * from [" & GetCollectorTableName("DataCollector") & _taskName & "_tblVMMonitorNetwork] where 1=2")
+                      "select * from [" & GetCollectorTableName("DataCollector") & _taskName & "_tblVMMonitorStorage] where 1=2")
 
             End If
             'Code added during 2k7 to 2k8 master merge}
@@ -349,7 +348,7 @@ Partial Public Class VMMonitor
                             strCatName = objNICName.CounterCategory
 
                             Dim lstCputime As List(Of AnalyzerCounter) = (From objCpu As AnalyzerCounter In VMStorageCounters _
-                                    Where objCpu.CounterCategory = strCatName).ToList()
+                                    Where objCpu.CounterCategory = strCatName AndAlso objCpu.VMName = strVMName AndAlso objCpu.InstanceName = strInstanceName).ToList()
                             If lstCputime.Count > 0 Then   ' check for insert or update
                                 objRs.AddNew()
                                 objRs("Domain Name") = DomainName
@@ -367,13 +366,13 @@ Partial Public Class VMMonitor
                         Next
                     Next
                 End If
-                If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)   '/* Code added during 2k7 to 2k8 master merge */
             Else
                 CloseDBConnectionEx(objConn)   '/* Code added during 2k7 to 2k8 master merge */
@@ -384,12 +383,12 @@ Partial Public Class VMMonitor
                            "DataCollection-MonitorInfo", "StoreVMStroagePerformanceCounter", "")
         Finally
             '/* Code added during 2k7 to 2k8 master merge */
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseRecordset(objRs, True)
             Else
                 CloseRecordsetEx(objRs)
             End If
-            If ADConnectionManager.BackEndDatabase = Data.DBType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)

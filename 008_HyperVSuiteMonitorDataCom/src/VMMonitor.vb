@@ -199,7 +199,7 @@ mHandler:
             If IsComputerPing = True Then
                 ' The backend is read again when closing. It must not change during a run, or
                 ' the close calls would not match the open calls.
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strDatabaseName = ""
 
                     ' With the Access backend the database name passed in is discarded. The
@@ -277,13 +277,13 @@ mHandler:
 
                         ' The recordset is closed before its connection, using the close call
                         ' that matches the backend it was opened with.
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                        If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                             CloseRecordset(rsMemory, True)
                         Else
                             CloseRecordsetEx(rsMemory)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseConnection(rsCollector)
                     Else
                         CloseDBConnectionEx(rsCollector)
@@ -315,7 +315,7 @@ mHandler:
             IsComputerPing = IsHostPinging(strHost, delay)
 
             If IsComputerPing = True Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strDatabaseName = ""
 
                     strDatabaseName = GetCollectorListPath(strHost, "DataCollector", CurrentPath("", True)) ' PatchID=1892
@@ -405,13 +405,13 @@ mHandler:
                             Next
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                        If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                             CloseRecordset(rsProcessor, True)
                         Else
                             CloseRecordsetEx(rsProcessor)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseConnection(rsCollector)
                     Else
                         CloseDBConnectionEx(rsCollector)
@@ -446,7 +446,7 @@ mHandler:
             IsComputerPing = IsHostPinging(strHost, delay)
 
             If IsComputerPing = True Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     strDatabaseName = ""
 
                     strDatabaseName = GetCollectorListPath(strHost, "DataCollector", CurrentPath("", True)) ' PatchID=1892
@@ -516,13 +516,13 @@ mHandler:
                             Next
                         End If
 
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                        If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                             CloseRecordset(rsNetwork, True)
                         Else
                             CloseRecordsetEx(rsNetwork)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBSource.AccessDB Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseConnection(rsCollector)
                     Else
                         CloseDBConnectionEx(rsCollector)

@@ -35,13 +35,13 @@ Module CounterDataQueries
         Try
             ' The backend comes from ADConnectionManager.BackEndDatabase. For any other value
             ' OpenCN stays False, nothing is queried and the collection comes back unchanged.
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 cn = CreateObject("ADODB.Connection")
                 OpenCN = OpenConnection(cn, strDataBaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 OpenCN = OpenDBConnectionEx(cn, strDataBaseName)
-                ' Only Access tables carry the MonitorInfo prefix. For example, Access gives "[" &
-                ' GetSQLTablesName() & "MonitorInfotblSelectedCounters]", while SQL Server gives
+                ' Only SQL Server tables carry the MonitorInfo prefix. For example, SQL Server gives
+                ' "[" & GetSQLTablesName() & "MonitorInfotblSelectedCounters]", while Access gives
                 ' "[" & GetSQLTablesName() & "tblSelectedCounters]".
                 strTableprefix = "MonitorInfo"
             End If
@@ -51,12 +51,12 @@ Module CounterDataQueries
                 ' Task, host and counter filters are added only when a domain name is given. With
                 ' an empty domain name, those three arguments are ignored.
                 If Not ISEmpty(strDomainName) Then SQLWhereClause = SQLWhereClause & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(CounterName)
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     rs = CreateObject("ADODB.Recordset")
                     ' A forward-only, read-only, client-side cursor is enough because the rows are
                     ' read once, front to back.
                     OpenRS = OpenRecordSet(rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause, cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     OpenRS = OpenRecordsetEx(cn, rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause)
                 End If
                 If OpenRS Then
@@ -69,13 +69,13 @@ Module CounterDataQueries
                     Loop
                     ' Recordsets and connections must be closed with the helper that matches the
                     ' backend that opened them.
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseRecordset(rs, True)
                     Else
                         CloseRecordsetEx(rs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseConnection(cn)
                 Else
                     CloseDBConnectionEx(cn)
@@ -85,12 +85,12 @@ Module CounterDataQueries
             ' Errors end here and are not rethrown; cleanup runs with the same backend-specific
             ' helpers as the normal path.
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, PROC_NAME)
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseRecordset(rs, True)
             Else
                 CloseRecordsetEx(rs)
             End If
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)
@@ -112,10 +112,10 @@ Module CounterDataQueries
         Dim SQLTable As String = ""
         Dim SQLWhereClause As String = ""
         Try
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 cn = CreateObject("ADODB.Connection")
                 OpenCN = OpenConnection(cn, strDataBaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 OpenCN = OpenDBConnectionEx(cn, strDataBaseName)
                 strTableprefix = "MonitorInfo"
             End If
@@ -123,10 +123,10 @@ Module CounterDataQueries
                 SQLTable = "[" & ADConnectionManager.GetSQLTablesName() & strTableprefix & "tblSelectedCounters" & "]"
                 SQLWhereClause = "WHERE [Domain Name]=" & Quotes(strDomainName) & ""
                 If Not ISEmpty(strDomainName) Then SQLWhereClause = SQLWhereClause & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(CounterName)
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     rs = CreateObject("ADODB.Recordset")
                     OpenRS = OpenRecordSet(rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause, cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     OpenRS = OpenRecordsetEx(cn, rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause)
                 End If
                 If OpenRS Then
@@ -137,13 +137,13 @@ Module CounterDataQueries
                         If Not HostCounters.Contains(rs("Counter Variable").Value & "|" & rs("Counter Name").Value) Then HostCounters.Add(rs("Counter Variable").Value & "|" & rs("Counter Name").Value)
                         rs.MoveNext()
                     Loop
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseRecordset(rs, True)
                     Else
                         CloseRecordsetEx(rs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseConnection(cn)
                 Else
                     CloseDBConnectionEx(cn)
@@ -151,12 +151,12 @@ Module CounterDataQueries
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, PROC_NAME)
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseRecordset(rs, True)
             Else
                 CloseRecordsetEx(rs)
             End If
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)
@@ -178,10 +178,10 @@ Module CounterDataQueries
         Dim SQLTable As String = ""
         Dim SQLWhereClause As String = ""
         Try
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 cn = CreateObject("ADODB.Connection")
                 OpenCN = OpenConnection(cn, strDatabaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 OpenCN = OpenDBConnectionEx(cn, strDatabaseName)
                 strTableprefix = "MonitorInfo"
             End If
@@ -189,10 +189,10 @@ Module CounterDataQueries
                 SQLTable = "[" & ADConnectionManager.GetSQLTablesName() & strTableprefix & "tblSelectedCounters" & "]"
                 SQLWhereClause = "WHERE [Domain Name]=" & Quotes(strDomainName) & ""
                 If Not ISEmpty(strDomainName) Then SQLWhereClause = SQLWhereClause & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(Counter)
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     rs = CreateObject("ADODB.Recordset")
                     OpenRS = OpenRecordSet(rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause, cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     OpenRS = OpenRecordsetEx(cn, rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause)
                 End If
                 If OpenRS Then
@@ -202,14 +202,14 @@ Module CounterDataQueries
                         If Not lstCategory.Contains(rs("Counter Name").Value) Then lstCategory.Add(rs("Counter Name").Value)
                         rs.MoveNext()
                     Loop
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseRecordset(rs, True)
                     Else
                         CloseRecordsetEx(rs)
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseConnection(cn)
                 Else
                     CloseDBConnectionEx(cn)
@@ -217,12 +217,12 @@ Module CounterDataQueries
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, PROC_NAME)
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseRecordset(rs, True)
             Else
                 CloseRecordsetEx(rs)
             End If
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)
@@ -243,10 +243,10 @@ Module CounterDataQueries
         Dim SQLTable As String = ""
         Dim SQLWhereClause As String = ""
         Try
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 cn = CreateObject("ADODB.Connection")
                 OpenCN = OpenConnection(cn, strDataBaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+            ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 OpenCN = OpenDBConnectionEx(cn, strDataBaseName)
                 strTableprefix = "MonitorInfo"
             End If
@@ -254,10 +254,10 @@ Module CounterDataQueries
                 SQLTable = "[" & ADConnectionManager.GetSQLTablesName() & strTableprefix & "tblSelectedCounters" & "]"
                 SQLWhereClause = "WHERE [Domain Name]=" & Quotes(strDomainName) & ""
                 If Not ISEmpty(strDomainName) Then SQLWhereClause = SQLWhereClause & "AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & "AND [VM Name] = " & Quotes(strVMName) & " AND [Counters] = " & Quotes(CounterName)
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     rs = CreateObject("ADODB.Recordset")
                     OpenRS = OpenRecordSet(rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause, cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.Access Then
+                ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                     OpenRS = OpenRecordsetEx(cn, rs, "SELECT [Counter Name],[Counter Variable] FROM " & SQLTable & SQLWhereClause)
                 End If
                 If OpenRS Then
@@ -267,26 +267,26 @@ Module CounterDataQueries
                         If Not HostCounters.ContainsKey(rs("Counter Variable").Value) Then HostCounters.Add(rs("Counter Variable").Value, rs("Counter Name").Value)
                         rs.MoveNext()
                     Loop
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                    If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                         CloseRecordset(rs, True)
                     Else
                         CloseRecordsetEx(rs)
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                     CloseConnection(cn)
                 Else
                     CloseDBConnectionEx(cn)
                 End If
             End If
         Catch ex As Exception
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseRecordset(rs, True)
             Else
                 CloseRecordsetEx(rs)
             End If
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)
