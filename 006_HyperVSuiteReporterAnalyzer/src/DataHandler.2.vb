@@ -392,6 +392,15 @@ Partial Public Class DataHandler
                 con.Execute("Create table [" & "tblSavedProfileDetails" & "] ([Profile Name] Text(150), [Profile Type] Number, [OS Type Mask] Number, [Domain Name] Text(255), [Host Name] Text(255), [IP Address] Text(100), [Data Source] Text(255))")
 
 
+            ' The monitor schedule: its tasks, hosts and VMs, credentials, interval and the counters
+            ' each task collects.
+            Case "MonitorSchedule"
+                con.execute("Create Table [tblScheduleMain] ([TaskName] Text(255))", , 128S)
+                con.execute("Create Table [tblScheduleTaskDetails] ([TaskName] Text(255), [Report Name] Text(100),[Domain Name] Text(255), [Host Name] Text(255), [VM Name] Text(255), [IsHostResource] Text(5), [IsScanProfile] Text(5))", , 128S)
+                con.execute("Create Table [tblHostsCredential] ([TaskName] Text(255), [Report Name] Text(100),[Domain Name] Text(255),[User Name] Text(255),[Password] Text(255), [IsLocal] Text(2))", , 128S)
+                con.execute("Create Table [tblScheduleInterval] ([TaskName] Text(255), [Interval] Integer, [Unit] Text(50))", , 128S)
+                con.execute("Create Table [tblSelectedCounters] ([Task Name] Text(255), [Domain Name] Text(255), [Host Name] Text(255), [VM Name] Text(255), [Counter Name] Text(255), [Counter Variable] Text(255), [Counter Path] Text(255), [Counters] Text(255))", , 128S)
+
             ' This file holds the union of the per-report snapshot tables. The definitions repeat
             ' those in the report cases above, so a column change there needs the same change here
             ' to keep both files alike. The copies already differ in places. Here tblHardDiskInfo

@@ -57,6 +57,13 @@ Partial Public Class DataHandler
                 DbName = ""
             Case "SavedProfiles"
                 DbName = GStr_Path & "SavedProfiles.dat"
+            Case "MonitorSchedule"
+                DbName = GStr_Path & "ScheduleMonitor.lst"
+            Case "DataCollector"
+                ' The task's collector file, the one the monitor collection writes.
+                DbName = GStr_Path & GstrTaskName & "_HyperVCollector.lst"
+            Case "PerformanceReports"
+                DbName = GStr_Path & "PerformanceReports.ark"
             Case Else
                 DbName = ""
         End Select
@@ -68,7 +75,7 @@ Partial Public Class DataHandler
     ''' overwritten. The recordset is not reread between the five inserts below, so they all see the
     ''' same empty state: the five defaults are added together or not at all.
     ''' </summary>
-    Private Sub SetTipSetting(ByRef AObj_Cn As Object)
+    Private Sub ConversionModule(ByRef AObj_Cn As Object)
 
         Dim LObj_Rs As Object = Nothing
 
@@ -179,7 +186,7 @@ Partial Public Class DataHandler
     ''' object has no tables to upgrade. Errors are logged, not raised, so a failed upgrade does not
     ''' stop the caller.
     ''' </summary>
-    Private Sub CheckNewTablesSQL(ByRef AStr_Server As String, ByRef AStr_ObjectName As String)
+    Private Sub UpgradeDefaultSQLTablesWithRes(ByRef AStr_Server As String, ByRef AStr_ObjectName As String)
 
         Dim LObj_Cn As Object = Nothing
         Dim LStr_Identifier As String = String.Empty
@@ -320,6 +327,23 @@ Partial Public Class DataHandler
         mGlob.CloseDBConnectionEx(LObj_Cn)
 
         CheckTable = LBln_Table
+
+    End Function
+
+    ''' <summary>
+    ''' SQL Server twin of ColumnExists: True when a query of the column on the table opens in the
+    ''' database AStr_Server. A missing column, table or connection gives False.
+    ''' </summary>
+    Private Function CheckColumn(ByVal AStr_Server As String, ByVal AStr_Table As String, ByVal AStr_Column As String) As Boolean
+
+        Dim LObj_Cn As Object = Nothing
+        Dim LObj_Rs As Object = Nothing
+
+        If mGlob.OpenDBConnectionEx(LObj_Cn, AStr_Server) Then
+            CheckColumn = mGlob.OpenRecordsetEx(LObj_Cn, LObj_Rs, "Select " & AStr_Column & " from [" & AStr_Table & "]")
+            mGlob.CloseRecordsetEx(LObj_Rs)
+        End If
+        mGlob.CloseDBConnectionEx(LObj_Cn)
 
     End Function
 

@@ -491,6 +491,16 @@ Partial Public Class DataHandler
                             lObj_ConnCreate.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfiles] ([Profile Name] nvarchar(150), [Profile Type] Integer, [Version] nvarchar(20), [Obsolete] bit)")
                             lObj_ConnCreate.Execute("Create table [" & ADConnectionManager.GetSQLTablesName() & "SCPRCOMPtblSavedProfileDetails] ([Profile Name] nvarchar(150), [Profile Type] Integer, [OS Type Mask] Integer, [Domain Name] nvarchar(255), [Host Name] nvarchar(255), [IP Address] nvarchar(100), [Data Source] nvarchar(255))")
                         End If
+                    ' The monitor schedule: its tasks, hosts and VMs, credentials, interval and the
+                    ' counters each task collects.
+                    Case "MonitorSchedule"
+                        If TableNotExist(lObj_ConnCreate, ADConnectionManager.GetSQLTablesName() & "" & lStr_ResTableName) = False Then
+                            lObj_ConnCreate.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & "" & lStr_ResTableName & "tblScheduleMain] ([TaskName] nvarchar(255))", , 128)
+                            lObj_ConnCreate.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & "" & lStr_ResTableName & "tblScheduleTaskDetails] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[Domain Name] nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [IsHostResource] nvarchar(5), [IsScanProfile] nvarchar(5))", , 128)
+                            lObj_ConnCreate.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & "" & lStr_ResTableName & "tblHostsCredential] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[Domain Name] nvarchar(255),[User Name] nvarchar(255),[Password] nvarchar(255), [IsLocal] nvarchar(2))", , 128)
+                            lObj_ConnCreate.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & "" & lStr_ResTableName & "tblScheduleInterval] ([TaskName] nvarchar(255), [Interval] Integer, [Unit] nvarchar(50))", , 128)
+                            lObj_ConnCreate.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & "" & lStr_ResTableName & "tblSelectedCounters] ([Task Name] nvarchar(255), [Domain Name] nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [Counter Name] nvarchar(255), [Counter Variable] nvarchar(255), [Counter Path] nvarchar(255), [Counters] nvarchar(255))", , 128)
+                        End If
                     ' HyperVMonitor creates one set of every report table, without the shared
                     ' tblServers, tblDomainSummaryHostsList, tblProfileComputerList or
                     ' tblADServers tables and without MakeDefaultSQLTablesWithRes. Several columns

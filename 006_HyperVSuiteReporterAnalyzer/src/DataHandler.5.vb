@@ -57,6 +57,8 @@ Partial Public Class DataHandler
                 GetTableResName = "VMReplicationInfo"
             Case "Networking"
                 GetTableResName = "VMNetworkingStatus"
+            Case "MonitorSchedule"
+                GetTableResName = "MonitorInfo"
             Case Else
                 GetTableResName = ""
         End Select
@@ -87,7 +89,7 @@ Partial Public Class DataHandler
         SingleSQLDbName = ""
         If AStr_Resource = "." Then AStr_Resource = GStr_Resource
         Select Case AStr_Resource
-            Case "Filter", "CustomView", "CustomReport", "Favorites", "Schedule", "DomainList", "ServerList", "Domains", "Enumerator", "EvalSettings", "SavedProfiles", "NetworkConfigurations", "Replication", "Memory", "CurrentStatus", "DVDDrive", "IntegrationServices", "Summary", "Processor", "Networking", "Snapshots", "HardDisk", "VMSettings"
+            Case "Filter", "CustomView", "CustomReport", "Favorites", "Schedule", "DomainList", "ServerList", "Domains", "Enumerator", "EvalSettings", "SavedProfiles", "NetworkConfigurations", "Replication", "Memory", "CurrentStatus", "DVDDrive", "IntegrationServices", "Summary", "Processor", "Networking", "Snapshots", "HardDisk", "VMSettings", "MonitorSchedule", "DataCollector", "PerformanceReports"
                 SingleSQLDbName = VIRTUALIZATIONSQLDBNAME
                 ' If VIRTUALIZATIONSQLDBNAME is empty, the fixed suite name is used instead.
                 If ISEmpty(SingleSQLDbName) Then SingleSQLDbName = "PelveraVirtualizationManagementSuite"
@@ -107,12 +109,12 @@ Partial Public Class DataHandler
     ''' This is a prefix match, so any object whose name starts with stResName counts. Any error is
     ''' logged and the result is False.
     ''' </summary>
-    Private Function ResourceTableExistsSQL(ByVal pObjAdoConn As Object, ByRef stResName As String) As Boolean
+    Private Function TableNotExist(ByVal pObjAdoConn As Object, ByRef stResName As String) As Boolean
         Dim PObjAdoRst As Object = Nothing
         Dim strSQL As String
-        ResourceTableExistsSQL = False
+        TableNotExist = False
         Try
-            ResourceTableExistsSQL = False
+            TableNotExist = False
             PObjAdoRst = VB.CreateObject("ADODB.Recordset")
             ' Under LIKE, a "_" or "%" in stResName also acts as a wildcard.
             strSQL = "Select count(*) as FldCount from sys.objects where name like " & Quotes(stResName & "%")
@@ -121,9 +123,9 @@ Partial Public Class DataHandler
             ' False.
             If PObjAdoRst.state Then
                 If PObjAdoRst.Fields("FldCount").Value = 0 Then
-                    ResourceTableExistsSQL = False
+                    TableNotExist = False
                 ElseIf PObjAdoRst.Fields("FldCount").Value > 0 Then
-                    ResourceTableExistsSQL = True
+                    TableNotExist = True
                 End If
             End If
 
@@ -132,13 +134,13 @@ Partial Public Class DataHandler
             WriteToLog(VB.Err.Number, VB.Err.Description, MODULE_NAME, "ResourceTableExistsSQL")
 
         End Try
-        Return ResourceTableExistsSQL
+        Return TableNotExist
     End Function
     ''' <summary>
     ''' This assumes both settings tables already exist. It has no error handling, so a missing
     ''' table raises an error to the caller.
     ''' </summary>
-    Private Sub CreateBasicTables(ByRef pObjTargetDB As Object, ByVal stResourceName As String)
+    Private Sub UpgradeSinglesResTable(ByRef pObjTargetDB As Object, ByVal stResourceName As String)
         Dim PObjAdoRst As Object = Nothing
         If VSSuiteAnalyzerDB.BackEndDatabase = BackendStorage.MSAccess Then
             PObjAdoRst = VB.CreateObject("ADODB.Recordset")
@@ -186,12 +188,12 @@ Partial Public Class DataHandler
     ''' This is an exact name match against sys.objects, which also lists non-table objects. It has
     ''' no error handling, so failures reach the caller.
     ''' </summary>
-    Private Function TableExistsSQL(ByVal pObjAdoConn As Object, ByRef stResName As String) As Boolean
+    Private Function CheckTableExists(ByVal pObjAdoConn As Object, ByRef stResName As String) As Boolean
         Dim PObjAdoRst As Object
         Dim strSQL As String
 
         PObjAdoRst = Nothing
-        TableExistsSQL = False
+        CheckTableExists = False
 
         PObjAdoRst = CreateObject("ADODB.Recordset")
         strSQL = "Select count(*) as FldCount from sys.objects where name = " & Quotes(stResName)
@@ -199,9 +201,9 @@ Partial Public Class DataHandler
 
         If PObjAdoRst.state Then
             If PObjAdoRst.Fields("FldCount").Value = 0 Then
-                TableExistsSQL = False
+                CheckTableExists = False
             ElseIf PObjAdoRst.Fields("FldCount").Value > 0 Then
-                TableExistsSQL = True
+                CheckTableExists = True
             End If
         End If
         CloseRecordsetEx(PObjAdoRst)

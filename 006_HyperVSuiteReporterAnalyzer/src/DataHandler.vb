@@ -21,11 +21,14 @@ Imports Hyper_V_Suite_Common
     Public Processing As Boolean
     Public GstrCustomDomainName As String
     Public Gstr_TableTimeStamp As String
+    Public GstrTaskName As String
 #End Region
 
 #Region "***********************Private Declaration****************************"
     Private mBlnFlag As Boolean
     Private mStrValue As String
+    Private GStr_AppPath As String
+    Private GStr_ResourceName As String
 #End Region
 
 #Region "***********************Declaration****************************"
@@ -105,7 +108,7 @@ Imports Hyper_V_Suite_Common
     ''' Only the Access back end (BackEndDatabase = 0) and the tab names "DomainList" and
     ''' "ServerList" cause changes. Any other value returns without touching the database.
     ''' </summary>
-    Private Sub CheckNewTables(ByRef strDBPath As String, ByRef strTab As String)
+    Private Sub OpenDb(ByRef strDBPath As String, ByRef strTab As String)
         Dim objConn As Object = Nothing
         Try
             If ADConnectionManager.BackEndDatabase = 0 Then

@@ -63,4 +63,10 @@ namespace Hyper_V_Suite_Common
 			MsSql = 1
 		}
 	}
+
+	// The back end as 006's DataHandler tests it (0 = Access, as ADConnectionManager.BackEndDatabase).
+	public enum BackendStorage
+	{
+		MSAccess = 0
+	}
 }
