@@ -21,6 +21,7 @@ Public Class AnalyzerTests
         ADConnectionManager.SQLServerUserPassword = "sa"
         ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
         mGlob.VIRTUALIZATIONSQLDBNAME = m_DbName
+        mGlob.IsSchedule = False
         mGlob.IS_RESOURCE_DOMAIN = False
         mGlob.IS_RESOURCE_HOST = False
         mGlob.IS_RESOURCE_VM = False
