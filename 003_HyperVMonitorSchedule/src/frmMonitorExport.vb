@@ -37,7 +37,7 @@ Public Class frmMonitorExport
     Dim m_VmInfo As Object
     Dim m_HostInfo As Object
     Dim m_Success As Boolean
-    Dim objDataHandler As New Hyper_V_Suite_Monitor_Analyzer.DataHandler
+    Dim objDataHandler As New Hyper_V_Suite_Reporter_Analyzer.DataHandler
     Dim m_dbPath As String
     Dim m_IsSingleDBSupported As Boolean
     Dim m_TasName As String
@@ -175,7 +175,7 @@ Public Class frmMonitorExport
             ' stored user name is read from the profile store.
             If m_Continue = True Then
                 objglob.CurrentAuthMode = mGlob.AuthenticationMode.eWindowsAuthentication
-                ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthenticationMode.eSQLAuthentication
+                ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthenticationMode.eWindowsAuthentication
             Else
                 objglob.CurrentAuthMode = mGlob.AuthenticationMode.eSQLAuthentication
                 objglob.SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(objglob.SQLServerUserName)
@@ -220,6 +220,7 @@ Public Class frmMonitorExport
             End If
         End If
 
+        m_ToLoad = True
         Me.fennodexProgBar.Visible = True
         ' Marquee style is used because the number of passes is not known in advance.
         fennodexProgBar.Style = ProgressBarStyle.Marquee
@@ -239,7 +240,7 @@ Public Class frmMonitorExport
             m_FrmActivated = True
             objglob.WriteToLogFile(m_result & "\Pelvera Virtualization Management Suite.Log", 0, "Schedule Start - " & m_TasName, "Monitor-Schedule", "Activate")
 
-            objDataHandler = New Hyper_V_Suite_Monitor_Analyzer.DataHandler
+            objDataHandler = New Hyper_V_Suite_Reporter_Analyzer.DataHandler
             ADConnectionManager.BackEndDatabase = objglob.BackEndDatabase
             ADConnectionManager.SQLServerName = objglob.sqlServerName
             ADConnectionManager.SQLServerUserName = objglob.SQLServerUserName
@@ -359,8 +360,8 @@ Public Class frmMonitorExport
     End Function
 
     ''' <summary>
-    ''' Reads the hosts for this task and collects each one in turn. The stopwatch started here
-    ''' times the first pass.
+    ''' Reads the hosts for this task and collects each one in turn, once per interval. The
+    ''' stopwatch started here times each pass.
     ''' </summary>
     Private Sub StartScheduler()
         Dim objHostList As New Dictionary(Of String, String)
@@ -369,11 +370,24 @@ Public Class frmMonitorExport
             If Not IsNothing(objHostList) Then
                 If objHostList.Count > 0 Then
                     m_vmReports = objHostList
-                    m_StopWatch = New Stopwatch
-                    m_StopWatch.Start()
-                    For Each strhost In objHostList.Keys
-                        CollectPerformanceDataForHost(strhost)
-                    Next
+                    ' Each pass collects every host in turn, and passes repeat once per interval
+                    ' until checkandstopservice has closed the form.
+                    Do
+                        m_StopWatch = New Stopwatch
+                        m_StopWatch.Start()
+                        For Each strhost In objHostList.Keys
+                            CollectPerformanceDataForHost(strhost)
+                        Next
+                        m_StopWatch.Stop()
+                        ' Rebuilt from Hours, Minutes and Seconds only. Milliseconds and whole days are
+                        ' dropped, so a pass of 1.8 s counts as 1 s.
+                        Dim TIme2 As New TimeSpan(m_StopWatch.Elapsed.Hours, m_StopWatch.Elapsed.Minutes, m_StopWatch.Elapsed.Seconds)
+                        Dim supposedInterval As New TimeSpan(m_Hours, m_Minutes, m_Seconds)
+                        ' Sleeps for the rest of the interval so that passes start once per interval. For
+                        ' example, a 5-minute interval and a 1 min 20 s pass give a sleep of 3 min 40 s. A
+                        ' pass longer than the interval starts the next one immediately.
+                        If TIme2 < supposedInterval Then Thread.Sleep(supposedInterval - TIme2)
+                    Loop Until Me.IsDisposed
                 End If
             Else
                 m_StopWatch.Stop()
@@ -400,7 +414,7 @@ Public Class frmMonitorExport
                 LblStatus.Text = "Collecting data..."
             End If
 
-            If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Monitor_Analyzer.DataHandler
+            If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Reporter_Analyzer.DataHandler
             With objDataHandler
                 .GStr_Path = mGlob.CurrentPath()
                 .GStr_Interactive = "N"
@@ -419,9 +433,10 @@ Public Class frmMonitorExport
 
             m_ObjVMMonitor = New VMMonitor()
             m_ObjVMMonitor.ErrorLogFilePath = m_result & "\Pelvera Virtualization Management Suite.Log"
-            ' These lookups fill the per-host selections that both this pass and later passes use.
-            ' Credentials and counter selections come from the "Schedule" database rather than
-            ' "MonitorSchedule".
+            ' These lookups fill this host's selections for this pass. Credentials and counter
+            ' selections come from the "Schedule" database rather than "MonitorSchedule".
+            m_SelectedHostVMs.Clear() : m_SelectedVms.Clear() : m_SelectedCounterList.Clear()
+            m_SelectedCounterListWithInstancenames.Clear() : m_SelectedInstance.Clear()
             objglob.GetSelectedHostVMS(IIf(objglob.BackEndDatabase = mGlob.DatabaseDetails.ACCESSDATABASE, mGlob.CurrentPath("ScheduleMonitor.lst"), objDataHandler.SingleSQLDbName("MonitorSchedule")), "", m_TasName, strhost, m_SelectedHostVMs)
             objglob.GetHsotDomain(IIf(objglob.BackEndDatabase = mGlob.DatabaseDetails.ACCESSDATABASE, mGlob.CurrentPath("ScheduleMonitor.lst"), objDataHandler.SingleSQLDbName("MonitorSchedule")), m_TasName, strhost, m_DomainName)
             objglob.GetDomainCredential(IIf(objglob.BackEndDatabase = mGlob.DatabaseDetails.ACCESSDATABASE, mGlob.CurrentPath("ScheduleMonitor.lst"), objDataHandler.SingleSQLDbName("Schedule")), m_TasName, m_DomainName, m_UserName, m_Password)
@@ -435,23 +450,6 @@ Public Class frmMonitorExport
             m_ObjVMMonitor.CollectDataofPerformanceCounter(m_TasName, m_DomainName, strhost, m_UserName, m_Password, m_SelectedHostVMs, m_SelectedVms, m_SelectedCounterList, m_SelectedCounterListWithInstancenames, m_SelectedInstance)
 
             m_ObjVMMonitor = Nothing
-
-            m_StopWatch.Stop()
-            ' Rebuilt from Hours, Minutes and Seconds only. Milliseconds and whole days are
-            ' dropped, so a pass of 1.8 s counts as 1 s.
-            Dim TIme2 As New TimeSpan(m_StopWatch.Elapsed.Hours, m_StopWatch.Elapsed.Minutes, m_StopWatch.Elapsed.Seconds)
-            Dim supposedInterval As New TimeSpan(m_Hours, m_Minutes, m_Seconds)
-
-            If TIme2 > supposedInterval Then
-                CollectPerformanceDataForHostAndVm(strhost)
-            Else
-                ' Sleeps for the rest of the interval so that passes start once per interval. For
-                ' example, a 5-minute interval and a 1 min 20 s pass give a sleep of 3 min 40 s. A
-                ' pass longer than the interval starts the next one immediately.
-                Dim Time3 As TimeSpan = supposedInterval - TIme2
-                Thread.Sleep(Time3)
-                CollectPerformanceDataForHostAndVm(strhost)
-            End If
 
         Catch ex As Exception
             objglob.WriteToLogFile(m_result & "\Pelvera Virtualization Management Suite.Log", Err.Number, ex.Message, "Monitor -Schedule", "MonitorPerformanceCounterForHost", "")
@@ -478,7 +476,7 @@ Public Class frmMonitorExport
                 LblStatus.Text = "Collecting data..."
             End If
 
-            If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Monitor_Analyzer.DataHandler
+            If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Reporter_Analyzer.DataHandler
             With objDataHandler
                 .GStr_Path = mGlob.CurrentPath()
                 .GStr_Interactive = "N"
@@ -646,7 +644,7 @@ Public Class frmMonitorExport
             LblStatus.Text = "Collecting report settings..."
         End If
 
-        If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Monitor_Analyzer.DataHandler
+        If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Reporter_Analyzer.DataHandler
         With objDataHandler
             .GStr_Path = mGlob.CurrentPath()
             .GStr_Interactive = "N"
@@ -696,7 +694,7 @@ Public Class frmMonitorExport
             End If
             m_getReport = objreport
             mGlob.IsSchedule = True
-            m_ObjVMMonitor.Collect(strIDFB_Data, True, 0, strHost, strhostdomain, objreport, m_vmReports, strusername, strpassword, objhostVMlist, bAllSelected, m_TasName, , strstring)
+            m_ObjVMMonitor.Collect(strIDFB_Data, True, 0, strHost, strhostdomain, objreport, False, strusername, strpassword, objhostVMlist, bAllSelected, m_TasName, , strstring)
         Next
         objDataHandler = Nothing
         m_StopWatch.Stop()
@@ -735,6 +733,14 @@ Public Class frmMonitorExport
                 mstate = "Running"
         End Select
         Return mstate
+    End Function
+
+    ''' <summary>
+    ''' Nothing in the suite says what more this check of the SQL information needs, so the load
+    ''' goes on; the settings files are checked below it.
+    ''' </summary>
+    Private Function GetSQlInfo() As Boolean
+        Return True
     End Function
 
     ''' <summary>

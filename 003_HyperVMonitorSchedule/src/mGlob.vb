@@ -92,7 +92,7 @@ Public Class mGlob
             ' Print does not end the line, so the date, the time and the PrintLine text form one
             ' record. It has the shape "MM-DD-YYYY HH:MM:SS
             ' Module-Function<TAB>host<TAB>number<TAB>message".
-            Print(intDestinationLogFile, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+            Print(intDestinationLogFile, Format(Month(Now), "0#") & "-" & Format(Microsoft.VisualBasic.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
             Print(intDestinationLogFile, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
             PrintLine(intDestinationLogFile, Space(3) & strModuleName & "-" & strFunctionName & vbTab & strHostName & vbTab & lngErrorNumber & vbTab & strErrorMessage)
         End If
@@ -119,6 +119,8 @@ Error_Handler:
     Public Enum AuthenticationMode
         WindowsAuthentication
         SQLAuthentication
+        eWindowsAuthentication = WindowsAuthentication
+        eSQLAuthentication = SQLAuthentication
     End Enum
     ''' <summary>
     ''' Values match the ADO cursor type constants so they can be passed to Recordset.Open
@@ -765,7 +767,7 @@ Error_Handler:
         Return retPath
     End Function
 
-    Public Sub GetSelectedReports(ByVal strDatabaseName As String, ByVal strTaskName As String, ByVal strhost As String, ByRef lstReports As List(Of String), ByRef intCount As Integer, Optional ByVal frmhost As Boolean = False)
+    Public Sub GetSelectedReports(ByVal strDatabaseName As String, ByVal strTaskName As String, ByVal strhost As String, ByRef lstReports As List(Of String), Optional ByRef intCount As Integer = 0, Optional ByVal frmhost As Boolean = False)
         On Error GoTo Error_Handler
         Dim strSQL As String
         Dim db As Object = Nothing
