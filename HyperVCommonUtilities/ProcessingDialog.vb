@@ -11,6 +11,7 @@ Public Class ProcessingDialog
 
     Private WithEvents mfrmDialog As frmProgressDialog
     Private mobjCollectorError As Exception
+    Private mobjWorker As Thread
 
     ''' <summary>The object whose public PrepareReport() is run (late bound).</summary>
     Public Property DataCollectorObject As Object
@@ -71,6 +72,8 @@ Public Class ProcessingDialog
         Else
             mobjCollectorError = Nothing
             mfrmDialog.ShowDialog()
+            ' The collector may close the dialog before it has finished (e.g. its status write).
+            If mobjWorker IsNot Nothing Then mobjWorker.Join()
             If mobjCollectorError IsNot Nothing Then Throw mobjCollectorError
         End If
     End Sub
@@ -80,7 +83,7 @@ Public Class ProcessingDialog
     End Sub
 
     Private Sub mfrmDialog_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles mfrmDialog.Shown
-        Dim objWorker As New Thread(Sub()
+        mobjWorker = New Thread(Sub()
                                         Try
                                             RunCollector()
                                         Catch ex As Exception
@@ -89,8 +92,8 @@ Public Class ProcessingDialog
                                             CloseDialog()
                                         End Try
                                     End Sub)
-        objWorker.IsBackground = True
-        objWorker.Start()
+        mobjWorker.IsBackground = True
+        mobjWorker.Start()
     End Sub
 
     Private Sub mfrmDialog_CancelClicked(ByVal sender As Object, ByVal e As EventArgs) Handles mfrmDialog.CancelClicked

@@ -98,7 +98,7 @@ Partial Public Class VMSnapshotsInfo
                 strDBTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' Every table is filtered on the domain name, and only the profile list is
                 ' narrowed further by profile name.
-                strFilter = strFilter & " AND [Profile Name] = " & Hyper_V_Suite_Common.Quotes(strProfileName)
+                strFilter = strFilter & " AND [Profile Name] = " & Hyper_V_Suite_Common.Quotes(mstrScanProfileName)
             End If
 
             strSummaryMessage = "SELECT * from " & strDBTableName & " WHERE " & strFilter

@@ -58,6 +58,7 @@ Partial Public Class VMSnapshotsInfo
                         objScopeVirtualization = New ManagementScope("\\" & strHostName & "\root\virtualization")
                     Else
                         objScopeVirtualization = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
+                        blnIsWMI2 = True
                     End If
                     ' WMI rejects user credentials on a local connection, so the username and
                     ' password are set only for a remote host and only when both are given.

@@ -219,6 +219,7 @@ Partial Public Class VMSnapshotsInfo
                                         End If
 
                                         lobjRs("Status Recorded as on") = DateTime.Now
+                                        lobjRs.Update()
                                     Next
 
                                 Else

@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 
 Partial Public Class VMSnapshotsInfo
     Inherits Hyper_V_Suite_Common.DataCollectionBase
-    Private Property objProcessingDlg As ProcessingDlg
 
 #Region "Collects snapshot replication details of the host"
 

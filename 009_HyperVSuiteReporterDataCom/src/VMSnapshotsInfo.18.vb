@@ -7,12 +7,6 @@ Partial Public Class VMSnapshotsInfo
     Inherits DataCollectionBase
 
     ''' <summary>
-    ''' Must be assigned before GetSnapshotsAllInfoForHost runs, because that method calls it
-    ''' without checking for Nothing.
-    ''' </summary>
-    Private Property objProcessingDlg As ProcessingDialog
-
-    ''' <summary>
     ''' Writes checkpoint details for every VM on mstrHostName into the tblSnapshotAllInfo table for
     ''' the current TimeStamp. Each checkpoint produces several rows, and each row holds one line
     ''' per detail column. A VM whose checkpoint list is Nothing gets a single row with empty detail

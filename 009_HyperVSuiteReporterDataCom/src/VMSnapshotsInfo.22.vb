@@ -13,8 +13,6 @@ Imports System.Security
 Partial Public Class VMSnapshotsInfo
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
-    Private Property objProcessingDlg As frmCollectingData
-
     ''' <summary>
     ''' Writes one report row per checkpoint of mstrVMName on mstrHostName, or a single blank row
     ''' when no checkpoint data came back. Failures are logged, not raised.

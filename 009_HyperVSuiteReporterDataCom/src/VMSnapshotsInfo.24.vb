@@ -11,8 +11,6 @@ Imports System.Linq
 Partial Public Class VMSnapshotsInfo
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
-    Private Property objProcessingDlg As frmProcessingDialog
-
 #Region "Private methods related to specific Hyper-V Report"
 
     ''' <summary>

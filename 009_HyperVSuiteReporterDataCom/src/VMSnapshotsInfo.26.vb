@@ -8,11 +8,6 @@ Partial Public Class VMSnapshotsInfo
     Inherits DataCollectionBase
 
     ''' <summary>
-    ''' Must be assigned before GetSnapshotsAllInfoForVM runs, since it is used without a check.
-    ''' </summary>
-    Private Property objProcessingDlg As ProcessingData
-
-    ''' <summary>
     ''' Collects every snapshot of mstrVMName on mstrHostName. It writes the memory, processor,
     ''' integration service and management action settings of each snapshot as rows into the
     ''' timestamp-prefixed tblSnapshotAllInfo table. Failures are logged, not thrown.

@@ -13,7 +13,7 @@ Partial Public Class VMSnapshotsInfo
     ''' when EnumMode is 0, otherwise tblADServers), mode 1 from the domain summary list, and mode 2
     ''' from the profile list.
     ''' </summary>
-    Private Overloads Sub GetSnapshotsReport(ByVal mintReportMode As Short, ByVal strConnectionString As String)
+    Private Overloads Sub GetSnapshotsACLReport(ByVal mintReportMode As Short, ByVal strConnectionString As String)
         Dim cn As Object = Nothing
         Dim rs As Object = Nothing
         Dim rs2 As Object = Nothing

@@ -14,12 +14,6 @@ Imports HyperVCommonUtilities.Global_Definitions
 Imports System.Runtime.InteropServices
 Partial Public Class VMSnapshotsInfo
     Inherits Hyper_V_Suite_Common.DataCollectionBase
-    Private Property objProcessingDlg As ProcessingDialog
-    ''' <summary>
-    ''' 0 enumerates the domain's computers before reading them. Any other value reads the existing
-    ''' AD servers table.
-    ''' </summary>
-    Public Property EnumMode As Int32
     ''' <summary>
     ''' Fetch the details about Network Connectivity details for Snapshots
     ''' </summary>

@@ -12,11 +12,6 @@ Partial Public Class VMSnapshotsInfo
 
 #Region " Properties "
 
-    ''' <summary>
-    ''' Only read when i is 0. With 0 the domain's computers are gathered into tblServers first;
-    ''' any other value reads tblADServers as it stands.
-    ''' </summary>
-    Public Property EnumMode() As Integer
 
 #End Region
 
@@ -292,6 +287,7 @@ Partial Public Class VMSnapshotsInfo
                                                                     ' Each row is stamped with the time it was built,
                                                                     ' not the time the run started.
                                                                     objRs("Status Recorded as on") = Date.Now
+                                                                    objRs.Update()
                                                                 Next
                                                             Else
                                                                 ' Placeholder row: the VM appears in the report with

@@ -19,7 +19,7 @@ Partial Public Class VMSnapshotsInfo
         Dim strDBName As String
         Dim blnBlank As Boolean
         Dim blnOpened As Boolean
-        Dim BackEndConnection As NativeMethods.ConnMgrConnectionStatus
+        Dim BackEndConnection As NativeMethods.ConMGRConnectionStatus
         Dim rsCommon1 As Object = Nothing
         Dim lngRowCount1 As Integer
         Dim lngCurrentRow As Integer
@@ -53,7 +53,7 @@ Partial Public Class VMSnapshotsInfo
         Dim hostName As String, HostComputerManagedObj As Management.ManagementBaseObject
         Dim strTemp As String
         Try
-            BackEndConnection = NativeMethods.ConnMgrConnectionStatus.ConMGRConnectionStatusNotConnected
+            BackEndConnection = NativeMethods.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             strQuery1 = "[Domain Name] = " & Quotes(mstrDomainName)
             ' Scan type 0 reads tblServers, or tblADServers when EnumMode is not 0. Type 1 reads
             ' tblDomainSummaryHostsList, and type 2 reads tblProfileComputerList restricted to the

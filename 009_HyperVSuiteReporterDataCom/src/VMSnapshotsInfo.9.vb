@@ -5,7 +5,7 @@ Imports System.Management
 Partial Public Class VMSnapshotsInfo
     Inherits DataCollectionBase
 
-    Private Sub GetSnapshotsReport(ByVal intSourceType As Short, ByVal strDBConnection As String)
+    Private Sub GetSnapshotsManagementReport(ByVal intSourceType As Short, ByVal strDBConnection As String)
         Dim blnInsertConnOpen As Boolean
         Dim blnReadConnOpen As Boolean
         Dim enmConnStatus As ConMGRConnectionStatus
@@ -157,7 +157,7 @@ Partial Public Class VMSnapshotsInfo
                                                 objNameSpace = New ManagementScope("\\" & strHostName & "\root\virtualization")
                                                 blnIsNewVersion = False
                                             Else
-                                                objNameSpace = New ManagementScope("\\" & strHostName & "\root\virtualization")
+                                                objNameSpace = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                                                 blnIsNewVersion = True
                                             End If
 

@@ -9,7 +9,7 @@ Partial Public Class VMSnapshotsInfo
     Inherits DataCollectionBase
 
     Private Const mstrModuleName As String = "DataCollection-VMSnapshotsInfo"
-    Private WithEvents objProcessingDlg As Hyper_V_Suite_Reporter_DataCom.ProcDialog
+    Private WithEvents objProcessingDlg As HyperVCommonUtilities.ProcessingDialog
 
     Private mstrScanProfileName As String
     Private mobjConnectionMgrFromEnterprize As Object
@@ -111,12 +111,15 @@ Partial Public Class VMSnapshotsInfo
         mstrResourceName = strResourceName
         mstrTabName = strTabName
         mstrScanProfileName = strScanProfileName
+        ' The domain collectors read the profile name as el or mstrProfileName.
+        el = strScanProfileName
+        mstrProfileName = strScanProfileName
 
         ' A new dialog and progress form are created on every call, and the event handler is bound
         ' to this newest instance.
-        objProcessingDlg = New Hyper_V_Suite_Reporter_DataCom.ProcDialog
+        objProcessingDlg = New HyperVCommonUtilities.ProcessingDialog
 
-        Dim objDialog As New Hyper_V_Suite_Reporter_DataCom.frmProgress
+        Dim objDialog As New HyperVCommonUtilities.frmProgressDialog
         objProcessingDlg.ProgressDialog = objDialog
 
         ' The dialog holds a reference back to this collector.
@@ -162,7 +165,7 @@ ErrHandlerDataCollection:
                 If IS_RESOURCE_DOMAIN Then
 
                     'VM snapshots for all hyper-v vms
-                    Summary_Domain(miScanOption, mstrReportDBName)
+                    ep(miScanOption, mstrReportDBName)
                     'VM for host rescourcce id
                 ElseIf IS_RESOURCE_HOST Then
                     ' A host report with a non-empty schedule list collects each listed machine on
@@ -175,141 +178,141 @@ ErrHandlerDataCollection:
                                 ' Each pass overwrites mstrVMName, so after the loop it holds the
                                 ' last scheduled name.
                                 mstrVMName = itm
-                                Summary_VM(mstrReportDBName)
+                                GetSnapshotsReportForVM(mstrReportDBName)
                             Next
 
                         Else
-                            Summary_Host(mstrReportDBName)
+                            GetSnapshotsReportForHost(mstrReportDBName)
                         End If
                     Else
-                        Summary_Host(mstrReportDBName)
+                        GetSnapshotsReportForHost(mstrReportDBName)
                     End If
 
                 ElseIf IS_RESOURCE_VM Then
-                    Summary_VM(mstrReportDBName)
+                    GetSnapshotsReportForVM(mstrReportDBName)
                 End If
             Case "Memory"
 
                 If IS_RESOURCE_DOMAIN Then
-                    Memory_Domain(miScanOption, mstrReportDBName)
+                    GetInfo(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    Memory_VM(mstrReportDBName)
+                                    GetSnapshotsMemoryReportForVM(mstrReportDBName)
                                 Next
 
                             Else
-                                Memory_Host(mstrReportDBName)
+                                GetSnapshotsMemoryReportForHost(mstrReportDBName)
                             End If
                         Else
-                            Memory_Host(mstrReportDBName)
+                            GetSnapshotsMemoryReportForHost(mstrReportDBName)
                         End If
 
                     ElseIf IS_RESOURCE_VM Then
-                        Memory_VM(mstrReportDBName)
+                        GetSnapshotsMemoryReportForVM(mstrReportDBName)
                     End If
                 End If
 
             Case "Network"
 
                 If IS_RESOURCE_DOMAIN Then
-                    Network_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsNetworkReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    Network_VM(mstrReportDBName)
+                                    GetSnapshotsNetworkReportForVM(mstrReportDBName)
                                 Next
                             Else
-                                Network_Host(mstrReportDBName)
+                                GetSnapshotsNetworkReportForHost(mstrReportDBName)
                             End If
                         Else
-                            Network_Host(mstrReportDBName)
+                            GetSnapshotsNetworkReportForHost(mstrReportDBName)
                         End If
                     ElseIf IS_RESOURCE_VM Then
-                        Network_VM(mstrReportDBName)
+                        GetSnapshotsNetworkReportForVM(mstrReportDBName)
                     End If
                 End If
 
             Case "Processor"
 
                 If IS_RESOURCE_DOMAIN Then
-                    Processor_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsProcessorReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    Processor_VM(mstrReportDBName)
+                                    GetSnapshotsProcessorReportForVM(mstrReportDBName)
                                 Next
                             Else
-                                Processor_Host(mstrReportDBName)
+                                GetSnapshotsProcessorReportForHost(mstrReportDBName)
                             End If
                         Else
-                            Processor_Host(mstrReportDBName)
+                            GetSnapshotsProcessorReportForHost(mstrReportDBName)
                         End If
                     ElseIf IS_RESOURCE_VM Then
-                        Processor_VM(mstrReportDBName)
+                        GetSnapshotsProcessorReportForVM(mstrReportDBName)
                     End If
                 End If
 
             Case "Replication"
 
                 If IS_RESOURCE_DOMAIN Then
-                    Replication_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsReplicationReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    Replication_VM(mstrReportDBName)
+                                    GetSnapshotsReplicationReportForVM(mstrReportDBName)
                                 Next
                             Else
-                                Replication_Host(mstrReportDBName)
+                                GetSnapshotsReplicationReportForHost(mstrReportDBName)
                             End If
                         Else
-                            Replication_Host(mstrReportDBName)
+                            GetSnapshotsReplicationReportForHost(mstrReportDBName)
                         End If
                     ElseIf IS_RESOURCE_VM Then
-                        Replication_VM(mstrReportDBName)
+                        GetSnapshotsReplicationReportForVM(mstrReportDBName)
                     End If
                 End If
 
             Case "Integration Services"
 
                 If IS_RESOURCE_DOMAIN Then
-                    Int_Services_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    Int_Services_VM(mstrReportDBName)
+                                    GetSnapshotsIntegrationReportForVM(mstrReportDBName)
                                 Next
                             Else
-                                Int_Services_Host(mstrReportDBName)
+                                GetSnapshotsIntegrationReportForHost(mstrReportDBName)
                             End If
                         Else
-                            Int_Services_Host(mstrReportDBName)
+                            GetSnapshotsIntegrationReportForHost(mstrReportDBName)
                         End If
 
                     ElseIf IS_RESOURCE_VM Then
-                        Int_Services_VM(mstrReportDBName)
+                        GetSnapshotsIntegrationReportForVM(mstrReportDBName)
                     End If
                 End If
 
             Case "Management Actions"
 
                 If IS_RESOURCE_DOMAIN Then
-                    MngtActions_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsManagementReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
 
@@ -317,62 +320,62 @@ ErrHandlerDataCollection:
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    MngtActions_VM(mstrReportDBName)
+                                    GetSnapshotsManagementReportForVM(mstrReportDBName)
                                 Next
                             Else
-                                MngtActions_Host(mstrReportDBName)
+                                GetSnapshotsManagementReportForHost(mstrReportDBName)
                             End If
                         Else
-                            MngtActions_Host(mstrReportDBName)
+                            GetSnapshotsManagementReportForHost(mstrReportDBName)
                         End If
                     ElseIf IS_RESOURCE_VM Then
-                        MngtActions_VM(mstrReportDBName)
+                        GetSnapshotsManagementReportForVM(mstrReportDBName)
                     End If
                 End If
 
             Case "Show All"
 
                 If IS_RESOURCE_DOMAIN Then
-                    ShowALL_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    ShowALL_VM(mstrReportDBName)
+                                    GetSnapshotsAllInfoForVM(mstrReportDBName)
                                 Next
                             Else
-                                ShowALL_Host(mstrReportDBName)
+                                GetSnapshotsAllInfoForHost(mstrReportDBName)
                             End If
                         Else
-                            ShowALL_Host(mstrReportDBName)
+                            GetSnapshotsAllInfoForHost(mstrReportDBName)
                         End If
                     ElseIf IS_RESOURCE_VM Then
-                        ShowALL_VM(mstrReportDBName)
+                        GetSnapshotsAllInfoForVM(mstrReportDBName)
                     End If
                 End If
 
             Case "Permissions"
 
                 If IS_RESOURCE_DOMAIN Then
-                    Permissions_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsACLReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
                             If mScheduleVMCollection.Count >= 1 Then
                                 For Each itm As String In mScheduleVMCollection
                                     mstrVMName = itm
-                                    Permissions_VM(mstrReportDBName)
+                                    GetSnapshotsACLReportForVM(mstrReportDBName)
                                 Next
                             Else
-                                Permissions_Host(mstrReportDBName)
+                                GetSnapshotsACLReportForHost(mstrReportDBName)
                             End If
                         Else
-                            Permissions_Host(mstrReportDBName)
+                            GetSnapshotsACLReportForHost(mstrReportDBName)
                         End If
                     ElseIf IS_RESOURCE_VM Then
-                        Permissions_VM(mstrReportDBName)
+                        GetSnapshotsACLReportForVM(mstrReportDBName)
                     End If
                 End If
         End Select

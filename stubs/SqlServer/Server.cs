@@ -40,6 +40,9 @@ namespace SqlServerStandIn
             while (true)
             {
                 var client = listener.AcceptTcpClient();
+                // A reply written in parts goes out at once; with Nagle's algorithm each part after the first
+                // waited for the client's delayed ACK (about 40 ms a query).
+                client.NoDelay = true;
                 new Thread(() => new Session(client).Run()) { IsBackground = true }.Start();
             }
         }
