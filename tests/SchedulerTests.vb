@@ -78,9 +78,9 @@ Public Class SchedulerTests
             Dim arrNew As String() = TopWindows().Except(m_Windows).ToArray()
             If arrNew.Length > 0 Then
                 ' Ctrl+C copies "---", caption, "---", text, "---", buttons, "---".
-                Xdo("windowfocus --sync " & arrNew(0))
                 Dim strCopy As String = ""
-                For intCopy As Integer = 1 To 20
+                For intCopy As Integer = 1 To 50
+                    Xdo("windowfocus --sync " & arrNew(0))
                     Xdo("key ctrl+c")
                     Thread.Sleep(200)
                     strCopy = Clipboard.GetText()
