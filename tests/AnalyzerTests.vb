@@ -11,14 +11,9 @@ Imports Xunit
 <Collection("SuiteDatabase")>
 Public Class AnalyzerTests
     Private ReadOnly m_DbName As String = "AnalyzerTests" & Guid.NewGuid().ToString("N")
-    Private ReadOnly m_Server As String = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSTUB_PORT"), "14330")
 
     Public Sub New()
-        ADConnectionManager.BackEndDatabase = 1
-        ADConnectionManager.CurrentAuthMode = 1
-        ADConnectionManager.SQLServerName = m_Server
-        ADConnectionManager.SQLServerUserName = "sa"
-        ADConnectionManager.SQLServerUserPassword = "sa"
+        UseSqlServerStandIn()
         ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
         mGlob.VIRTUALIZATIONSQLDBNAME = m_DbName
         mGlob.IsSchedule = False
@@ -28,16 +23,7 @@ Public Class AnalyzerTests
     End Sub
 
     Private Function Rows(ByVal strQuery As String, Optional ByVal strDb As String = Nothing) As List(Of String)
-        Dim lstRows As New List(Of String)
-        Using objConn As New SqlConnection("Data Source=" & m_Server & ";Initial Catalog=" & If(strDb, m_DbName) & ";User ID=sa;Password=sa")
-            objConn.Open()
-            Using objReader As SqlDataReader = New SqlCommand(strQuery, objConn).ExecuteReader()
-                Do While objReader.Read()
-                    lstRows.Add(String.Join("|", Enumerable.Range(0, objReader.FieldCount).Select(Function(i) Convert.ToString(objReader.GetValue(i)))))
-                Loop
-            End Using
-        End Using
-        Return lstRows
+        Return SqlRows(If(strDb, m_DbName), strQuery)
     End Function
 
     Private Function TableNames() As List(Of String)

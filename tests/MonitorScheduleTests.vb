@@ -39,11 +39,7 @@ Public Class MonitorScheduleTests
         dsProfiles.Tables(0).Rows.Add("sa", "sa")
         dsProfiles.WriteXml(Path.Combine(m_Data, "Settings", mGlob.PROFILE_SETTINGS))
         ' The suite database, as 006 makes it, under the name that the program will choose.
-        ADConnectionManager.BackEndDatabase = 1
-        ADConnectionManager.CurrentAuthMode = 1
-        ADConnectionManager.SQLServerName = m_Server
-        ADConnectionManager.SQLServerUserName = "sa"
-        ADConnectionManager.SQLServerUserPassword = "sa"
+        UseSqlServerStandIn()
         ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
         m_DbName = mGlob.GetDBNameForSQL(mGlob.SQLDatabaseCreation.SingleDB)
         mGlob.VIRTUALIZATIONSQLDBNAME = m_DbName
@@ -51,20 +47,7 @@ Public Class MonitorScheduleTests
     End Sub
 
     Private Function Rows(ByVal strQuery As String, ParamArray arrValues As Object()) As List(Of String)
-        Dim lstRows As New List(Of String)
-        Using objConn As New SqlConnection("Data Source=" & m_Server & ";Initial Catalog=" & m_DbName & ";User ID=sa;Password=sa")
-            objConn.Open()
-            Dim objCommand As New SqlCommand(strQuery, objConn)
-            For i As Integer = 0 To arrValues.Length - 1
-                objCommand.Parameters.AddWithValue("@p" & i, arrValues(i))
-            Next
-            Using objReader As SqlDataReader = objCommand.ExecuteReader()
-                Do While objReader.Read()
-                    lstRows.Add(String.Join("|", Enumerable.Range(0, objReader.FieldCount).Select(Function(i) Convert.ToString(objReader.GetValue(i), Globalization.CultureInfo.InvariantCulture))))
-                Loop
-            End Using
-        End Using
-        Return lstRows
+        Return SqlRows(m_DbName, strQuery, arrValues)
     End Function
 
     ''' <summary>

@@ -16,7 +16,6 @@ Public Class MonitorTests
     Private Const USER As String = "LAB\hvadmin"
     Private Const PASSWORD As String = "Lab!Pass1"
     Private ReadOnly m_DbName As String = "MonitorTests" & Guid.NewGuid().ToString("N")
-    Private ReadOnly m_Server As String = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSTUB_PORT"), "14330")
     Private ReadOnly m_LogFile As String = Path.Combine(NewTempFolder(), "Suite.Log")
 
     ''' <summary>Report name, counter object, counter name, as a task's counter selection holds them.</summary>
@@ -31,11 +30,7 @@ Public Class MonitorTests
                                                           "Assigned Memory (MB)", "Memory Demand (MB)", "Current Disk Size (GB)", "Maximum Disk Size (GB)"}
 
     Public Sub New()
-        ADConnectionManager.BackEndDatabase = 1
-        ADConnectionManager.CurrentAuthMode = 1
-        ADConnectionManager.SQLServerName = m_Server
-        ADConnectionManager.SQLServerUserName = "sa"
-        ADConnectionManager.SQLServerUserPassword = "sa"
+        UseSqlServerStandIn()
         Rows("CREATE DATABASE [" & m_DbName & "]", "master")
         ' The collector tables of the task: one counter column per selected counter, dots removed.
         For Each strReport As String In {"Host Memory", "Host Processor", "Host Network", "Host Storage", "VM Memory", "VM Processor", "VM Network", "VM Storage"}
@@ -51,16 +46,7 @@ Public Class MonitorTests
     End Sub
 
     Private Function Rows(ByVal strQuery As String, Optional ByVal strDb As String = Nothing) As List(Of String)
-        Dim lstRows As New List(Of String)
-        Using objConn As New SqlConnection("Data Source=" & m_Server & ";Initial Catalog=" & If(strDb, m_DbName) & ";User ID=sa;Password=sa")
-            objConn.Open()
-            Using objReader As SqlDataReader = New SqlCommand(strQuery, objConn).ExecuteReader()
-                Do While objReader.Read()
-                    lstRows.Add(String.Join("|", Enumerable.Range(0, objReader.FieldCount).Select(Function(i) Convert.ToString(objReader.GetValue(i), Globalization.CultureInfo.InvariantCulture))))
-                Loop
-            End Using
-        End Using
-        Return lstRows
+        Return SqlRows(If(strDb, m_DbName), strQuery)
     End Function
 
     Private Function Collected(ByVal strTable As String, ByVal strColumns As String) As List(Of String)

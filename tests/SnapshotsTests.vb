@@ -13,7 +13,6 @@ Imports Xunit
 ''' </summary>
 <Collection("SuiteDatabase")>
 Public Class SnapshotsTests
-    Private ReadOnly m_Server As String = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSTUB_PORT"), "14330")
 
     ''' <summary>
     ''' Makes the report's tables, lists the domain's hosts as the reporter does (hv-lab-09 answers ping
@@ -28,10 +27,10 @@ Public Class SnapshotsTests
         Call New DataHandler().CheckSQLDBTables("Snapshots")
         For Each strHost As String In {"tblADServers hv-lab-01", "tblADServers hv-lab-02", "tblADServers hv-lab-09", "tblADServers hv-lab-99.invalid",
                                        "tblDomainSummaryHostsList hv-lab-01", "tblServers hv-lab-01"}
-            Rows(strDb, "INSERT INTO VMSnapshotsInfo" & strHost.Split(" "c)(0) & " ([Domain Name], [Host Name]) VALUES ('LAB', @p)", strHost.Split(" "c)(1))
+            Rows(strDb, "INSERT INTO VMSnapshotsInfo" & strHost.Split(" "c)(0) & " ([Domain Name], [Host Name]) VALUES ('LAB', @p0)", strHost.Split(" "c)(1))
         Next
-        Rows(strDb, "INSERT INTO VMSnapshotsInfotblProfileComputerList ([Profile Name], [Domain Name], [Host Name]) VALUES ('P1', 'LAB', @p)", "hv-lab-02")
-        Rows(strDb, "INSERT INTO VMSnapshotsInfotblProfileComputerList ([Profile Name], [Domain Name], [Host Name]) VALUES ('P2', 'LAB', @p)", "hv-lab-01")
+        Rows(strDb, "INSERT INTO VMSnapshotsInfotblProfileComputerList ([Profile Name], [Domain Name], [Host Name]) VALUES ('P1', 'LAB', @p0)", "hv-lab-02")
+        Rows(strDb, "INSERT INTO VMSnapshotsInfotblProfileComputerList ([Profile Name], [Domain Name], [Host Name]) VALUES ('P2', 'LAB', @p0)", "hv-lab-01")
 
         Dim objReport As New VMSnapshotsInfo With {.AppPath = NewTempFolder(), .EnumMode = intEnumMode, .ConnectAsUser = "LAB\hvadmin", .ConnectAsPassword = "Lab!Pass1",
                                                    .DomainName = "LAB", .HostName = "hv-lab-02", .VMName = strVM, .ScheduleVMCollection = Nothing,
@@ -41,17 +40,7 @@ Public Class SnapshotsTests
     End Function
 
     Private Function Rows(ByVal strDb As String, ByVal strQuery As String, Optional ByVal strValue As String = "") As List(Of String)
-        Dim lstRows As New List(Of String)
-        Using objConn As New SqlConnection("Data Source=" & m_Server & ";Initial Catalog=" & strDb & ";User ID=sa;Password=sa")
-            objConn.Open()
-            Dim objCommand As New SqlCommand(strQuery, objConn)
-            objCommand.Parameters.AddWithValue("@p", strValue)
-            Using objReader As SqlDataReader = objCommand.ExecuteReader()
-                Do While objReader.Read()
-                    lstRows.Add(String.Join("|", Enumerable.Range(0, objReader.FieldCount).Select(Function(i) Convert.ToString(objReader.GetValue(i)))))
-                Loop
-            End Using
-        End Using
+        Dim lstRows As List(Of String) = SqlRows(strDb, strQuery, strValue)
         lstRows.Sort(StringComparer.Ordinal)
         Return lstRows
     End Function
@@ -87,7 +76,7 @@ Public Class SnapshotsTests
                   "hv-lab-02|lab-web02|Saved||"})
         Dim strDb As String = Collect("Summary", "vm")
         Assert.Equal(New DateTimeOffset(2024, 1, 14, 22, 0, 0, TimeSpan.Zero).LocalDateTime,
-                     Date.Parse(Rows(strDb, "SELECT [Creation Time] FROM VMSnapshotsInfotblSnapshotsInfo WHERE [Snapshot Name] = @p", "Before patching").Single(), Globalization.CultureInfo.InvariantCulture))
+                     Date.Parse(Rows(strDb, "SELECT [Creation Time] FROM VMSnapshotsInfotblSnapshotsInfo WHERE [Snapshot Name] = @p0", "Before patching").Single(), Globalization.CultureInfo.InvariantCulture))
         ' Scan option 0 with EnumMode 0 asks Active Directory first, which is not there: the look-up is
         ' logged and the hosts already in tblServers are collected.
         strDb = Collect("Summary", "domain", 0, "", 0)
@@ -100,7 +89,7 @@ Public Class SnapshotsTests
         ' the failure in tblError; a VM without snapshots still gets its row.
         Dim strDb As String = Collect("Permissions", "domain")
         Assert.Equal({"hv-lab-01", "hv-lab-02", "hv-lab-99.invalid"}, Rows(strDb, "SELECT ErrorItemName FROM VMSnapshotsInfotblError"))
-        Assert.Equal({"Unable to Bind to computer"}, Rows(strDb, "SELECT ErrorMessage FROM VMSnapshotsInfotblError WHERE ErrorItemName = @p", "hv-lab-99.invalid"))
+        Assert.Equal({"Unable to Bind to computer"}, Rows(strDb, "SELECT ErrorMessage FROM VMSnapshotsInfotblError WHERE ErrorItemName = @p0", "hv-lab-99.invalid"))
         strDb = Collect("Permissions", "vm", strVM:="lab-web02")
         Assert.Equal({"hv-lab-02|lab-web02|Saved|||"}, Rows(strDb, "SELECT [Host Name], [VM Name], [State], [Snapshot Name], [Snapshot Path], [Permission] FROM VMSnapshotsInfotblSnapshotsACLInfo"))
         Assert.Equal({"lab-web02|Permissions|D"}, Rows(strDb, "SELECT Src, ReportName, ReportStatus FROM VMSnapshotsInfotblStatus"))

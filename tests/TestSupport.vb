@@ -86,4 +86,25 @@ Public Module TestSupport
         Directory.CreateDirectory(Hyper_V_Suite_Common.mGlob.CurrentPath())
         Return strFolder
     End Function
+
+    ''' <summary>
+    ''' Runs a query on a database of the SQL Server stand-in, with @p0, @p1, ... bound to the
+    ''' values, and returns its rows as "col|col|..." (invariant culture).
+    ''' </summary>
+    Public Function SqlRows(ByVal strDb As String, ByVal strQuery As String, ParamArray arrValues As Object()) As List(Of String)
+        Dim lstRows As New List(Of String)
+        Using objConn As New SqlClient.SqlConnection("Data Source=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSTUB_PORT"), "14330") & ";Initial Catalog=" & strDb & ";User ID=sa;Password=stand-in")
+            objConn.Open()
+            Dim objCommand As New SqlClient.SqlCommand(strQuery, objConn)
+            For i As Integer = 0 To arrValues.Length - 1
+                objCommand.Parameters.AddWithValue("@p" & i, arrValues(i))
+            Next
+            Using objReader As SqlClient.SqlDataReader = objCommand.ExecuteReader()
+                Do While objReader.Read()
+                    lstRows.Add(String.Join("|", Enumerable.Range(0, objReader.FieldCount).Select(Function(i) Convert.ToString(objReader.GetValue(i), Globalization.CultureInfo.InvariantCulture))))
+                Loop
+            End Using
+        End Using
+        Return lstRows
+    End Function
 End Module
