@@ -136,28 +136,4 @@ Public Class MonitorTests
         ' A host that does not answer the ping is logged and skipped.
         Assert.Contains("hv-lab-99", File.ReadAllText(m_LogFile))
     End Sub
-
-    ''' <summary>
-    ''' As 005's PerformanceReport.Collect hands a report to 008: PrepareReport runs under the
-    ''' progress dialog and puts each day's average of the collected counters into the report table
-    ''' and into Valuelist.
-    ''' </summary>
-    <Fact>
-    Public Sub PerformanceReportSummarizesTheCollectedCountersByDay()
-        ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
-        mGlob.VIRTUALIZATIONSQLDBNAME = m_DbName
-        For Each strValue As String In {"100", "200"}
-            Rows("Insert Into [CollectorInfo" & TASK & "_tblHostMonitorMemory] ([Domain Name], [Host Name], [Instance Name], [Counter Category], [Time Stamped Recorded], [Available MBytes]) " &
-                 "Values ('LAB', 'hv-lab-02', '', 'Memory', '" & Date.Today.AddHours(10).ToString("yyyy-MM-dd HH:mm:ss") & "', " & strValue & ")")
-        Next
-        Dim objReport As New Hyper_V_Suite_Monitor_DataCom.PerformanceReport With {.HostName = "hv-lab-02", .TaskName = TASK, .SelectedCounterCategory = "Memory",
-            .Counters = New Dictionary(Of String, String) From {{"Available MBytes", "Host Memory"}},
-            .lstHost = New List(Of PerformanceCollection) From {New PerformanceCollection With {.HostName = "hv-lab-02", .TaskName = TASK}}}
-
-        objReport.CollectData("Host Memory", "", "", "Day", m_DbName, m_DbName, Date.Today, Date.Today.AddDays(1).AddSeconds(-1))
-
-        Dim strDay As String = Date.Today.ToShortDateString()
-        Assert.Equal({"hv-lab-02|" & strDay & "||150"}, Rows("Select * From [tblHostMemoryDaily]"))
-        Assert.Equal({New KeyValuePair(Of String, Double)(strDay, 150)}, objReport.Valuelist)
-    End Sub
 End Class

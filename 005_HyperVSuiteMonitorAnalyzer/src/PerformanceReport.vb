@@ -45,6 +45,8 @@ Public Class PerformanceReport
             objPerformanceReports.CollectData(strReportName, strCompareField, strInstanceName, strReportType, strPerformanceReportsDbName, strDataCollectorDbName, StartDate, EndDate)
             Me.Valuelist = objPerformanceReports.Valuelist
             Me.CounterInstance = objPerformanceReports.CounterInstance
+            ' True: the report was collected; False: the user cancelled it, or it failed.
+            Collect = Not objPerformanceReports.ReportCollectionCanceled
         Catch ex As Exception
 
         End Try

@@ -194,12 +194,10 @@ Partial Public Class PerformanceReport
                             End If
                             dtWeekValues = New DataTable
                             If boolVMIncluded Then
-                                ' This branch queries the counter key as it stands but writes to
-                                ' the cleaned column name.
-                                strQuery = "Select AVG([" & objCol & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
+                                strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
                                            " Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND [Week] =@Week"
                             Else
-                                strQuery = "Select AVG([" & objCol & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
+                                strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
                                            " Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Week] =@Week"
                             End If
 

@@ -88,8 +88,9 @@ Partial Public Class PerformanceReport
                                         Dim numvalue As Double = CDbl(ldrDate.Item(0))
                                         Dim DatTimevalue As String = CStr(ldrDate.Item(1))
                                         ChartDateTime = StarDateTime.ToShortDateString & "(" & DatTimevalue & ")"
-                                        If count < calc Then
-                                            dtSummary.Rows(count - 1).Item(HardDiskName) = numvalue
+                                        Valuelist.Add(New KeyValuePair(Of String, Double)(ChartDateTime, numvalue))
+                                        If count <= calc Then
+                                            dtSummary.Rows(dtSummary.Rows.Count - calc + count - 1).Item(HardDiskName) = numvalue
                                         Else
                                             If PieChart Then
                                                 dtSummary.Rows.Add(strHostName, strVMName, diskName2, DatTimevalue, numvalue)
@@ -132,6 +133,7 @@ Partial Public Class PerformanceReport
                                     Dim numvalue As Double = CDbl(ldrDate.Item(0))
                                     Dim DatTimevalue As String = CStr(ldrDate.Item(1))
                                     ChartDateTime = StarDateTime.ToShortDateString & "(" & DatTimevalue & ")"
+                                    Valuelist.Add(New KeyValuePair(Of String, Double)(ChartDateTime, numvalue))
                                     If count < calc Then
                                         dtSummary.Rows(count - 1).Item(HardDiskName) = numvalue
                                     Else

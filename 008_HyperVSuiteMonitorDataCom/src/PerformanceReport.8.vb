@@ -105,7 +105,7 @@ Partial Public Class PerformanceReport
                             counterName = counterKey
                             columnName = counterName
                             If counterName.Contains(".") Then
-                                counterName = counterName.Replace(".", " ")
+                                counterName = counterName.Replace(".", "")
                             End If
                             If columnName.Contains(".") Or columnName.Contains("\") Or columnName.Contains("/") Then
                                 columnName = columnName.Replace("\", " ")
@@ -147,6 +147,7 @@ Partial Public Class PerformanceReport
                                         Dim recordedTime As String = valueRow(1)
                                         Dim valueLabel As String
                                         valueLabel = startTime.ToShortDateString & "(" & recordedTime & ")"
+                                        Valuelist.Add(New KeyValuePair(Of String, Double)(valueLabel, counterValue))
 
                                         If rowIndex <= rowCount Then
                                             summaryTable.Rows(firstRow + rowIndex - 1).Item(columnName) = counterValue
@@ -175,7 +176,7 @@ Partial Public Class PerformanceReport
                         counterName = counterKey
                         columnName = counterName
                         If counterName.Contains(".") Then
-                            counterName = counterName.Replace(".", " ")
+                            counterName = counterName.Replace(".", "")
                         End If
                         If columnName.Contains(".") Or columnName.Contains("\") Or columnName.Contains("/") Then
                             columnName = columnName.Replace("\", " ")
@@ -214,6 +215,7 @@ Partial Public Class PerformanceReport
                                     Dim recordedTime As String = valueRow(1)
                                     Dim valueLabel As String
                                     valueLabel = startTime.ToShortDateString & "(" & recordedTime & ")"
+                                    Valuelist.Add(New KeyValuePair(Of String, Double)(valueLabel, counterValue))
 
                                     If valueIndex <= rowCount Then
                                         summaryTable.Rows(firstRow + valueIndex - 1).Item(columnName) = counterValue

@@ -115,6 +115,16 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
         End Set
     End Property
 
+    ''' <summary>
+    ''' True once the user has cancelled the collection in the progress dialog; 005's Collect reports
+    ''' it to its caller.
+    ''' </summary>
+    Public ReadOnly Property ReportCollectionCanceled() As Boolean
+        Get
+            Return mblnReportCollectionCanceled
+        End Get
+    End Property
+
     Private WithEvents objProcessingDlg As ProcessingDialog
     Private _reportName As String
     Private _compareField As String
