@@ -14,10 +14,10 @@ Public Class LicenceDialogTests
     Private Const LONG_NAME As String = "Pelvera Virtualization Management Suite"
     Private ReadOnly m_Folder As String = NewTempFolder()
 
-    ''' <summary>An evaluation installed in the temporary folder, as LicenceEvaluationTests sets one up.</summary>
-    Private Function InstallEvaluation() As Fennodex_LicEvaluation
-        File.WriteAllText(Path.Combine(m_Folder, "Fennodex.cfg"), LicenseManager.Deentinf(0, "PRODUCTNAME=" & PRODUCT & "|PRODUCTMAJORVERSION=2|PRODUCTMINORVERSION=0|LICENSETYPE=Evaluation Copy|FIRSTTIME=NOFALSE|EVALUATIONPERIOD=30"))
-        File.WriteAllText(Path.Combine(m_Folder, "Fennodex.lic"), LicenseManager.Deentinf(0, "[EVALUATIONPERIOD]=[30]|[DATE]=[" & Date.Now.AddDays(-2).ToString("G", Globalization.DateTimeFormatInfo.InvariantInfo) & "]"))
+    ''' <summary>An evaluation installed in the temporary folder, as LicenceEvaluationTests sets one up (of version 2, recorded two days ago).</summary>
+    Private Function InstallEvaluation(Optional ByVal intMajorVersion As Integer = 2, Optional ByVal intDaysAgo As Integer = 2) As Fennodex_LicEvaluation
+        File.WriteAllText(Path.Combine(m_Folder, "Fennodex.cfg"), LicenseManager.Deentinf(0, "PRODUCTNAME=" & PRODUCT & "|PRODUCTMAJORVERSION=" & intMajorVersion & "|PRODUCTMINORVERSION=0|LICENSETYPE=Evaluation Copy|FIRSTTIME=NOFALSE|EVALUATIONPERIOD=30"))
+        File.WriteAllText(Path.Combine(m_Folder, "Fennodex.lic"), LicenseManager.Deentinf(0, "[EVALUATIONPERIOD]=[30]|[DATE]=[" & Date.Now.AddDays(-intDaysAgo).ToString("G", Globalization.DateTimeFormatInfo.InvariantInfo) & "]"))
         LicenseManager.gbExceed = False
         Dim objEval As New Fennodex_LicEvaluation()
         objEval.SetAppPath(m_Folder)
@@ -72,17 +72,28 @@ Public Class LicenceDialogTests
                                             frm.Close()
                                         Next
                                     End Sub
-        tmrAbout.Start()
+        Dim ShowAbout = Function()
+                            tmrAbout.Start()
+                            Return AnswerMessageBoxes(Sub() Hyper_V_Suite_Common.mGlob.ShowAboutDialog(Nothing, Nothing))
+                        End Function
         tmrDialogs.Start()
         Try
-            Assert.Empty(AnswerMessageBoxes(Sub() Hyper_V_Suite_Common.mGlob.ShowAboutDialog(Nothing, Nothing)))
+            Assert.Empty(ShowAbout())
+            Assert.Equal(LONG_NAME & Environment.NewLine & "Version " & Hyper_V_Suite_Common.mGlob.VersionNumber, strProduct)
+            Assert.Equal("Evaluation: day 3 of 30", strLicence)
+            Assert.Equal({"Register " & LONG_NAME, "Request License Key"}, lstOpened)
+            ' A trial whose period is over, then a licence file of another version, which the
+            ' evaluation refuses.
+            InstallEvaluation(intDaysAgo:=40)
+            Assert.Empty(ShowAbout())
+            Assert.Equal("Evaluation period expired", strLicence)
+            InstallEvaluation(1)
+            Assert.Single(ShowAbout(), Function(m) m.Contains("license file version mismatch"))
+            Assert.Equal("Not licensed", strLicence)
         Finally
             tmrAbout.Dispose()
             tmrDialogs.Dispose()
         End Try
-        Assert.Equal(LONG_NAME & Environment.NewLine & "Version " & Hyper_V_Suite_Common.mGlob.VersionNumber, strProduct)
-        Assert.Equal("Evaluation: day 3 of 30", strLicence)
-        Assert.Equal({"Register " & LONG_NAME, "Request License Key"}, lstOpened)
     End Sub
 
     <Fact>

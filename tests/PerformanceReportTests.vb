@@ -28,7 +28,8 @@ Public Class PerformanceReportTests
     ''' <summary>
     ''' The collector tables as 008's VMMonitor writes them (one column per counter, dots removed). The
     ''' row of host or VM i and instance j at Recorded(k) holds Values(k) + 1000 i + j in the first
-    ''' counter and half a unit more in the second.
+    ''' counter and half a unit more in the second; hv-lab-01 (lab-dc01) has no value of the first
+    ''' counter, so its rows are started by the second.
     ''' </summary>
     Public Sub New()
         UseNewDataFolder()
@@ -46,7 +47,7 @@ Public Class PerformanceReportTests
                     For k As Integer = 0 To Recorded.Length - 1
                         Dim strInstance As String = kvp.Value(1 + i)(j)
                         SqlRows(m_DbName, "Insert Into [" & strTable & "] ([Domain Name], [Host Name], " & strKeys & ", [Time Stamped Recorded], " & strColumns & ") Values ('LAB', @p0, @p1, @p2, @p3, @p4, @p5)",
-                                Hosts(i), If(kvp.Key = "Host Storage", strInstance, VMs(i)), If(kvp.Key = "Host Storage", "PhysicalDisk", strInstance), Recorded(k), Values(k) + 1000 * i + j, Values(k) + 1000 * i + j + 0.5)
+                                Hosts(i), If(kvp.Key = "Host Storage", strInstance, VMs(i)), If(kvp.Key = "Host Storage", "PhysicalDisk", strInstance), Recorded(k), If(i = 0, DBNull.Value, CObj(Values(k) + 1000 * i + j)), Values(k) + 1000 * i + j + 0.5)
                     Next
                 Next
             Next
@@ -88,7 +89,8 @@ Public Class PerformanceReportTests
     ''' period of the report and the first counter's average for hv-lab-01's (lab-dc01's) first
     ''' instance, worked out by hand from the rows; the other instance adds 1, the second host or VM
     ''' 1000, the second counter half a unit; NaN stands for the code's row of zeros for a period
-    ''' without rows. Each non-zero row gives the period and the value of each counter in Valuelist
+    ''' without rows. The first host's or VM's first counter has no value: empty, or 0 in the types
+    ''' with rows of zeros (astrNoRows). Each non-zero row gives the period and the value of each counter in Valuelist
     ''' when blnValuelist is set (strValuePrefix and the period in brackets for raw data). Then a month
     ''' without rows gives astrNoRows per host or VM (the code's rows of zeros, without instance).
     ''' </summary>
@@ -105,10 +107,12 @@ Public Class PerformanceReportTests
                 For Each objCell In lstCells
                     Dim objSlot = aSlots(objCell.s)
                     Dim dblValue As Double = objSlot.Value + 1000 * i + objCell.j
-                    lstRows.Add(strSource & objSlot.Label & "|" & Reports(strReport)(1 + i)(objCell.j) & "|" & If(Double.IsNaN(dblValue), "0|0", Text(dblValue) & "|" & Text(dblValue + 0.5)))
+                    Dim strFirst As String = If(i > 0, Text(dblValue), If(astrNoRows.Any(), "0", ""))
+                    lstRows.Add(strSource & objSlot.Label & "|" & Reports(strReport)(1 + i)(objCell.j) & "|" & If(Double.IsNaN(dblValue), "0|0", strFirst & "|" & Text(dblValue + 0.5)))
                     If blnValuelist AndAlso Not Double.IsNaN(dblValue) Then
                         Dim strLabel As String = If(strValuePrefix Is Nothing, objSlot.Label, strValuePrefix & "(" & objSlot.Label & ")")
-                        lstValues.AddRange({strLabel & "=" & Text(dblValue), strLabel & "=" & Text(dblValue + 0.5)})
+                        If i > 0 Then lstValues.Add(strLabel & "=" & Text(dblValue))
+                        lstValues.Add(strLabel & "=" & Text(dblValue + 0.5))
                     End If
                 Next
             Next
@@ -204,7 +208,7 @@ Public Class PerformanceReportTests
         tmr.Dispose()
         Assert.False(blnCollected)
         Dim lstRows As List(Of String) = Rows("tblHostStorageFifteenMinutesofday")
-        Assert.Contains(Hosts(0) & "|" & Slot(10, 0, 15) & "|_total|" & Text((10 + 40 + 80) / 3) & "|" & Text((10 + 40 + 80) / 3 + 0.5), lstRows)
+        Assert.Contains(Hosts(0) & "|" & Slot(10, 0, 15) & "|_total||" & Text((10 + 40 + 80) / 3 + 0.5), lstRows)
         Assert.DoesNotContain(lstRows, Function(r) r.StartsWith(Hosts(1) & "|" & Slot(10, 0, 15) & "|_total|" & Text(1000 + (10 + 40 + 80) / 3)))
     End Sub
 End Class

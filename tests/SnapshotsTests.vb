@@ -127,27 +127,34 @@ Public Class SnapshotsTests
 
     <Fact>
     Public Sub ReplicationGivesTheReplicatedVMsState()
-        ' Windows Server 2008 R2 (hv-lab-01) has no replication: its snapshot row stays blank.
-        CheckTab("Replication", "tblSnapshotReplicationInfo", "[Host Name], [VM Name], [Snapshot Name], [Replication Type], [Replication State], [Replication Health], [Current Primary Server], [Current Replica Server]", "[Snapshot Name] <> ''",
+        ' Windows Server 2008 R2 (hv-lab-01) has no replication: its snapshot row stays blank. A VM
+        ' without snapshots gets a blank row, not the values of the VM read before it.
+        CheckTab("Replication", "tblSnapshotReplicationInfo", "[Host Name], [VM Name], [Snapshot Name], [Replication Type], [Replication State], [Replication Health], [Current Primary Server], [Current Replica Server]", "",
                  {"hv-lab-01|lab-dc01|lab-dc01 - (1/10/2024 - 10:30:00 AM)|||||",
+                  "hv-lab-01|lab-sql01||||||",
                   "hv-lab-02|lab-web01|Before patching|Primary|Replicating|Normal|hv-lab-02.lab.local|hv-replica.lab.local",
-                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|Primary|Replicating|Normal|hv-lab-02.lab.local|hv-replica.lab.local"})
+                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|Primary|Replicating|Normal|hv-lab-02.lab.local|hv-replica.lab.local",
+                  "hv-lab-02|lab-web02||||||"})
     End Sub
 
     <Fact>
     Public Sub IntegrationServicesGivesEachSnapshotsComponents()
-        CheckTab("Integration Services", "tblSnapshotIntegrationInfo", "[Host Name], [VM Name], [Snapshot Name], [Operating system shutdown], [Time synchronization], [Data Exchange], [Heartbeat], [Backup (Volume snapshot)]", "[Snapshot Name] <> ''",
+        CheckTab("Integration Services", "tblSnapshotIntegrationInfo", "[Host Name], [VM Name], [Snapshot Name], [Operating system shutdown], [Time synchronization], [Data Exchange], [Heartbeat], [Backup (Volume snapshot)]", "",
                  {"hv-lab-01|lab-dc01|lab-dc01 - (1/10/2024 - 10:30:00 AM)|Enabled|Enabled|Enabled|Enabled|Enabled",
+                  "hv-lab-01|lab-sql01||||||",
                   "hv-lab-02|lab-web01|Before patching|Enabled|Disabled|Enabled|Enabled|Enabled",
-                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|Enabled|Enabled|Enabled|Enabled|Enabled"})
+                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|Enabled|Enabled|Enabled|Enabled|Enabled",
+                  "hv-lab-02|lab-web02||||||"})
     End Sub
 
     <Fact>
     Public Sub ManagementActionsGivesStartAndStopActionsOnBothNamespaces()
-        CheckTab("Management Actions", "tblSnapshotManagementInfo", "[Host Name], [VM Name], [Snapshot Name], [Automatic Start Action], [Automatic Stop Action], [Smart Paging File Location]", "[Snapshot Name] <> ''",
-                 {"hv-lab-01|lab-dc01|lab-dc01 - (1/10/2024 - 10:30:00 AM)|Start|ShutDown|",
-                  "hv-lab-02|lab-web01|Before patching|StartIfRunning|ShutDown|D:\Hyper-V\lab-web01",
-                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|StartIfRunning|ShutDown|D:\Hyper-V\lab-web01"})
+        CheckTab("Management Actions", "tblSnapshotManagementInfo", "[Host Name], [VM Name], [Snapshot Name], [Automatic Start Action], [Automatic Start Delay], [Automatic Stop Action], [Smart Paging File Location]", "",
+                 {"hv-lab-01|lab-dc01|lab-dc01 - (1/10/2024 - 10:30:00 AM)|Start|30 Seconds|ShutDown|",
+                  "hv-lab-01|lab-sql01|||0 Seconds||",
+                  "hv-lab-02|lab-web01|Before patching|StartIfRunning|90 Seconds|ShutDown|D:\Hyper-V\lab-web01",
+                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|StartIfRunning|90 Seconds|ShutDown|D:\Hyper-V\lab-web01",
+                  "hv-lab-02|lab-web02|||0 Seconds||"})
     End Sub
 
     <Fact>

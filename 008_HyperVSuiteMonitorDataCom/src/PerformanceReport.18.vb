@@ -162,11 +162,11 @@ Partial Public Class PerformanceReport
                                                 Else
                                                     If VMSummary Then
                                                         ' Rows.Add fills columns in the order they were
-                                                        ' added. Result therefore lands in the first counter
-                                                        ' column, the one right after the slot label.
-                                                        dattemp.Rows.Add(strHostName, strVMName, iname.InstanceName, interval, Result)
+                                                        ' added; Result goes into the column of the counter
+                                                        ' being read.
+                                                        dattemp.Rows.Add(strHostName, strVMName, iname.InstanceName, interval).Item(_newcname) = Result
                                                     Else
-                                                        dattemp.Rows.Add(strHostName, iname.InstanceName, interval, Result)
+                                                        dattemp.Rows.Add(strHostName, iname.InstanceName, interval).Item(_newcname) = Result
                                                     End If
                                                     intcount = intcount + 1
                                                 End If
@@ -222,9 +222,9 @@ Partial Public Class PerformanceReport
                                             dattemp.Rows((intcount - 1)).Item(_newcname) = Result
                                         Else
                                             If VMSummary Then
-                                                dattemp.Rows.Add(strHostName, strVMName, "", interval, Result)
+                                                dattemp.Rows.Add(strHostName, strVMName, "", interval).Item(_newcname) = Result
                                             Else
-                                                dattemp.Rows.Add(strHostName, "", interval, Result)
+                                                dattemp.Rows.Add(strHostName, "", interval).Item(_newcname) = Result
                                             End If
                                             intcount = intcount + 1
                                         End If
@@ -340,9 +340,9 @@ Partial Public Class PerformanceReport
                                                     dattemp.Rows((intcount - 1)).Item(_newcname) = Result
                                                 Else
                                                     If VMSummary Then
-                                                        dattemp.Rows.Add(strHostName, strVMName, iname.InstanceName, interval, Result)
+                                                        dattemp.Rows.Add(strHostName, strVMName, iname.InstanceName, interval).Item(_newcname) = Result
                                                     Else
-                                                        dattemp.Rows.Add(strHostName, iname.InstanceName, interval, Result)
+                                                        dattemp.Rows.Add(strHostName, iname.InstanceName, interval).Item(_newcname) = Result
                                                     End If
                                                     intcount = intcount + 1
                                                 End If
@@ -397,9 +397,9 @@ Partial Public Class PerformanceReport
                                             dattemp.Rows((intcount - 1)).Item(_newcname) = Result
                                         Else
                                             If VMSummary Then
-                                                dattemp.Rows.Add(strHostName, strVMName, "", interval, Result)
+                                                dattemp.Rows.Add(strHostName, strVMName, "", interval).Item(_newcname) = Result
                                             Else
-                                                dattemp.Rows.Add(strHostName, "", interval, Result)
+                                                dattemp.Rows.Add(strHostName, "", interval).Item(_newcname) = Result
                                             End If
                                             intcount = intcount + 1
                                         End If

@@ -137,9 +137,9 @@ Partial Public Class PerformanceReport
                                                 Else
                                                     '3.each rows added include one selected vm
                                                     If IsByCounterInInstance Then
-                                                        repTable2.Rows.Add(HostDescription, ReportDescription, objCorderInstance.InstanceName, Col, No)
+                                                        repTable2.Rows.Add(HostDescription, ReportDescription, objCorderInstance.InstanceName, Col).Item(strKey) = No
                                                     Else
-                                                        repTable2.Rows.Add(HostDescription, objCorderInstance.InstanceName, Col, No)
+                                                        repTable2.Rows.Add(HostDescription, objCorderInstance.InstanceName, Col).Item(strKey) = No
                                                     End If
                                                     cnt = cnt + 1
                                                 End If
@@ -202,9 +202,9 @@ Partial Public Class PerformanceReport
                                         Else
                                             '3.each rows added include one selected vm
                                             If IsByCounterInInstance Then
-                                                repTable2.Rows.Add(HostDescription, ReportDescription, "", Col, No)
+                                                repTable2.Rows.Add(HostDescription, ReportDescription, "", Col).Item(strKey) = No
                                             Else
-                                                repTable2.Rows.Add(HostDescription, "", Col, No)
+                                                repTable2.Rows.Add(HostDescription, "", Col).Item(strKey) = No
                                             End If
                                             cnt = cnt + 1
                                         End If

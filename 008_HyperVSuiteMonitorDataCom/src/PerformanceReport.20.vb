@@ -150,9 +150,9 @@ Partial Public Class PerformanceReport
                                                 dataTblFullDsrc.Rows(dagridcounter - 1).Item(strcounterName1) = decCounterValue
                                             Else
                                                 If bln_IsAllVMs Then
-                                                    dataTblFullDsrc.Rows.Add(strHostName, strVMname, strColArray, strDateRecorded, decCounterValue)
+                                                    dataTblFullDsrc.Rows.Add(strHostName, strVMname, strColArray, strDateRecorded).Item(strcounterName1) = decCounterValue
                                                 Else
-                                                    dataTblFullDsrc.Rows.Add(strHostName, strColArray, strDateRecorded, decCounterValue)
+                                                    dataTblFullDsrc.Rows.Add(strHostName, strColArray, strDateRecorded).Item(strcounterName1) = decCounterValue
                                                 End If
                                                 dagridcounter = dagridcounter + 1
                                             End If
@@ -201,9 +201,9 @@ Partial Public Class PerformanceReport
                                             dataTblFullDsrc.Rows(dagridcounter - 1).Item(strcounterName1) = decCounterValue
                                         Else
                                             If bln_IsAllVMs Then
-                                                dataTblFullDsrc.Rows.Add(strHostName, strVMname, "", strDateRecorded, decCounterValue)
+                                                dataTblFullDsrc.Rows.Add(strHostName, strVMname, "", strDateRecorded).Item(strcounterName1) = decCounterValue
                                             Else
-                                                dataTblFullDsrc.Rows.Add(strHostName, "", strDateRecorded, decCounterValue)
+                                                dataTblFullDsrc.Rows.Add(strHostName, "", strDateRecorded).Item(strcounterName1) = decCounterValue
                                             End If
                                             dagridcounter = dagridcounter + 1
                                         End If

@@ -93,9 +93,9 @@ Partial Public Class PerformanceReport
                                             dtSummary.Rows(dtSummary.Rows.Count - calc + count - 1).Item(HardDiskName) = numvalue
                                         Else
                                             If PieChart Then
-                                                dtSummary.Rows.Add(strHostName, strVMName, diskName2, DatTimevalue, numvalue)
+                                                dtSummary.Rows.Add(strHostName, strVMName, diskName2, DatTimevalue).Item(HardDiskName) = numvalue
                                             Else
-                                                dtSummary.Rows.Add(strHostName, diskName2, DatTimevalue, numvalue)
+                                                dtSummary.Rows.Add(strHostName, diskName2, DatTimevalue).Item(HardDiskName) = numvalue
                                             End If
                                             calc = calc + 1
                                         End If
@@ -138,9 +138,9 @@ Partial Public Class PerformanceReport
                                         dtSummary.Rows(count - 1).Item(HardDiskName) = numvalue
                                     Else
                                         If PieChart Then
-                                            dtSummary.Rows.Add(strHostName, strVMName, "", DatTimevalue, numvalue)
+                                            dtSummary.Rows.Add(strHostName, strVMName, "", DatTimevalue).Item(HardDiskName) = numvalue
                                         Else
-                                            dtSummary.Rows.Add(strHostName, "", DatTimevalue, numvalue)
+                                            dtSummary.Rows.Add(strHostName, "", DatTimevalue).Item(HardDiskName) = numvalue
                                         End If
                                         calc = calc + 1
                                     End If

@@ -34,8 +34,8 @@ Partial Public Class PerformanceReport
         Try
 
             ' Column order matters: the positional Rows.Add calls below fill Host Name, VM
-            ' Name (only when ByVM), Instance Name, the slot, and then the first counter
-            ' column, in the order the columns were created.
+            ' Name (only when ByVM), Instance Name and the slot, in the order the columns were
+            ' created; the value goes into the column of the counter being read.
             If Not NewDT.Columns.Contains("Host Name") Then
                 NewDT.Columns.Add("Host Name", GetType(System.String))
             End If
@@ -179,9 +179,9 @@ Partial Public Class PerformanceReport
                                                     NewDT.Rows(inscnt - 1)(val) = val1
                                                 Else
                                                     If ByVM = True Then
-                                                        NewDT.Rows.Add(HostName, VMName, c.InstanceName, d, val1)
+                                                        NewDT.Rows.Add(HostName, VMName, c.InstanceName, d).Item(val) = val1
                                                     Else
-                                                        NewDT.Rows.Add(HostName, c.InstanceName, d, val1)
+                                                        NewDT.Rows.Add(HostName, c.InstanceName, d).Item(val) = val1
                                                     End If
 
                                                     inscnt = inscnt + 1
@@ -267,9 +267,9 @@ Partial Public Class PerformanceReport
                                             NewDT.Rows(inscnt - 1)(val) = val1
                                         Else
                                             If ByVM = True Then
-                                                NewDT.Rows.Add(HostName, VMName, "", d, val1)
+                                                NewDT.Rows.Add(HostName, VMName, "", d).Item(val) = val1
                                             Else
-                                                NewDT.Rows.Add(HostName, "", d, val1)
+                                                NewDT.Rows.Add(HostName, "", d).Item(val) = val1
                                             End If
 
                                             inscnt = inscnt + 1

@@ -152,12 +152,12 @@ Partial Public Class PerformanceReport
                                                 Else
                                                     If boolVMReport = True Then
                                                         ' Rows.Add fills columns by position, so the value
-                                                        ' order must match the column order built above. The
-                                                        ' VM Name value is present only when that column was
-                                                        ' added.
-                                                        dtSummary1.Rows.Add(hostname, VMNAME, Instanceval.InstanceName, list, value)
+                                                        ' order must match the column order built above; the
+                                                        ' average goes into its counter's column. The VM Name
+                                                        ' value is present only when that column was added.
+                                                        dtSummary1.Rows.Add(hostname, VMNAME, Instanceval.InstanceName, list).Item(val) = value
                                                     Else
-                                                        dtSummary1.Rows.Add(hostname, Instanceval.InstanceName, list, value)
+                                                        dtSummary1.Rows.Add(hostname, Instanceval.InstanceName, list).Item(val) = value
                                                     End If
                                                     counter = counter + 1
                                                 End If
@@ -217,9 +217,9 @@ Partial Public Class PerformanceReport
                                             dtSummary1.Rows(counter - 1)(val) = value
                                         Else
                                             If boolVMReport = True Then
-                                                dtSummary1.Rows.Add(hostname, VMNAME, String.Empty, list, value)
+                                                dtSummary1.Rows.Add(hostname, VMNAME, String.Empty, list).Item(val) = value
                                             Else
-                                                dtSummary1.Rows.Add(hostname, String.Empty, list, value)
+                                                dtSummary1.Rows.Add(hostname, String.Empty, list).Item(val) = value
                                             End If
                                             counter = counter + 1
                                         End If

@@ -206,9 +206,9 @@ Partial Public Class PerformanceReport
                                                 summaryTable.Rows(rowCount - 1)(columnName) = value
                                             Else
                                                 If includeVm = True Then
-                                                    summaryTable.Rows.Add(currentHost, currentVm, instance, dayText, value)
+                                                    summaryTable.Rows.Add(currentHost, currentVm, instance, dayText).Item(columnName) = value
                                                 Else
-                                                    summaryTable.Rows.Add(currentHost, instance, dayText, value)
+                                                    summaryTable.Rows.Add(currentHost, instance, dayText).Item(columnName) = value
                                                 End If
                                                 rowCount = rowCount + 1
                                             End If
@@ -280,9 +280,9 @@ Partial Public Class PerformanceReport
                                             summaryTable.Rows(rowCount - 1)(counterColumn) = avgValue
                                         Else
                                             If includeVm = True Then
-                                                summaryTable.Rows.Add(currentHost, currentVm, "", dayLabel, avgValue)
+                                                summaryTable.Rows.Add(currentHost, currentVm, "", dayLabel).Item(counterColumn) = avgValue
                                             Else
-                                                summaryTable.Rows.Add(currentHost, "", dayLabel, avgValue)
+                                                summaryTable.Rows.Add(currentHost, "", dayLabel).Item(counterColumn) = avgValue
                                             End If
                                             rowCount = rowCount + 1
                                         End If

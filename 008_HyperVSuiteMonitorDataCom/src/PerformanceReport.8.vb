@@ -154,9 +154,9 @@ Partial Public Class PerformanceReport
 
                                         Else
                                             If isVm = True Then
-                                                summaryTable.Rows.Add(currentHost, currentVm, instanceName, recordedTime, counterValue)
+                                                summaryTable.Rows.Add(currentHost, currentVm, instanceName, recordedTime).Item(columnName) = counterValue
                                             Else
-                                                summaryTable.Rows.Add(currentHost, instanceName, recordedTime, counterValue)
+                                                summaryTable.Rows.Add(currentHost, instanceName, recordedTime).Item(columnName) = counterValue
                                             End If
 
                                             rowCount = rowCount + 1
@@ -222,9 +222,9 @@ Partial Public Class PerformanceReport
 
                                     Else
                                         If isVm = True Then
-                                            summaryTable.Rows.Add(currentHost, currentVm, String.Empty, recordedTime, counterValue)
+                                            summaryTable.Rows.Add(currentHost, currentVm, String.Empty, recordedTime).Item(columnName) = counterValue
                                         Else
-                                            summaryTable.Rows.Add(currentHost, String.Empty, recordedTime, counterValue)
+                                            summaryTable.Rows.Add(currentHost, String.Empty, recordedTime).Item(columnName) = counterValue
                                         End If
 
                                         rowCount = rowCount + 1

@@ -154,13 +154,11 @@ ByVal sourceTable As String, ByVal halfHours As List(Of String))
                                                     dtReport.Rows(intRowCount - 1)(instCounterColumn) = PerfValue
                                                 Else
                                                     If isVMReport = True Then
-                                                        ' Values are positional. The counter value fills the
-                                                        ' first column after the half-hour column, so the
-                                                        ' argument count must match the columns: five for VM
-                                                        ' reports, four for host reports.
-                                                        dtReport.Rows.Add(instHostName, instVMName, insCounter.InstanceName, strHalfHour, PerfValue)
+                                                        ' Values are positional up to the half-hour column;
+                                                        ' the counter value goes into its own column.
+                                                        dtReport.Rows.Add(instHostName, instVMName, insCounter.InstanceName, strHalfHour).Item(instCounterColumn) = PerfValue
                                                     Else
-                                                        dtReport.Rows.Add(instHostName, insCounter.InstanceName, strHalfHour, PerfValue)
+                                                        dtReport.Rows.Add(instHostName, insCounter.InstanceName, strHalfHour).Item(instCounterColumn) = PerfValue
                                                     End If
 
                                                     intRowCount = intRowCount + 1
@@ -231,9 +229,9 @@ ByVal sourceTable As String, ByVal halfHours As List(Of String))
                                             dtReport.Rows(intRowCount - 1)(instCounterColumn) = PerfValue
                                         Else
                                             If isVMReport = True Then
-                                                dtReport.Rows.Add(instHostName, instVMName, String.Empty, strHalfHour, PerfValue)
+                                                dtReport.Rows.Add(instHostName, instVMName, String.Empty, strHalfHour).Item(instCounterColumn) = PerfValue
                                             Else
-                                                dtReport.Rows.Add(instHostName, String.Empty, strHalfHour, PerfValue)
+                                                dtReport.Rows.Add(instHostName, String.Empty, strHalfHour).Item(instCounterColumn) = PerfValue
                                             End If
 
                                             intRowCount = intRowCount + 1

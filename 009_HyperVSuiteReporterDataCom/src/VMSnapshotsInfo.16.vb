@@ -132,17 +132,17 @@ Partial Public Class VMSnapshotsInfo
                                 Dim uint16Number As UInt16 = 0
 
 
+                                ' Clears the values from the previous virtual machine so its
+                                ' replication details do not carry over to this one.
+                                strReplicationHealth = String.Empty
+                                strReplicationState = String.Empty
+                                strReplicationLastSyncTime = String.Empty
+                                strReplicationType = String.Empty
+                                strCurrentPrimaryServer = String.Empty
+                                strCurrentReplicaServer = String.Empty
+                                strCurrentReplicationPath = String.Empty
+                                strCurrentReplicationPort = String.Empty
                                 If Not IsNothing(objSnapshots) Then
-                                    ' Clears the values from the previous virtual machine so its
-                                    ' replication details do not carry over to this one.
-                                    strReplicationHealth = String.Empty
-                                    strReplicationState = String.Empty
-                                    strReplicationLastSyncTime = String.Empty
-                                    strReplicationType = String.Empty
-                                    strCurrentPrimaryServer = String.Empty
-                                    strCurrentReplicaServer = String.Empty
-                                    strCurrentReplicationPath = String.Empty
-                                    strCurrentReplicationPort = String.Empty
                                     For Each strSnapshot As ManagementBaseObject In objSnapshots
 
                                         objVMSnapshotsRecordset.AddNew()

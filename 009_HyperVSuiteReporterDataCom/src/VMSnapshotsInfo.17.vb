@@ -191,6 +191,7 @@ Partial Public Class VMSnapshotsInfo
                                     objtmpLogRs("Host Name") = strHostName
                                     objtmpLogRs("VM Name") = strVMName
                                     objtmpLogRs("Snapshot Name") = ""
+                                    strOperatingSystemShutdown = "" : strTimeSynchronization = "" : strDataExchange = "" : strHeartBeat = "" : strBackUP = ""
                                     objtmpLogRs("Operating system shutdown") = strOperatingSystemShutdown
                                     objtmpLogRs("Time synchronization") = strTimeSynchronization
                                     objtmpLogRs("Data Exchange") = strDataExchange
@@ -381,7 +382,7 @@ Partial Public Class VMSnapshotsInfo
                                         HyperVCommonUtilities.VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapshotname, objScope, strAutomaticStartAction, dtmAutomaticStartDelay, strAutomaticStopAction, strVMManagementOID, strSmartPagingFileLocation, strManageItemInheritedSettingFrom)
 
                                         objtmpLogRs("Automatic Start Action") = strAutomaticStartAction
-                                        objtmpLogRs("Automatic Start Delay") = dtmAutomaticStartDelay.Seconds.ToString & " Seconds"
+                                        objtmpLogRs("Automatic Start Delay") = CLng(dtmAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
                                         objtmpLogRs("Automatic Stop Action") = strAutomaticStopAction
                                         objtmpLogRs("Smart Paging File Location") = strSmartPagingFileLocation
                                         objtmpLogRs("Status Recorded as on") = Date.Now
@@ -393,8 +394,9 @@ Partial Public Class VMSnapshotsInfo
                                     objtmpLogRs("Host Name") = strHostName
                                     objtmpLogRs("VM Name") = strVMName
                                     objtmpLogRs("Snapshot Name") = ""
+                                    strAutomaticStartAction = "" : strAutomaticStopAction = "" : dtmAutomaticStartDelay = TimeSpan.Zero : strSmartPagingFileLocation = ""
                                     objtmpLogRs("Automatic Start Action") = strAutomaticStartAction
-                                    objtmpLogRs("Automatic Start Delay") = dtmAutomaticStartDelay.Seconds.ToString & " Seconds"
+                                    objtmpLogRs("Automatic Start Delay") = CLng(dtmAutomaticStartDelay.TotalSeconds).ToString & " Seconds"
                                     objtmpLogRs("Automatic Stop Action") = strAutomaticStopAction
                                     objtmpLogRs("Smart Paging File Location") = strSmartPagingFileLocation
                                     objtmpLogRs("Status Recorded as on") = Date.Now

@@ -362,11 +362,11 @@ Partial Public Class VMSnapshotsInfo
                                             intRowIndex += 1
                                         End If
                                         If intRowIndex < dtAllConfigInfo.Rows.Count Then
-                                            dtAllConfigInfo.Rows(intRowIndex).Item("Management Actions") = "Automatic Start Delay =" & startDelayTimeSpan.Seconds.ToString & " Seconds"
+                                            dtAllConfigInfo.Rows(intRowIndex).Item("Management Actions") = "Automatic Start Delay =" & CLng(startDelayTimeSpan.TotalSeconds).ToString & " Seconds"
                                             intRowIndex += 1
                                         Else
                                             dtAllConfigInfo.Rows.Add()
-                                            dtAllConfigInfo.Rows(intRowIndex).Item("Management Actions") = "Automatic Start Delay =" & startDelayTimeSpan.Seconds.ToString & " Seconds"
+                                            dtAllConfigInfo.Rows(intRowIndex).Item("Management Actions") = "Automatic Start Delay =" & CLng(startDelayTimeSpan.TotalSeconds).ToString & " Seconds"
                                             intRowIndex += 1
                                         End If
                                         If intRowIndex < dtAllConfigInfo.Rows.Count Then

@@ -382,7 +382,7 @@ NextVMResultinSnapshotsReport:
 
                                     oADODBRecordsetTable("Automatic Start Action") = strAutoStartActionName
 
-                                    oADODBRecordsetTable("Automatic Start Delay") = strAutoStartActionDelay.Seconds.ToString + " Seconds"
+                                    oADODBRecordsetTable("Automatic Start Delay") = CLng(strAutoStartActionDelay.TotalSeconds).ToString + " Seconds"
                                     oADODBRecordsetTable("Automatic Stop Action") = strAutoStopActionName
                                     oADODBRecordsetTable("Smart Paging File Location") = strSmartPagingFilePath
                                     oADODBRecordsetTable("Status Recorded as on") = Date.Now
@@ -399,7 +399,7 @@ NextVMResultinSnapshotsReport:
                                 oADODBRecordsetTable("VM Name") = strVMName
                                 oADODBRecordsetTable("Snapshot Name") = ""
                                 oADODBRecordsetTable("Automatic Start Action") = strAutoStartActionName
-                                oADODBRecordsetTable("Automatic Start Delay") = strAutoStartActionDelay.Seconds.ToString + " Seconds"
+                                oADODBRecordsetTable("Automatic Start Delay") = CLng(strAutoStartActionDelay.TotalSeconds).ToString + " Seconds"
                                 oADODBRecordsetTable("Automatic Stop Action") = strAutoStopActionName
                                 oADODBRecordsetTable("Smart Paging File Location") = strSmartPagingFilePath
                                 oADODBRecordsetTable("Status Recorded as on") = Date.Now

@@ -455,11 +455,11 @@ Partial Public Class VMSnapshotsInfo
                                     End If
 
                                     If cntRow < dtConsolidate.Rows.Count Then
-                                        dtConsolidate.Rows(cntRow).Item("Management Actions") = "Automatic Start Delay =" + autoStartDelay.Seconds.ToString() + " Seconds"
+                                        dtConsolidate.Rows(cntRow).Item("Management Actions") = "Automatic Start Delay =" + CLng(autoStartDelay.TotalSeconds).ToString() + " Seconds"
                                         cntRow = cntRow + 1
                                     Else
                                         dtConsolidate.Rows.Add()
-                                        dtConsolidate.Rows(cntRow).Item("Management Actions") = "Automatic Start Delay =" + autoStartDelay.Seconds.ToString() + " Seconds"
+                                        dtConsolidate.Rows(cntRow).Item("Management Actions") = "Automatic Start Delay =" + CLng(autoStartDelay.TotalSeconds).ToString() + " Seconds"
                                         cntRow = cntRow + 1
                                     End If
                                     If cntRow < dtConsolidate.Rows.Count Then

@@ -181,13 +181,13 @@ Partial Public Class VMSnapshotsInfo
                                                                     Dim strSample As String = ""
                                                                     Dim nIndexOfSnapshot As UInt16 = 0
 
+                                                                    replicationHealth = String.Empty
+                                                                    state = String.Empty
+                                                                    replicationMode = String.Empty
+                                                                    lastApplied = String.Empty
+                                                                    currentPrimaryServer = String.Empty
+                                                                    currentReplicaServer = String.Empty
                                                                     If Not (IsNothing(objSnapshots)) Then
-                                                                        replicationHealth = String.Empty
-                                                                        state = String.Empty
-                                                                        replicationMode = String.Empty
-                                                                        lastApplied = String.Empty
-                                                                        currentPrimaryServer = String.Empty
-                                                                        currentReplicaServer = String.Empty
 
                                                                         For Each objSnapshot In objSnapshots
                                                                             adoRSSource.AddNew()

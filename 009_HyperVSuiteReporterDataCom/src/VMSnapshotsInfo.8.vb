@@ -220,6 +220,7 @@ Partial Public Class VMSnapshotsInfo
                                                                 rsCommon3("Host Name") = strHostComputerName
                                                                 rsCommon3("VM Name") = VMName1
                                                                 rsCommon3("Snapshot Name") = ""
+                                                                SnapshotOSshutdown = "" : SnapshotTimeSynchronization = "" : SnapshotDataExchange = "" : SnapshotHeartbeat = "" : SnaphotBackup = ""
                                                                 rsCommon3("Operating system shutdown") = SnapshotOSshutdown
                                                                 rsCommon3("Time synchronization") = SnapshotTimeSynchronization
                                                                 rsCommon3("Data Exchange") = SnapshotDataExchange

@@ -226,7 +226,7 @@ Partial Public Class VMSnapshotsInfo
                                                                         HyperVCommonUtilities.VMSummaryInformation.GetSnapshotManagementActionsForV(strElementName, objNameSpace, strStartAction, tsStartDelay, strStopAction, strReserved, strPagingFileLocation, strExtraInfo)
 
                                                                         objInsertRs("Automatic Start Action") = strStartAction
-                                                                        objInsertRs("Automatic Start Delay") = tsStartDelay.Seconds.ToString & " Seconds"
+                                                                        objInsertRs("Automatic Start Delay") = CLng(tsStartDelay.TotalSeconds).ToString & " Seconds"
                                                                         objInsertRs("Automatic Stop Action") = strStopAction
                                                                         objInsertRs("Smart Paging File Location") = strPagingFileLocation
                                                                         ' The time is taken for each row, so rows from one
@@ -250,7 +250,7 @@ Partial Public Class VMSnapshotsInfo
 
 
                                                                     objInsertRs("Automatic Start Action") = strStartAction
-                                                                    objInsertRs("Automatic Start Delay") = tsStartDelay.Seconds.ToString & " Seconds"
+                                                                    objInsertRs("Automatic Start Delay") = CLng(tsStartDelay.TotalSeconds).ToString & " Seconds"
                                                                     objInsertRs("Automatic Stop Action") = strStopAction
                                                                     objInsertRs("Smart Paging File Location") = strPagingFileLocation
                                                                     objInsertRs("Status Recorded as on") = Datetime.Now()

@@ -55,7 +55,9 @@ Public Class AboutDialog
 
     Private Sub ShowState()
         lblProduct.Text = LicenseManager.gstrProductLongName & Environment.NewLine & "Version " & LicenseManager.gstrProductVersion
-        If String.IsNullOrEmpty(m_Evaluation.LicenseType) Then
+        ' CheckState's 3 to 6 are the licence files that Evaluation refuses (not configured, no
+        ' licence type, another product or another version).
+        If String.IsNullOrEmpty(m_Evaluation.LicenseType) OrElse m_Evaluation.CheckState(LicenseManager.gstrProductShortName, LicenseManager.gstrProductVersion) >= 3 Then
             lblLicense.Text = "Not licensed"
         ElseIf m_Evaluation.LicenseType = "Evaluation Copy" Then
             lblLicense.Text = If(LicenseManager.gbExceed, "Evaluation period expired", "Evaluation: day " & m_Evaluation.GetNthDay() & " of " & m_Evaluation.GetTotalPeriod())
