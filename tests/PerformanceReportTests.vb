@@ -90,9 +90,10 @@ Public Class PerformanceReportTests
     ''' instance, worked out by hand from the rows; the other instance adds 1, the second host or VM
     ''' 1000, the second counter half a unit; NaN stands for the code's row of zeros for a period
     ''' without rows. The first host's or VM's first counter has no value: empty, or 0 in the types
-    ''' with rows of zeros (astrNoRows). Each non-zero row gives the period and the value of each counter in Valuelist
-    ''' when blnValuelist is set (strValuePrefix and the period in brackets for raw data). Then a month
-    ''' without rows gives astrNoRows per host or VM (the code's rows of zeros, without instance).
+    ''' with rows of zeros (astrNoRows). Each non-zero row gives the period and the value of each
+    ''' counter in Valuelist when blnValuelist is set (strValuePrefix and the period in brackets for
+    ''' raw data). Then a month without rows gives astrNoRows per host or VM (the code's rows of zeros,
+    ''' without instance).
     ''' </summary>
     Private Sub Check(ByVal strType As String, ByVal dtEnd As Date, ByVal aSlots As (Label As String, Value As Double)(), ByVal blnValuelist As Boolean,
                       ByVal astrNoRows As String(), Optional ByVal blnInstanceFirst As Boolean = False, Optional ByVal strValuePrefix As String = Nothing)
