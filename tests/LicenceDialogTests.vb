@@ -97,6 +97,55 @@ Public Class LicenceDialogTests
     End Sub
 
     <Fact>
+    Public Sub AboutChangesTheDataFolderAndCopiesTheSettingsIntoIt()
+        ' The data folder is a product-named folder (a Windows path, which MONO_IOMAP maps); the
+        ' user picks a folder inside it and confirms the copy of the settings.
+        Dim strRoot As String = UseNewDataFolder()
+        Dim strOld As String = strRoot & "\" & LONG_NAME
+        Directory.CreateDirectory(Path.Combine(strOld, "Settings"))
+        File.WriteAllText(Path.Combine(strOld, "Settings", "Task.xml"), "task")
+        ProductConfiguration.ConfigurationManager.ProductConfig.CommonAppPath = strOld
+        ProductConfiguration.ConfigurationManager.Serialize()
+        Hyper_V_Suite_Common.mGlob.RefreshConfigurationData()
+        InstallEvaluation()
+        Hyper_V_Suite_Common.mGlob.CommonAppDataPath = m_Folder
+        Dim tmrAbout As New Timer With {.Interval = 100}, tmrDialogs As New Timer With {.Interval = 100}
+        AddHandler tmrAbout.Tick, Sub()
+                                      Dim frmAbout As Dialogs.AboutDialog = Application.OpenForms.OfType(Of Dialogs.AboutDialog)().FirstOrDefault()
+                                      If frmAbout Is Nothing Then Return
+                                      tmrAbout.Stop()
+                                      frmAbout.cmdChangeFolder.PerformClick()
+                                      frmAbout.Close()
+                                  End Sub
+        ' Mono's folder browser is answered with the folder "Backup" inside the data folder, the
+        ' settings dialog with OK (copy).
+        AddHandler tmrDialogs.Tick, Sub()
+                                        For Each frm As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                            Dim objBrowser As Object = frm.GetType().GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(frm)
+                                            If TypeOf objBrowser Is FolderBrowserDialog Then
+                                                GetType(FolderBrowserDialog).GetField("selectedPath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(objBrowser, Path.Combine(strOld, "Backup"))
+                                                frm.DialogResult = DialogResult.OK
+                                            ElseIf TypeOf frm Is Hyper_V_Suite_Common.Dialogs.SettingsCopierConfirmationDialog Then
+                                                frm.DialogResult = DialogResult.OK
+                                            End If
+                                        Next
+                                    End Sub
+        tmrDialogs.Start()
+        tmrAbout.Start()
+        Try
+            Assert.Empty(AnswerMessageBoxes(Sub() Hyper_V_Suite_Common.mGlob.ShowAboutDialog(Nothing, Nothing)))
+        Finally
+            tmrAbout.Dispose()
+            tmrDialogs.Dispose()
+        End Try
+        ' The new folder holds the settings, and no copy of itself.
+        Dim strNew As String = Path.Combine(strOld, "Backup", LONG_NAME)
+        Assert.Equal(strNew, Hyper_V_Suite_Common.mGlob.CommonUserDataPath)
+        Assert.Equal("task", File.ReadAllText(Path.Combine(strNew, "Settings", "Task.xml")))
+        Assert.False(Directory.Exists(Path.Combine(strNew, "Backup", LONG_NAME)))
+    End Sub
+
+    <Fact>
     Public Sub RegisterRefusesAKeyThatIsNotForThisProduct()
         InstallEvaluation()
         Dim arrBefore As Byte()() = LicenceFiles()

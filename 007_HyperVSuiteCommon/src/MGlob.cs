@@ -2231,8 +2231,6 @@ namespace Hyper_V_Suite_Common
 				}
 				Environment.CurrentDirectory = CommonUserDataPath;
 				var directoryInfo = new DirectoryInfo(CommonUserDataPath);
-				// This flag is computed but not used in the decision below.
-				var flag = directoryInfo.FullName.StartsWith(new DirectoryInfo(oldPath).FullName + "\\");
 				// Settings are offered for copying only when the folder really changed and the old
 				// folder is a product-named folder. This guards against moving an arbitrary parent
 				// directory's contents.
@@ -2354,6 +2352,11 @@ namespace Hyper_V_Suite_Common
 				for (var i = 0; i < array2.Length; i++)
 				{
 					var directoryInfo = array2[i];
+					// The new data folder may lie inside the old one: it is not copied into itself.
+					if (directoryInfo.FullName.Equals(new DirectoryInfo(CommonUserDataPath).FullName, StringComparison.InvariantCultureIgnoreCase))
+					{
+						continue;
+					}
 					try
 					{
 						// Each subdirectory is created under the destination and processed
