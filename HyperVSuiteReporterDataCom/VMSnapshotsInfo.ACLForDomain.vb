@@ -13,7 +13,7 @@ Partial Public Class VMSnapshotsInfo
     ''' when EnumMode is 0, otherwise tblADServers), mode 1 from the domain summary list, and mode 2
     ''' from the profile list.
     ''' </summary>
-    Private Overloads Sub GetSnapshotsACLReport(ByVal mintReportMode As Short, ByVal strConnectionString As String)
+    Private Overloads Sub GetSnapshotsACLReport(ByVal intScanOption As Short, ByVal strReportDBName As String)
         Dim cn As Object = Nothing
         Dim rs As Object = Nothing
         Dim rs2 As Object = Nothing
@@ -37,20 +37,20 @@ Partial Public Class VMSnapshotsInfo
             Dim intLoopVar As Integer
             objConMgr = modConMgr.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             strCnCriteria = "[Domain Name] = " & mGlob.Quotes(mstrDomainName)
-            If mintReportMode = 0 Then
+            If intScanOption = 0 Then
                 If Me.EnumMode = 0 Then
-                    Call modHyperVFunctions.GetComputersInDomain(mstrDomainName, strConnectionString, "Snapshots", Me.TimeStamp)
-                    strDomainName = strConnectionString
+                    Call modHyperVFunctions.GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", Me.TimeStamp)
+                    strDomainName = strReportDBName
                     strTableName = Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
-                    strDomainName = strConnectionString
+                    strDomainName = strReportDBName
                     strTableName = Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
-            ElseIf mintReportMode = 1 Then
-                strDomainName = strConnectionString
+            ElseIf intScanOption = 1 Then
+                strDomainName = strReportDBName
                 strTableName = Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
-            ElseIf mintReportMode = 2 Then
-                strDomainName = strConnectionString
+            ElseIf intScanOption = 2 Then
+                strDomainName = strReportDBName
                 strTableName = Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' Profile mode also restricts the hosts to the current profile's name.
                 strCnCriteria = strCnCriteria & " AND [Profile Name] = " & mGlob.Quotes(mstrProfileName)
@@ -58,7 +58,7 @@ Partial Public Class VMSnapshotsInfo
             strSql = "SELECT * from " & strTableName & " WHERE " & strCnCriteria
             ' The count uses the same table and criteria as strSql, so the progress maximum
             ' matches the number of hosts read.
-            Dim intRecordCount As Integer = modHyperVFunctions.GetRecordCount(strTableName, strConnectionString, "Snapshots", strCnCriteria)
+            Dim intRecordCount As Integer = modHyperVFunctions.GetRecordCount(strTableName, strReportDBName, "Snapshots", strCnCriteria)
             objProcessingDlg.SetMaxProgressBarValue(intRecordCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
             intLoopVar = 0
@@ -75,18 +75,18 @@ Partial Public Class VMSnapshotsInfo
             Dim vmSnapDetail() As Management.ManagementBaseObject
             Dim winVersion As String = String.Empty
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnstatus = mGlob.OpenConnection(cn, strConnectionString)
+                blnstatus = mGlob.OpenConnection(cn, strReportDBName)
                 ' The "where 1=2" filter opens an empty recordset whose only use is appending rows
                 ' to tblSnapshotsACLInfo.
                 blnstatus2 = mGlob.OpenRecordSet(rs2, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsACLInfo where 1=2", cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' The host list is read on its own connection, cn2, apart from cn, which carries
                 ' the inserts.
-                blnstatus3 = mGlob.OpenConnection(cn2, strConnectionString)
+                blnstatus3 = mGlob.OpenConnection(cn2, strReportDBName)
                 blnstatus4 = mGlob.OpenRecordSet(rs, strSql, cn2, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
-                blnstatus = mGlob.OpenDBConnectionEx(cn, strConnectionString)
+                blnstatus = mGlob.OpenDBConnectionEx(cn, strReportDBName)
                 blnstatus2 = mGlob.OpenRecordsetEx(cn, rs2, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsACLInfo where 1=2")
-                blnstatus3 = mGlob.OpenDBConnectionEx(cn2, strConnectionString)
+                blnstatus3 = mGlob.OpenDBConnectionEx(cn2, strReportDBName)
                 blnstatus4 = mGlob.OpenRecordsetEx(cn2, rs, strSql)
             End If
             If blnstatus Then
@@ -243,12 +243,12 @@ Partial Public Class VMSnapshotsInfo
                                             End If
                                         End If
                                     Else
-                                        modHyperVFunctions.SetErrorInfo(strConnectionString, strPrefix, Me.mstrTabName, Me.mstrTabName, CInt(intErrCode), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", Me.TimeStamp)
+                                        modHyperVFunctions.SetErrorInfo(strReportDBName, strPrefix, Me.mstrTabName, Me.mstrTabName, CInt(intErrCode), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", Me.TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     ' Any failure for one host is logged against that host, and
                                     ' the loop goes on to the next one.
-                                    modHyperVFunctions.SetErrorInfo(strConnectionString, strPrefix, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", Me.TimeStamp)
+                                    modHyperVFunctions.SetErrorInfo(strReportDBName, strPrefix, Me.mstrTabName, Me.mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", Me.TimeStamp)
                                 End Try
                                 ' Progress advances for skipped and failed hosts too, so the bar
                                 ' still reaches intRecordCount.

@@ -8,7 +8,7 @@ Partial Public Class VMSnapshotsInfo
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
     'This procedure collects Snapshots Configuration related information.
-    Private Sub GetSnapshotsReport(ByVal intEntityType As Int16, ByVal strReportDBName As String)
+    Private Sub GetSnapshotsAllInfo(ByVal intScanOption As Int16, ByVal strReportDBName As String)
         Dim strEntityName As String
         Dim strDBTableName As String = String.Empty
         Dim intRecordCount As Integer
@@ -79,7 +79,7 @@ Partial Public Class VMSnapshotsInfo
             strFilter = "[Domain Name] = " & Hyper_V_Suite_Common.Quotes(mstrDomainName)
             ' Setting details based on the Reporting type selected
 
-            If intEntityType = 0 Then
+            If intScanOption = 0 Then
                 ' With EnumMode 0 the server table is first filled from the domain. This must
                 ' happen before GetRecordCount and the select below, because both read that table.
                 If EnumMode = 0 Then
@@ -90,10 +90,10 @@ Partial Public Class VMSnapshotsInfo
                     strEntityName = strReportDBName
                     strDBTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
-            ElseIf intEntityType = 1 Then
+            ElseIf intScanOption = 1 Then
                 strEntityName = strReportDBName
                 strDBTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
-            ElseIf intEntityType = 2 Then
+            ElseIf intScanOption = 2 Then
                 strEntityName = strReportDBName
                 strDBTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' Every table is filtered on the domain name, and only the profile list is

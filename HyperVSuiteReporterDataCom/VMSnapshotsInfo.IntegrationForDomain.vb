@@ -15,7 +15,7 @@ Partial Public Class VMSnapshotsInfo
     ''' For each listed host that answers a ping and hosts virtual machines, writes one row per VM
     ''' snapshot with its integration-service settings into tblSnapshotIntegrationInfo.
     ''' </summary>
-    Private Sub GetSnapshotsIntegrationReport(ByVal intScanType As Short, ByVal strDBPath As String)
+    Private Sub GetSnapshotsIntegrationReport(ByVal intScanOption As Short, ByVal strReportDBName As String)
         Dim strDBName As String
         Dim blnBlank As Boolean
         Dim blnOpened As Boolean
@@ -57,48 +57,48 @@ Partial Public Class VMSnapshotsInfo
             strQuery1 = "[Domain Name] = " & Quotes(mstrDomainName)
             ' Scan type 0 reads tblServers, or tblADServers when EnumMode is not 0. Type 1 reads
             ' tblDomainSummaryHostsList, and type 2 reads tblProfileComputerList restricted to the
-            ' profile in el.
-            If intScanType = 0 Then
+            ' profile in mstrScanProfileName.
+            If intScanOption = 0 Then
                 If EnumMode = 0 Then
                     ' With EnumMode 0, the domain's computers are collected into the database
                     ' before the server table is read.
-                    DataCollectionUtils.GetComputersInDomain(mstrDomainName, strDBPath, "Snapshots", TimeStamp)
-                    strDBName = strDBPath
+                    DataCollectionUtils.GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", TimeStamp)
+                    strDBName = strReportDBName
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
-                    strDBName = strDBPath
+                    strDBName = strReportDBName
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
-            ElseIf intScanType = 1 Then
+            ElseIf intScanOption = 1 Then
 
-                strDBName = strDBPath
+                strDBName = strReportDBName
                 strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
-            ElseIf intScanType = 2 Then
+            ElseIf intScanOption = 2 Then
 
-                strDBName = strDBPath
+                strDBName = strReportDBName
                 strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                strQuery1 = strQuery1 & " AND [Profile Name] = " & Quotes(el)
+                strQuery1 = strQuery1 & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
             strQuery2 = "SELECT * from " & strTableName & " WHERE " & strQuery1
             ' The row count sets the progress bar maximum. lngCurrentRow starts at 0 and goes up
             ' once per host row, so 12 rows finish at 12 of 12.
-            lngRowCount1 = DataCollectionUtils.GetRecordCount(strTableName, strDBPath, "Snapshots", strQuery1)
+            lngRowCount1 = DataCollectionUtils.GetRecordCount(strTableName, strReportDBName, "Snapshots", strQuery1)
             objProcessingDlg.SetMaxProgressBarValue(lngRowCount1)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngCurrentRow, lngRowCount1)
             ' Two connections are opened: one reads the host list forward-only and read-only, and
             ' the other appends to tblSnapshotIntegrationInfo.
             If ADConnectionManager.BackEndDatabase = BackEndDatabase.MicrosoftAccessFile Then
-                blnOpened = mGlob.OpenConnection(cmdOutput, strDBPath)
+                blnOpened = mGlob.OpenConnection(cmdOutput, strReportDBName)
                 ' The "where 1=2" filter matches no rows, so this opens an empty recordset that
                 ' exposes only the table's columns. It is used just to append new snapshot rows.
                 blnOpen = mGlob.OpenRecordSet(rsCommon3, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2", cmdOutput, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                blnOpened1 = mGlob.OpenConnection(cmdOutput2, strDBPath)
+                blnOpened1 = mGlob.OpenConnection(cmdOutput2, strReportDBName)
                 blnOpen1 = mGlob.OpenRecordSet(rsCommon2, strQuery2, cmdOutput2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                blnOpened = mGlob.OpenDBConnectionEx(cmdOutput, strDBPath)
+                blnOpened = mGlob.OpenDBConnectionEx(cmdOutput, strReportDBName)
                 blnOpen = mGlob.OpenRecordsetEx(cmdOutput, rsCommon3, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo where 1=2")
-                blnOpened1 = mGlob.OpenDBConnectionEx(cmdOutput2, strDBPath)
+                blnOpened1 = mGlob.OpenDBConnectionEx(cmdOutput2, strReportDBName)
                 blnOpen1 = mGlob.OpenRecordsetEx(cmdOutput2, rsCommon2, strQuery2)
             End If
             ' Each recordset and connection is closed only if its own open succeeded, in the
@@ -237,10 +237,10 @@ Partial Public Class VMSnapshotsInfo
                                     Else
                                         ' Only a failed ping lands here. The ping time is passed
                                         ' in the error-number position.
-                                        DataCollectionUtils.SetErrorInfo(strDBPath, strHostComputerName, mstrTabName, mstrTabName, CInt(lngPingTime), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
+                                        DataCollectionUtils.SetErrorInfo(strReportDBName, strHostComputerName, mstrTabName, mstrTabName, CInt(lngPingTime), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
                                     End If
                                 Catch ex As Exception
-                                    DataCollectionUtils.SetErrorInfo(strDBPath, strHostComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
+                                    DataCollectionUtils.SetErrorInfo(strReportDBName, strHostComputerName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport", "Snapshots", TimeStamp)
                                 End Try
                                 ' Advancing the counter and calling MoveNext sit outside the
                                 ' per-host Try. A host that throws still moves the loop on;

@@ -5,7 +5,7 @@ Imports System.Management
 Partial Public Class VMSnapshotsInfo
     Inherits DataCollectionBase
 
-    Private Sub GetSnapshotsManagementReport(ByVal intSourceType As Short, ByVal strDBConnection As String)
+    Private Sub GetSnapshotsManagementReport(ByVal intScanOption As Short, ByVal strReportDBName As String)
         Dim blnInsertConnOpen As Boolean
         Dim blnReadConnOpen As Boolean
         Dim enmConnStatus As ConMGRConnectionStatus
@@ -50,34 +50,34 @@ Partial Public Class VMSnapshotsInfo
 
             ' Source type 0 reads the domain server list, 1 the domain summary host list, and 2 a
             ' profile's computer list. Each table is prefixed for this report and timestamp.
-            If intSourceType = 0 Then
+            If intScanOption = 0 Then
                 If EnumMode = 0 Then
                     'Enumration based on the domain
-                    GetComputersInDomain(mstrDomainName, strDBConnection, "Snapshots", TimeStamp)
-                    strConnection = strDBConnection
+                    GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", TimeStamp)
+                    strConnection = strReportDBName
                     strTableName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
                     'Enumeration based on the AD  OU 
 
-                    strConnection = strDBConnection
+                    strConnection = strReportDBName
                     strTableName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
-            ElseIf intSourceType = 1 Then
-                strConnection = strDBConnection
+            ElseIf intScanOption = 1 Then
+                strConnection = strReportDBName
                 strTableName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
-            ElseIf intSourceType = 2 Then
-                strConnection = strDBConnection
+            ElseIf intScanOption = 2 Then
+                strConnection = strReportDBName
                 strTableName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' Profile lists hold rows for several profiles, so the rows are narrowed further
                 ' to the current profile.
-                strWhere = strWhere & " AND [Profile Name] = " & mGlob.Quotes(el)
+                strWhere = strWhere & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
             End If
 
             strSQL = "SELECT * from " & strTableName & " WHERE " & strWhere
 
             ' Counted with the same table and filter as the SELECT, so the progress bar maximum
             ' matches the number of rows the loop reads.
-            intTotal = GetRecordCount(strTableName, strDBConnection, "Snapshots", strWhere)
+            intTotal = GetRecordCount(strTableName, strReportDBName, "Snapshots", strWhere)
 
             objProcessingDlg.SetMaxProgressBarValue(intTotal)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & _
@@ -89,7 +89,7 @@ Partial Public Class VMSnapshotsInfo
             ' close calls at the end follow the same backend test, so each object is closed by the
             ' matching call.
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.CDatabaseMode.AccessDatabase Then
-                blnInsertConnOpen = mGlob.OpenConnection(objInsertConn, strDBConnection)
+                blnInsertConnOpen = mGlob.OpenConnection(objInsertConn, strReportDBName)
                 ' The "where 1=2" query returns no rows. It opens an empty recordset with the
                 ' table's columns, used only to append new snapshot rows.
                 blnInsertRsOpen = mGlob.OpenRecordSet(objInsertRs, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & _
@@ -97,19 +97,19 @@ Partial Public Class VMSnapshotsInfo
                  mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 
 
-                blnReadConnOpen = mGlob.OpenConnection(objReadConn, strDBConnection)
+                blnReadConnOpen = mGlob.OpenConnection(objReadConn, strReportDBName)
                 blnReadRsOpen = mGlob.OpenRecordSet(objReadRs, strSQL, objReadConn, mGlob.CursorTypeEnum.adOpenForwardOnly, _
                             mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
 
-                blnInsertConnOpen = mGlob.OpenDBConnectionEx(objInsertConn, strDBConnection)
+                blnInsertConnOpen = mGlob.OpenDBConnectionEx(objInsertConn, strReportDBName)
                 ' Same empty insert recordset as in the Access branch, opened through the
                 ' non-Access calls.
                 blnInsertRsOpen = mGlob.OpenRecordsetEx(objInsertConn, objInsertRs, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & _
                 "tblSnapshotManagementInfo where 1=2")
 
 
-                blnReadConnOpen = mGlob.OpenDBConnectionEx(objReadConn, strDBConnection)
+                blnReadConnOpen = mGlob.OpenDBConnectionEx(objReadConn, strReportDBName)
                 blnReadRsOpen = mGlob.OpenRecordsetEx(objReadConn, objReadRs, strSQL)
 
             End If
@@ -272,13 +272,13 @@ Partial Public Class VMSnapshotsInfo
                                         ' Reached only when the host does not answer a ping. Hosts
                                         ' that answer but are not hosting computer systems, or
                                         ' whose WMI connection fails, write nothing.
-                                        SetErrorInfo(strDBConnection, strHostName, mstrTabName, mstrTabName, _
+                                        SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, _
                                         CInt(lngSuccess), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
 
                                     End If
 
                                 Catch ex As Exception
-                                    SetErrorInfo(strDBConnection, strHostName, mstrTabName, mstrTabName, _
+                                    SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, _
                                 Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                 End Try
 

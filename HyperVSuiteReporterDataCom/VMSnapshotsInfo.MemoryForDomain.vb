@@ -18,7 +18,7 @@ Partial Public Class VMSnapshotsInfo
     ' ## from the machines in the          ##
     ' ## speicified domain                 ##
     ' #######################################
-    Private Sub GetInfo(ByVal PassNumber As Short, ByVal strERDB As String)
+    Private Sub GetSnapshotsMemoryReport(ByVal intScanOption As Short, ByVal strReportDBName As String)
         Dim strTempDB As String
         Dim blnDBSrvOpened As Boolean
         Dim blnDBRptOpened As Boolean
@@ -64,34 +64,34 @@ Partial Public Class VMSnapshotsInfo
         Try
             strProfileClause = "[Domain Name] = " & Quotes(mstrDomainName)
 
-            ' PassNumber chooses the host list. Pass 0 uses all domain servers: tblServers when
+            ' intScanOption chooses the host list. Pass 0 uses all domain servers: tblServers when
             ' EnumMode is 0, otherwise tblADServers. Pass 1 uses the domain summary hosts. Pass 2
-            ' uses the profile's computers, also filtered by the profile name in el.
-            Select Case PassNumber
+            ' uses the profile's computers, also filtered by the profile name in mstrScanProfileName.
+            Select Case intScanOption
                 Case 0
                     If EnumMode = 0 Then
                         ' With EnumMode 0, the domain's computers must be written into tblServers
                         ' here, before that table is read below.
-                        GetComputersInDomain(mstrDomainName, strERDB, "Snapshots", TimeStamp)
-                        strTempDB = strERDB
+                        GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", TimeStamp)
+                        strTempDB = strReportDBName
                         strTempTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                     Else
-                        strTempDB = strERDB
+                        strTempDB = strReportDBName
                         strTempTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                     End If
                 Case 1
-                    strTempDB = strERDB
+                    strTempDB = strReportDBName
                     strTempTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
                 Case 2
-                    strTempDB = strERDB
+                    strTempDB = strReportDBName
                     strTempTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                    strProfileClause = strProfileClause & " AND [Profile Name] = " & Quotes(el)
+                    strProfileClause = strProfileClause & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End Select
 
             strTempQuery = "SELECT * from " & strTempTableName & " WHERE " & strProfileClause
             ' The maximum is counted with the same table and clause as the query, so each host row
             ' processed moves the bar one step.
-            lngMaxRecordCount = GetRecordCount(strTempTableName, strERDB, "Snapshots", strProfileClause)
+            lngMaxRecordCount = GetRecordCount(strTempTableName, strReportDBName, "Snapshots", strProfileClause)
             objProcessingDlg.SetMaxProgressBarValue(lngMaxRecordCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             ' intColumnCount starts at 0, so the bar starts empty.
@@ -102,17 +102,17 @@ Partial Public Class VMSnapshotsInfo
             ' no rows, so the report recordset is used only to append new rows.
             If ADConnectionManager.BackEndDatabase = eBackend.MicrosoftJet Then
                 'Open DB connections
-                blnDBSrvOpened = OpenConnection(AdoDBSrvConn, strERDB)
+                blnDBSrvOpened = OpenConnection(AdoDBSrvConn, strReportDBName)
                 'open Target DB connection
                 blnDBRptOpened = OpenRecordSet(AdoRptRs, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2", AdoDBSrvConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 'open tempdb connection
-                blnTempConnection = OpenConnection(AdoTempConn, strERDB)
+                blnTempConnection = OpenConnection(AdoTempConn, strReportDBName)
                 'open servers recordset
                 blnTempRecordset = OpenRecordSet(AdoTempRs, strTempQuery, AdoTempConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                blnDBSrvOpened = OpenDBConnectionEx(AdoDBSrvConn, strERDB)
+                blnDBSrvOpened = OpenDBConnectionEx(AdoDBSrvConn, strReportDBName)
                 blnDBRptOpened = OpenRecordsetEx(AdoDBSrvConn, AdoRptRs, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2")
-                blnTempConnection = OpenDBConnectionEx(AdoTempConn, strERDB)
+                blnTempConnection = OpenDBConnectionEx(AdoTempConn, strReportDBName)
                 blnTempRecordset = OpenRecordsetEx(AdoTempConn, AdoTempRs, strTempQuery)
             End If
 
@@ -279,12 +279,12 @@ Partial Public Class VMSnapshotsInfo
                                             End If
                                         End If
                                     Else
-                                        SetErrorInfo(strERDB, strTempHostName, mstrTabName, mstrTabName, lngErrNumber, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
+                                        SetErrorInfo(strReportDBName, strTempHostName, mstrTabName, mstrTabName, lngErrNumber, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     ' Any exception for this host is recorded against it, and the
                                     ' loop continues with the next row.
-                                    SetErrorInfo(strERDB, strTempHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
+                                    SetErrorInfo(strReportDBName, strTempHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport", "Snapshots", TimeStamp)
                                 End Try
                                 ' This runs after every host, whether it failed or not, so the
                                 ' progress bar reaches the maximum.

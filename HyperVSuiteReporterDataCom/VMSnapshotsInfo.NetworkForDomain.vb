@@ -17,9 +17,9 @@ Partial Public Class VMSnapshotsInfo
     ''' <summary>
     ''' Fetch the details about Network Connectivity details for Snapshots
     ''' </summary>
-    ''' <param name="abtracttype">abtracttype=0 for all snapshots in selected AD containers, abtracttype=1 for all snapshots in selected domains and snapshots for selected servers and its child VMs abtracttype=2 for all snapshots of the profile added computers and its child VMs</param>
+    ''' <param name="abtracttype">intScanOption=0 for all snapshots in selected AD containers, intScanOption=1 for all snapshots in selected domains and snapshots for selected servers and its child VMs intScanOption=2 for all snapshots of the profile added computers and its child VMs</param>
     ''' <remarks></remarks>
-    Private Sub GetSnapshotsNetworkReport(ByVal abtracttype As Int16, ByVal mstrFileName As String)
+    Private Sub GetSnapshotsNetworkReport(ByVal intScanOption As Int16, ByVal strReportDBName As String)
 
         Dim lngStep As Integer
         Dim lngCount As Integer
@@ -69,34 +69,34 @@ Partial Public Class VMSnapshotsInfo
 
             StrDomain = "[Domain Name] = " & Quotes(mstrDomainName)
 
-            If abtracttype = 0 Then
+            If intScanOption = 0 Then
                 If EnumMode = 0 Then
                     ' In EnumMode 0 the domain's computers are first enumerated into tblServers,
                     ' which is then read back. Any other mode reads the existing tblADServers.
-                    GetComputersInDomain(mstrDomainName, mstrFileName, "Snapshots", TimeStamp)
-                    strADMainTable = mstrFileName
+                    GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", TimeStamp)
+                    strADMainTable = strReportDBName
                     strSQLTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
-                    strADMainTable = mstrFileName
+                    strADMainTable = strReportDBName
                     strSQLTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
-            ElseIf abtracttype = 1 Then
+            ElseIf intScanOption = 1 Then
                 'Process computers in the selected domains 
-                strADMainTable = mstrFileName
+                strADMainTable = strReportDBName
                 strSQLTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
-            ElseIf abtracttype = 2 Then
+            ElseIf intScanOption = 2 Then
                 'Process computers in the profile
-                strADMainTable = mstrFileName
+                strADMainTable = strReportDBName
                 strSQLTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                ' Profile mode narrows the domain filter to the profile named in el, for example
+                ' Profile mode narrows the domain filter to the profile named in mstrScanProfileName, for example
                 ' [Domain Name] = "X" AND [Profile Name] = "P".
-                StrDomain = StrDomain & " AND [Profile Name] = " & Quotes(el)
+                StrDomain = StrDomain & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
 
             strSQLStmt = "SELECT * from " & strSQLTable & " WHERE " & StrDomain
             ' The count uses the same filter as strSQLStmt, so the progress bar's maximum matches
             ' the number of host rows the loop visits.
-            lngCount = GetRecordCount(strSQLTable, mstrFileName, "Snapshots", StrDomain)
+            lngCount = GetRecordCount(strSQLTable, strReportDBName, "Snapshots", StrDomain)
             objProcessingDlg.SetMaxProgressBarValue(lngCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngStep, lngCount)
@@ -104,13 +104,13 @@ Partial Public Class VMSnapshotsInfo
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
 
                 'open the database connection for writing the snapshot network info
-                bMapiDBOpen = OpenConnection(objMapiDB, mstrFileName)
+                bMapiDBOpen = OpenConnection(objMapiDB, strReportDBName)
                 ' The WHERE 1=2 filter matches no rows, so this recordset reads nothing and is
                 ' opened only so that AddNew and Update can append rows to tblSnapshotNetworkInfo.
                 bIsRecordSetOpen = OpenRecordSet(objRs, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", objMapiDB, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
                 'open the database connection for reading each computer info from the Servers table
-                bMapiDBWOpen = OpenConnection(objMapiDBW, mstrFileName)
+                bMapiDBWOpen = OpenConnection(objMapiDBW, strReportDBName)
                 ' Reading hosts and writing results use separate connections, so appending rows
                 ' through objRs never disturbs the forward-only, read-only cursor over the host
                 ' list.
@@ -118,11 +118,11 @@ Partial Public Class VMSnapshotsInfo
 
             Else
                 'open the database connection for writing the snapshot network info
-                bMapiDBOpen = OpenDBConnectionEx(objMapiDB, mstrFileName)
+                bMapiDBOpen = OpenDBConnectionEx(objMapiDB, strReportDBName)
                 bIsRecordSetOpen = OpenRecordsetEx(objMapiDB, objRs, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
 
                 'open the database connection for reading each computer info from the Servers table
-                bMapiDBWOpen = OpenDBConnectionEx(objMapiDBW, mstrFileName)
+                bMapiDBWOpen = OpenDBConnectionEx(objMapiDBW, strReportDBName)
                 bIsRecordSetWOpen = OpenRecordsetEx(objMapiDBW, objRsW, strSQLStmt)  'open a record set
 
             End If
@@ -272,7 +272,7 @@ Partial Public Class VMSnapshotsInfo
                                                                                 ' recorded against the VM, and the row is still
                                                                                 ' written with whatever values were filled in before
                                                                                 ' the failure.
-                                                                                Call SetErrorInfo(mstrFileName, strParentPartition, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetNetworkingStatusReport", "Networking", TimeStamp)
+                                                                                Call SetErrorInfo(strReportDBName, strParentPartition, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetNetworkingStatusReport", "Networking", TimeStamp)
                                                                             End Try
 
                                                                         End If
@@ -328,14 +328,14 @@ Partial Public Class VMSnapshotsInfo
 
                                         ' The ping status is logged in place of an error number
                                         ' for hosts that do not answer.
-                                        SetErrorInfo(mstrFileName, strMachineName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
+                                        SetErrorInfo(strReportDBName, strMachineName, mstrTabName, mstrTabName, lngPingStatus, "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
 
                                     End If
 
                                 Catch ex As Exception
                                     ' Errors are caught per host, so one failing host is logged
                                     ' and the loop moves on to the next row.
-                                    SetErrorInfo(mstrFileName, strMachineName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
+                                    SetErrorInfo(strReportDBName, strMachineName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
                                 End Try
                                 ' The step advances even after a failure, so the bar still reaches
                                 ' lngCount when every host has been visited.

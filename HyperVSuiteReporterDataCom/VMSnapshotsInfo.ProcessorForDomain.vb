@@ -18,10 +18,10 @@ Partial Public Class VMSnapshotsInfo
     ''' <summary>
     ''' Fills the snapshot processor report for one source list. One row goes in per snapshot of
     ''' every VM on every reachable virtualization host. A VM with no snapshot list still gets
-    ''' one row. i picks the list: 0 for domain servers, 1 for the domain summary host list, 2
+    ''' one row. intScanOption picks the list: 0 for domain servers, 1 for the domain summary host list, 2
     ''' for a profile's computer list.
     ''' </summary>
-    Private Sub GetSnapshotsProcessorReport(ByVal i As Short, ByVal aInputXML As String)
+    Private Sub GetSnapshotsProcessorReport(ByVal intScanOption As Short, ByVal strReportDBName As String)
         Dim strAN As String
         Dim iNU As Integer
         Dim blnConnStatus As Boolean
@@ -111,30 +111,30 @@ Partial Public Class VMSnapshotsInfo
             ' condition to this clause.
             strWhereClause = "[Domain Name] = " & Quotes(mstrDomainName)
 
-            If i = 0 Then
+            If intScanOption = 0 Then
                 If EnumMode = 0 Then
                     ' Runs before the record count and query, so those see the rows it stores
                     ' for this domain.
-                    GetComputersInDomain(mstrDomainName, aInputXML, "Snapshots", TimeStamp)
-                    strConnectionXML = aInputXML
+                    GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", TimeStamp)
+                    strConnectionXML = strReportDBName
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
-                    strConnectionXML = aInputXML
+                    strConnectionXML = strReportDBName
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
-            ElseIf i = 1 Then
-                strConnectionXML = aInputXML
+            ElseIf intScanOption = 1 Then
+                strConnectionXML = strReportDBName
                 strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
-            ElseIf i = 2 Then
-                strConnectionXML = aInputXML
+            ElseIf intScanOption = 2 Then
+                strConnectionXML = strReportDBName
                 strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                strWhereClause = strWhereClause & " AND [Profile Name] = " & Quotes(el)
+                strWhereClause = strWhereClause & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
 
             strQueryString = "SELECT * from " & strTableName & " WHERE " & strWhereClause
             ' Uses the same table and WHERE clause as the query, so the progress maximum
             ' matches the rows the loop walks.
-            RecCnt = GetRecordCount(strTableName, aInputXML, "Snapshots", strWhereClause)
+            RecCnt = GetRecordCount(strTableName, strReportDBName, "Snapshots", strWhereClause)
             objProcessingDlg.SetMaxProgressBarValue(RecCnt)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lngCount, RecCnt)
@@ -143,18 +143,18 @@ Partial Public Class VMSnapshotsInfo
             ' uses the Ex helpers. Closing further down picks the same family by the same
             ' test.
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnStatus = OpenConnection(objConn, aInputXML)
+                blnConnStatus = OpenConnection(objConn, strReportDBName)
                 ' "where 1=2" returns no rows. The recordset is opened only to get the report
                 ' table's columns for AddNew.
                 blnRsStatus = OpenRecordSet(objRs, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotProcessorInfo where 1=2", objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ' Source hosts are read on a second connection, apart from the one that
                 ' receives the new rows.
-                blnConnStatus_VMDetails = OpenConnection(objConn_VMDetails, aInputXML)
+                blnConnStatus_VMDetails = OpenConnection(objConn_VMDetails, strReportDBName)
                 blnRsStatus_VMDetails = OpenRecordSet(objRs_VMDetails, strQueryString, objConn_VMDetails, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                blnConnStatus = OpenDBConnectionEx(objConn, aInputXML)
+                blnConnStatus = OpenDBConnectionEx(objConn, strReportDBName)
                 blnRsStatus = OpenRecordsetEx(objConn, objRs, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotProcessorInfo where 1=2")
-                blnConnStatus_VMDetails = OpenDBConnectionEx(objConn_VMDetails, aInputXML)
+                blnConnStatus_VMDetails = OpenDBConnectionEx(objConn_VMDetails, strReportDBName)
                 blnRsStatus_VMDetails = OpenRecordsetEx(objConn_VMDetails, objRs_VMDetails, strQueryString)
             End If
 
@@ -312,12 +312,12 @@ Partial Public Class VMSnapshotsInfo
                                         End If
 
                                     Else
-                                        SetErrorInfo(aInputXML, strHostName, mstrTabName, mstrTabName, CInt(intTimeOutValue), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
+                                        SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(intTimeOutValue), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
                                     End If
                                 Catch objException As Exception
                                     ' A failure on one host is recorded against that host, and
                                     ' the loop goes on to the next.
-                                    SetErrorInfo(aInputXML, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
+                                    SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport", "Snapshots", TimeStamp)
                                 End Try
                                 ' Progress and MoveNext run after the try block, so a failing
                                 ' host still advances the cursor and the loop cannot stall on

@@ -8,11 +8,11 @@ Partial Public Class VMSnapshotsInfo
 
     ''' <summary>
     ''' Builds one report row per snapshot for every host listed in the source table selected by
-    ''' nRecordSourceType: 0 uses the server list, 1 the domain summary hosts and 2 the profile
+    ''' intScanOption: 0 uses the server list, 1 the domain summary hosts and 2 the profile
     ''' computer list. Any other value leaves the table name empty, so the query has no table to
     ''' read.
     ''' </summary>
-    Private Sub GetSnapshotsReplicationReport(ByVal nRecordSourceType As Short, ByVal sServerName As String)
+    Private Sub GetSnapshotsReplicationReport(ByVal intScanOption As Short, ByVal strReportDBName As String)
         Dim adoCN As Object = Nothing
         Dim adoCN_2 As Object = Nothing
         Dim adoRSSource As Object = Nothing
@@ -52,22 +52,22 @@ Partial Public Class VMSnapshotsInfo
             dbCnStatus = cDatabaseConnectionStatus.ConMGRConnectionStatusNotConnected
 
             sWhereClause = "[Domain Name] = " & Quotes(mstrDomainName)
-            If nRecordSourceType = 0 Then
+            If intScanOption = 0 Then
                 If EnumMode = 0 Then
                     ' In this mode the server table is filled from the domain before it is counted
                     ' and read.
-                    GetComputersInDomain(mstrDomainName, sServerName, "Snapshots", TimeStamp)
-                    sSourceServer = sServerName
+                    GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", TimeStamp)
+                    sSourceServer = strReportDBName
                     sSQLTableName = CStr(GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers")
                 Else
-                    sSourceServer = sServerName
+                    sSourceServer = strReportDBName
                     sSQLTableName = CStr(GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers")
                 End If
-            ElseIf nRecordSourceType = 1 Then
-                sSourceServer = sServerName
+            ElseIf intScanOption = 1 Then
+                sSourceServer = strReportDBName
                 sSQLTableName = CStr(GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList")
-            ElseIf nRecordSourceType = 2 Then
-                sSourceServer = sServerName
+            ElseIf intScanOption = 2 Then
+                sSourceServer = strReportDBName
                 sSQLTableName = CStr(GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList")
                 ' Profile lists can hold several profiles per domain, so rows are also filtered by
                 ' profile name.
@@ -77,24 +77,24 @@ Partial Public Class VMSnapshotsInfo
             Dim strSelectQuery As String = "SELECT * from " & sSQLTableName & " WHERE " & sWhereClause
             ' The count comes from a separate query and is used only as the progress maximum. The
             ' loop itself ends on EOF or cancel, not on this number.
-            nRecCount = GetRecordCount(sSQLTableName, sServerName, "Snapshots", sWhereClause)
+            nRecCount = GetRecordCount(sSQLTableName, strReportDBName, "Snapshots", sWhereClause)
             objProcessingDlg.SetMaxProgressBarValue((nRecCount))
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress((lRowCount), (nRecCount))
 
             If ADConnectionManager.BackEndDatabase = DBType.SQL Then
-                bOpenADO_Source = OpenConnection(adoCN, sServerName)
+                bOpenADO_Source = OpenConnection(adoCN, strReportDBName)
                 ' The "where 1=2" filter returns no rows. This opens an empty, updatable recordset
                 ' that is used only to append new rows through AddNew and Update.
                 bOpenADO_Source2 = OpenRecordSet(adoRSSource, CStr("select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2"), adoCN, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                bOpenADO_Dest = OpenConnection(adoCN_2, sServerName)
+                bOpenADO_Dest = OpenConnection(adoCN_2, strReportDBName)
                 bOpenADO_Dest2 = OpenRecordSet(adoRSDest, strSelectQuery, adoCN_2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                bOpenADO_Source = OpenDBConnectionEx(adoCN, sServerName)
+                bOpenADO_Source = OpenDBConnectionEx(adoCN, strReportDBName)
                 ' Same empty, append-only recordset as in the SQL branch, opened through the other
                 ' back end's helpers.
                 bOpenADO_Source2 = OpenRecordsetEx(adoCN, adoRSSource, CStr("select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2"))
-                bOpenADO_Dest = OpenDBConnectionEx(adoCN_2, sServerName)
+                bOpenADO_Dest = OpenDBConnectionEx(adoCN_2, strReportDBName)
                 bOpenADO_Dest2 = OpenRecordsetEx(adoCN_2, adoRSDest, strSelectQuery)
             End If
 
@@ -268,12 +268,12 @@ Partial Public Class VMSnapshotsInfo
                                         ' Only hosts that fail the ping are recorded here, with
                                         ' the ping result as the error code. A host that answers
                                         ' but fails the hosting check is skipped without a record.
-                                        SetErrorInfo(sServerName, sHostName, mstrTabName, mstrTabName, CInt(nPing), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport", "Snapshots", TimeStamp)
+                                        SetErrorInfo(strReportDBName, sHostName, mstrTabName, mstrTabName, CInt(nPing), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport", "Snapshots", TimeStamp)
                                     End If
                                 Catch ex As Exception
                                     ' Any failure for one host is recorded against that host, and
                                     ' collection continues with the next one.
-                                    SetErrorInfo(sServerName, sHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport", "Snapshots", TimeStamp)
+                                    SetErrorInfo(strReportDBName, sHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport", "Snapshots", TimeStamp)
                                 End Try
                                 ' Counted for failed and skipped hosts too, so progress reaches
                                 ' nRecCount when every host has been visited.

@@ -7,20 +7,15 @@ Imports HyperVCommonUtilities.VMSummaryInformation
 Partial Public Class VMSnapshotsInfo
     Inherits DataCollectionBase
 
-    ''' <summary>
-    ''' Profile name that narrows the computer list when bk is 2; it is not used otherwise.
-    ''' </summary>
-    Private el As String
-
 #Region " Report Generating Functions Related To Computer Category "
 
     ''' <summary>
-    ''' Collects snapshot rows for every host listed for the current domain. bk picks the source
-    ''' list: 0 for the domain computers, 1 for the domain summary hosts list, 2 for a profile's
-    ''' computer list. p is handed to every connection and table helper.
+    ''' Collects snapshot rows for every host listed for the current domain. intScanOption picks
+    ''' the source list: 0 for the domain computers, 1 for the domain summary hosts list, 2 for a
+    ''' profile's computer list (narrowed by mstrScanProfileName). strReportDBName is handed to every
+    ''' connection and table helper.
     ''' </summary>
-    Private Sub ep(ByVal bk As Int16, ByVal p As String)
-        Dim dc As String = ""
+    Private Sub GetSnapshotsReport(ByVal intScanOption As Int16, ByVal strReportDBName As String)
         Dim objConn As Object = Nothing
         Dim rsInfo As Object = Nothing
         Dim objConnStatus As Object = Nothing
@@ -43,49 +38,45 @@ Partial Public Class VMSnapshotsInfo
             ConMgrConnStatus = ConMGRConnectionStatusEnum.ConMGRConnectionStatusNotConnected
             sDomainName = "[Domain Name] = " & Quotes(mstrDomainName)
 
-            If bk = 0 Then
+            If intScanOption = 0 Then
                 ' With EnumMode 0 the domain computers are gathered into tblServers first, and
                 ' then read back below.
                 If EnumMode = 0 Then
-                    Call GetComputersInDomain(mstrDomainName, p, "Snapshots", TimeStamp)
-                    dc = p
+                    Call GetComputersInDomain(mstrDomainName, strReportDBName, "Snapshots", TimeStamp)
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblServers"
                 Else
-                    dc = p
                     strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblADServers"
                 End If
-            ElseIf bk = 1 Then
-                dc = p
+            ElseIf intScanOption = 1 Then
                 strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
-            ElseIf bk = 2 Then
-                dc = p
+            ElseIf intScanOption = 2 Then
                 strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                sDomainName = sDomainName & " AND [Profile Name] = " & Quotes(el)
+                sDomainName = sDomainName & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
 
             sSQL = "SELECT * from " & strTableName & " WHERE " & sDomainName
 
             ' Uses the same table and filter as sSQL, so the progress maximum matches the
             ' number of rows the loop walks.
-            Dim nTotalRecords As Int32 = GetRecordCount(strTableName, p, "Snapshots", sDomainName)
+            Dim nTotalRecords As Int32 = GetRecordCount(strTableName, strReportDBName, "Snapshots", sDomainName)
 
             objProcessingDlg.SetMaxProgressBarValue(nTotalRecords)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(nProcessingRecords, nTotalRecords)
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnState = OpenConnection(objConn, p)
+                blnConnState = OpenConnection(objConn, strReportDBName)
                 ' "where 1=2" returns no rows. The recordset is opened only to insert new rows
                 ' through AddNew and Update.
                 blnFirstTime = OpenRecordSet(rsInfo, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ' The host list is read on its own connection, so reading it and inserting
                 ' into tblSnapshotsInfo use separate connections.
-                blnConnStateStatus = OpenConnection(objConnStatus, p)
+                blnConnStateStatus = OpenConnection(objConnStatus, strReportDBName)
                 blnFirstTimeStatus = OpenRecordSet(rsInfoStatus, sSQL, objConnStatus, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                blnConnState = OpenDBConnectionEx(objConn, p)
+                blnConnState = OpenDBConnectionEx(objConn, strReportDBName)
                 blnFirstTime = OpenRecordsetEx(objConn, rsInfo, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
-                blnConnStateStatus = OpenDBConnectionEx(objConnStatus, p)
+                blnConnStateStatus = OpenDBConnectionEx(objConnStatus, strReportDBName)
                 blnFirstTimeStatus = OpenRecordsetEx(objConnStatus, rsInfoStatus, sSQL)
             End If
 
@@ -238,11 +229,11 @@ Partial Public Class VMSnapshotsInfo
                                     Else
                                         ' Only unreachable hosts are logged here, with the
                                         ' ping error number.
-                                        SetErrorInfo(p, strHostName, mstrTabName, mstrTabName, CInt(ErrNum), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+                                        SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, CInt(ErrNum), "Unable to Bind to computer", "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                     End If
 
                                 Catch ex As Exception
-                                    SetErrorInfo(p, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+                                    SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
                                 End Try
                                 nProcessingRecords = nProcessingRecords + 1
                                 objProcessingDlg.SetProgress(nProcessingRecords, nTotalRecords)

@@ -111,8 +111,7 @@ Partial Public Class VMSnapshotsInfo
         mstrResourceName = strResourceName
         mstrTabName = strTabName
         mstrScanProfileName = strScanProfileName
-        ' The domain collectors read the profile name as el or mstrProfileName.
-        el = strScanProfileName
+        ' The domain collectors read the profile name as mstrScanProfileName or mstrProfileName.
         mstrProfileName = strScanProfileName
 
         ' A new dialog and progress form are created on every call, and the event handler is bound
@@ -165,7 +164,7 @@ ErrHandlerDataCollection:
                 If IS_RESOURCE_DOMAIN Then
 
                     'VM snapshots for all hyper-v vms
-                    ep(miScanOption, mstrReportDBName)
+                    GetSnapshotsReport(miScanOption, mstrReportDBName)
                     'VM for host rescourcce id
                 ElseIf IS_RESOURCE_HOST Then
                     ' A host report with a non-empty schedule list collects each listed machine on
@@ -194,7 +193,7 @@ ErrHandlerDataCollection:
             Case "Memory"
 
                 If IS_RESOURCE_DOMAIN Then
-                    GetInfo(miScanOption, mstrReportDBName)
+                    GetSnapshotsMemoryReport(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
@@ -336,7 +335,7 @@ ErrHandlerDataCollection:
             Case "Show All"
 
                 If IS_RESOURCE_DOMAIN Then
-                    GetSnapshotsReport(miScanOption, mstrReportDBName)
+                    GetSnapshotsAllInfo(miScanOption, mstrReportDBName)
                 Else
                     If IS_RESOURCE_HOST Then
                         If Not IsNothing(mScheduleVMCollection) Then
