@@ -15,9 +15,9 @@ Partial Public Class PerformanceReport
 
 
     'Added for Day of Week Report
-    Private Function AggregateByDayOfWeek(ByVal value As List(Of PerformanceCollection), ByVal CounterInst As List(Of CounterInstance), ByVal counter As Object, ByVal IsVMReport As Boolean, ByVal paramHostname As String, ByVal paramTaskname As String) As Object
-        ' For each host or VM in value and each weekday, this averages every counter in counter.
-        ' When CounterInst has entries it does so per matching counter instance. It builds one row
+    Private Function AggregateByDayOfWeek(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of CounterInstance), ByVal counter As Object, ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String) As Object
+        ' For each host or VM in lstPerformanceCollection and each weekday, this averages every counter in counter.
+        ' When lstCounterInstance has entries it does so per matching counter instance. It builds one row
         ' per instance and day, with one column per counter, saves the table through
         ' FillDataTableInDB and returns Valuelist for the chart.
         Dim cmd1, strCond As String
@@ -62,7 +62,7 @@ Partial Public Class PerformanceReport
             End If
             ' VM reports get a VM Name column, which shifts the instance, day and counter
             ' positions by one. The row arrays built below must match this layout.
-            If IsVMReport = True Then
+            If blnIsFromVM = True Then
                 If Not dtRptMatrix.Columns.Contains("VM Name") Then
                     dtRptMatrix.Columns.Add("VM Name", GetType(String))
                 End If
@@ -76,16 +76,16 @@ Partial Public Class PerformanceReport
                 dtRptMatrix.Columns.Add("Summarize(By Day of week)", GetType(String))
             End If
 
-            For Each row1 As PerformanceCollection In value
+            For Each row1 As PerformanceCollection In lstPerformanceCollection
 
                 cntCounter = 0
 
-                If IsVMReport = True Then
+                If blnIsFromVM = True Then
                     strVMName = row1.VMName
                     strHostName = row1.HostName
                     strTaskName = row1.TaskName
                     objProcessingDlg.SetReportDescription("Aggregating Day of Week summarize report for Selected VM " & mGlob.Quotes(strVMName) & Space(1) & "in" & Space(1) & mGlob.Quotes(strHostName) & "...")
-                ElseIf IsVMReport = False Then
+                ElseIf blnIsFromVM = False Then
                     strHostName = row1.HostName
                     strTaskName = row1.TaskName
                     objProcessingDlg.SetReportDescription("Aggregating Day of Week summarize report for Host " & mGlob.Quotes(strHostName) & Space(1) & "...")
@@ -93,7 +93,7 @@ Partial Public Class PerformanceReport
 
                 ECount = weekdays.Count
 
-                ' The bar counts days, 0 to 6, and restarts for each host or VM in value.
+                ' The bar counts days, 0 to 6, and restarts for each host or VM in lstPerformanceCollection.
                 objProcessingDlg.SetMaxProgressBarValue(ECount)
                 For Each day In weekdays
 
@@ -101,8 +101,8 @@ Partial Public Class PerformanceReport
 
 
                     bolVSBlock = False
-                    If CounterInst.Count > 0 Then
-                        For Each cntrdsply In CounterInst
+                    If lstCounterInstance.Count > 0 Then
+                        For Each cntrdsply In lstCounterInstance
                             ' A counter instance matches on host name or on VM name. In a host
                             ' report strVMName is never assigned, so it stays empty and the VM
                             ' test only matches an instance whose VMName is empty.
@@ -127,12 +127,12 @@ Partial Public Class PerformanceReport
                                         dtRptMatrix.Columns.Add(countName, GetType(Double))
                                     End If
                                     dtRpt1 = New DataTable
-                                    If IsVMReport = True Then
+                                    If blnIsFromVM = True Then
                                         ' AVG without GROUP BY always returns exactly one row. It
                                         ' is NULL when nothing matches, and that NULL is stored as
                                         ' 0 below.
                                         cmd1 = "Select AVG([" & countName & "]) AS TEST From  " & _
-                                                "[" & paramTaskname & "]" & _
+                                                "[" & strMonitorTableName & "]" & _
                                                 " " & _
                                                 " Where [Host Name] = " & _
                                                 "@HostName" & _
@@ -145,7 +145,7 @@ Partial Public Class PerformanceReport
                                                 ""
                                     Else
                                         cmd1 = "Select AVG([" & countName & "]) AS TEST From  " & _
-                                                "[" & paramTaskname & "]" & _
+                                                "[" & strMonitorTableName & "]" & _
                                                 " " & _
                                                 " Where [Host Name] = " & _
                                                 "@HostName" & _
@@ -156,7 +156,7 @@ Partial Public Class PerformanceReport
                                                 ""
                                     End If
                                     ' 0 selects the Access file at _connectionString through Jet,
-                                    ' and 1 selects SQL Server. Any other value runs no query,
+                                    ' and 1 selects SQL Server. Any other lstPerformanceCollection runs no query,
                                     ' leaves dtRpt1 empty and adds nothing for this counter.
                                     If ADConnectionManager.BackEndDatabase = 0 Then
                                         Dim ConString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
@@ -167,7 +167,7 @@ Partial Public Class PerformanceReport
                                         ' (VM reports only), InstanceName, Weekday.
                                         dap = New OleDb.OleDbDataAdapter(cmd1, ConString)
                                         dap.SelectCommand.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
-                                        If IsVMReport = True Then
+                                        If blnIsFromVM = True Then
                                             dap.SelectCommand.Parameters.AddWithValue("@VMName", If(strVMName, String.Empty))
                                         End If
                                         dap.SelectCommand.Parameters.AddWithValue("@InstanceName", If(cntrdsply.InstanceName, String.Empty))
@@ -183,7 +183,7 @@ Partial Public Class PerformanceReport
                                             mGlob.OpenSQLConnection(SQLDBCon, ADConnectionManager.GetSQLDBName())
                                             Dim ocm As New SqlClient.SqlCommand(cmd1, SQLDBCon)
                                             ocm.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
-                                            If IsVMReport = True Then
+                                            If blnIsFromVM = True Then
                                                 ocm.Parameters.AddWithValue("@VMName", If(strVMName, String.Empty))
                                             End If
                                             ocm.Parameters.AddWithValue("@InstanceName", If(cntrdsply.InstanceName, String.Empty))
@@ -218,12 +218,12 @@ Partial Public Class PerformanceReport
                                                 If indexh <= i Then
                                                     dtRptMatrix.Rows(i - 1).Item(countName) = valuerpt
                                                 Else
-                                                    If IsVMReport = True Then
+                                                    If blnIsFromVM = True Then
                                                         ' The array is positional: host, VM, instance, day,
-                                                        ' then the value. The value lands in the first
+                                                        ' then the lstPerformanceCollection. The lstPerformanceCollection lands in the first
                                                         ' counter column, because counter columns are always
                                                         ' added after the fixed columns. A new row therefore
-                                                        ' always takes the first counter's value, and the
+                                                        ' always takes the first counter's lstPerformanceCollection, and the
                                                         ' block's later counters are written into Rows(i -
                                                         ' 1) by name.
                                                         dtRptMatrix.Rows.Add(New Object() {strHostName, strVMName, cntrdsply.InstanceName, day, valuerpt})
@@ -241,7 +241,7 @@ Partial Public Class PerformanceReport
                                                 If indexh <= i Then
                                                     dtRptMatrix.Rows(i - 1).Item(countName) = valuerpt
                                                 Else
-                                                    If IsVMReport = True Then
+                                                    If blnIsFromVM = True Then
                                                         dtRptMatrix.Rows.Add(New Object() {strHostName, strVMName, cntrdsply.InstanceName, day, valuerpt})
                                                     Else
                                                         dtRptMatrix.Rows.Add(New Object() {strHostName, cntrdsply.InstanceName, day, valuerpt})
@@ -267,9 +267,9 @@ Partial Public Class PerformanceReport
                                 dtRptMatrix.Columns.Add(countName, GetType(Double))
                             End If
                             dtRpt1 = New DataTable
-                            If IsVMReport = True Then
+                            If blnIsFromVM = True Then
                                 cmd1 = "Select AVG([" & countName & "]) AS TEST From  " & _
-                                        "[" & paramTaskname & "]" & _
+                                        "[" & strMonitorTableName & "]" & _
                                         " " & _
                                         " Where [Host Name] = " & _
                                         "@HostName" & _
@@ -282,7 +282,7 @@ Partial Public Class PerformanceReport
                                         ""
                             Else
                                 cmd1 = "Select AVG([" & countName & "]) AS TEST From  " & _
-                                        "[" & paramTaskname & "]" & _
+                                        "[" & strMonitorTableName & "]" & _
                                         " " & _
                                         " Where [Host Name] = " & _
                                         "@HostName" & _
@@ -299,7 +299,7 @@ Partial Public Class PerformanceReport
                                 ' binds by position.
                                 dap = New OleDb.OleDbDataAdapter(cmd1, ConString)
                                 dap.SelectCommand.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
-                                If IsVMReport = True Then
+                                If blnIsFromVM = True Then
                                     dap.SelectCommand.Parameters.AddWithValue("@VMName", If(strVMName, String.Empty))
                                 End If
                                 ' With no counter instances, rows are both queried and stored with
@@ -314,7 +314,7 @@ Partial Public Class PerformanceReport
                                     mGlob.OpenSQLConnection(SQLDBCon, ADConnectionManager.GetSQLDBName())
                                     Dim ocm As New SqlClient.SqlCommand(cmd1, SQLDBCon)
                                     ocm.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
-                                    If IsVMReport = True Then
+                                    If blnIsFromVM = True Then
                                         ocm.Parameters.AddWithValue("@VMName", If(strVMName, String.Empty))
                                     End If
                                     ocm.Parameters.AddWithValue("@InstanceName", "")
@@ -340,7 +340,7 @@ Partial Public Class PerformanceReport
                                         If indexh <= i Then
                                             dtRptMatrix.Rows(i - 1).Item(countName) = valuerpt
                                         Else
-                                            If IsVMReport = True Then
+                                            If blnIsFromVM = True Then
                                                 dtRptMatrix.Rows.Add(New Object() {strHostName, strVMName, "", day, valuerpt})
                                             Else
                                                 dtRptMatrix.Rows.Add(New Object() {strHostName, "", day, valuerpt})
@@ -356,7 +356,7 @@ Partial Public Class PerformanceReport
                                         If indexh <= i Then
                                             dtRptMatrix.Rows(i - 1).Item(countName) = valuerpt
                                         Else
-                                            If IsVMReport = True Then
+                                            If blnIsFromVM = True Then
                                                 dtRptMatrix.Rows.Add(New Object() {strHostName, strVMName, "", day, valuerpt})
                                             Else
                                                 dtRptMatrix.Rows.Add(New Object() {strHostName, "", day, valuerpt})
@@ -373,7 +373,7 @@ Partial Public Class PerformanceReport
             Next
             ' This is reached only when every query succeeded. On an exception the table is not
             ' saved, but the chart values gathered so far are still returned.
-            FillDataTableInDB(dtRptMatrix, _connectionString, paramHostname)
+            FillDataTableInDB(dtRptMatrix, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByDayOfWeek")
         End Try

@@ -6,12 +6,12 @@ Partial Public Class PerformanceReport
 #Region "Fifteen Minutes of a day"
 
     ''' <summary>
-    ''' Builds one summary table for all items in result and stores it under ReportName. Each
-    ''' row is one host (and VM when ByVM), one instance and one slot from
+    ''' Builds one summary table for all items in lstPerformanceCollection and stores it under strReportTableName. Each
+    ''' row is one host (and VM when blnIsFromVM), one instance and one slot from
     ''' ColFifteenMinutesofDay, with one Double column per counter holding the AVG from
-    ''' Tablename.
+    ''' strMonitorTableName.
     ''' </summary>
-    Private Sub AggregateByFifteenMinutesOfDay(ByVal result As List(Of PerformanceCollection), ByVal CounterInstance As List(Of CounterInstance), ByVal ByVM As Boolean, ByVal ReportName As String, ByVal Tablename As String, ByVal ColFifteenMinutesofDay As List(Of String))
+    Private Sub AggregateByFifteenMinutesOfDay(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal CounterInstance As List(Of CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal ColFifteenMinutesofDay As List(Of String))
 
         Dim dt As New DataTable
         Dim NewDT As New DataTable
@@ -34,13 +34,13 @@ Partial Public Class PerformanceReport
         Try
 
             ' Column order matters: the positional Rows.Add calls below fill Host Name, VM
-            ' Name (only when ByVM), Instance Name and the slot, in the order the columns were
+            ' Name (only when blnIsFromVM), Instance Name and the slot, in the order the columns were
             ' created; the value goes into the column of the counter being read.
             If Not NewDT.Columns.Contains("Host Name") Then
                 NewDT.Columns.Add("Host Name", GetType(System.String))
             End If
 
-            If ByVM = True AndAlso Not NewDT.Columns.Contains("VM Name") Then
+            If blnIsFromVM = True AndAlso Not NewDT.Columns.Contains("VM Name") Then
                 NewDT.Columns.Add("VM Name", GetType(System.String))
             End If
 
@@ -52,10 +52,10 @@ Partial Public Class PerformanceReport
                 NewDT.Columns.Add("Summarize(By Every 15 minutes of the day)", GetType(System.String))
             End If
 
-            For Each perf In result
+            For Each perf In lstPerformanceCollection
 
                 TotalRows = 0
-                If ByVM = True Then
+                If blnIsFromVM = True Then
 
                     VMName = perf.VMName
                     HostName = perf.HostName
@@ -115,17 +115,17 @@ Partial Public Class PerformanceReport
 
                                     dt = New DataTable
 
-                                    If ByVM = True Then
+                                    If blnIsFromVM = True Then
 
                                         ' Column and table names are concatenated inside
                                         ' brackets; only the filter values are parameters. For
                                         ' Access the "?" markers are positional, so the
                                         ' parameters must be added in this same order.
-                                        strSQL = "Select AVG([" & val & "]) AS TEST From  [" & Tablename & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
+                                        strSQL = "Select AVG([" & val & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
                                         " AND [VM Name] = " & FifteenMinutesParameter("VMName") & " AND [Instance Name] = " & FifteenMinutesParameter("InstanceName") & " AND  [FifteenMinutesofDay] =" & FifteenMinutesParameter("FifteenMinutesofDay") & ""
                                     Else
 
-                                        strSQL = "Select AVG([" & val & "]) AS TEST From  [" & Tablename & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
+                                        strSQL = "Select AVG([" & val & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
                                         " AND [Instance Name] = " & FifteenMinutesParameter("InstanceName") & " AND  [FifteenMinutesofDay] =" & FifteenMinutesParameter("FifteenMinutesofDay") & ""
                                     End If
 
@@ -135,7 +135,7 @@ Partial Public Class PerformanceReport
                                         ' For Access, _connectionString is the database file
                                         ' path appended to the Jet provider string.
                                         Dim adapter As New OleDb.OleDbDataAdapter(strSQL, accessConnection)
-                                        AddFifteenMinutesParameters(adapter.SelectCommand, HostName, VMName, c.InstanceName, d, ByVM)
+                                        AddFifteenMinutesParameters(adapter.SelectCommand, HostName, VMName, c.InstanceName, d, blnIsFromVM)
                                         Dim builder As New OleDb.OleDbCommandBuilder(adapter)
                                         adapter.Fill(dt)
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -144,7 +144,7 @@ Partial Public Class PerformanceReport
                                         ' 1920 queries per item.
                                         OpenSQLConnection(SqlCon, ADConnectionManager.GetSQLDBName)
                                         DBCommand1 = New SqlClient.SqlCommand(strSQL, SqlCon)
-                                        AddFifteenMinutesParameters(DBCommand1, HostName, VMName, c.InstanceName, d, ByVM)
+                                        AddFifteenMinutesParameters(DBCommand1, HostName, VMName, c.InstanceName, d, blnIsFromVM)
                                         adapter1 = New SqlClient.SqlDataAdapter(DBCommand1)
 
                                         adapter1.Fill(dt)
@@ -178,7 +178,7 @@ Partial Public Class PerformanceReport
                                                 If (CurrentRow <= inscnt) Then
                                                     NewDT.Rows(inscnt - 1)(val) = val1
                                                 Else
-                                                    If ByVM = True Then
+                                                    If blnIsFromVM = True Then
                                                         NewDT.Rows.Add(HostName, VMName, c.InstanceName, d).Item(val) = val1
                                                     Else
                                                         NewDT.Rows.Add(HostName, c.InstanceName, d).Item(val) = val1
@@ -222,13 +222,13 @@ Partial Public Class PerformanceReport
 
                             dt = New DataTable
 
-                            If ByVM = True Then
+                            If blnIsFromVM = True Then
 
-                                strSQL = "Select AVG([" & val & "]) AS TEST From  [" & Tablename & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
+                                strSQL = "Select AVG([" & val & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
                                   " AND [VM Name] = " & FifteenMinutesParameter("VMName") & " AND [Instance Name] = " & FifteenMinutesParameter("InstanceName") & " AND  [FifteenMinutesofDay] =" & FifteenMinutesParameter("FifteenMinutesofDay") & ""
                             Else
 
-                                strSQL = "Select AVG([" & val & "]) AS TEST From  [" & Tablename & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
+                                strSQL = "Select AVG([" & val & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = " & FifteenMinutesParameter("HostName") & _
                                 " AND [Instance Name] = " & FifteenMinutesParameter("InstanceName") & " AND  [FifteenMinutesofDay] =" & FifteenMinutesParameter("FifteenMinutesofDay") & ""
                             End If
 
@@ -236,13 +236,13 @@ Partial Public Class PerformanceReport
                                 Dim accessConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _
                                          _connectionString
                                 Dim adapter As New OleDb.OleDbDataAdapter(strSQL, accessConnection)
-                                AddFifteenMinutesParameters(adapter.SelectCommand, HostName, VMName, String.Empty, d, ByVM)
+                                AddFifteenMinutesParameters(adapter.SelectCommand, HostName, VMName, String.Empty, d, blnIsFromVM)
                                 Dim builder As New OleDb.OleDbCommandBuilder(adapter)
                                 adapter.Fill(dt)
                             ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 OpenSQLConnection(SqlCon, ADConnectionManager.GetSQLDBName)
                                 DBCommand1 = New SqlClient.SqlCommand(strSQL, SqlCon)
-                                AddFifteenMinutesParameters(DBCommand1, HostName, VMName, String.Empty, d, ByVM)
+                                AddFifteenMinutesParameters(DBCommand1, HostName, VMName, String.Empty, d, blnIsFromVM)
                                 adapter1 = New SqlClient.SqlDataAdapter(DBCommand1)
 
                                 adapter1.Fill(dt)
@@ -266,7 +266,7 @@ Partial Public Class PerformanceReport
                                         If (CurrentRow <= inscnt) Then
                                             NewDT.Rows(inscnt - 1)(val) = val1
                                         Else
-                                            If ByVM = True Then
+                                            If blnIsFromVM = True Then
                                                 NewDT.Rows.Add(HostName, VMName, "", d).Item(val) = val1
                                             Else
                                                 NewDT.Rows.Add(HostName, "", d).Item(val) = val1
@@ -294,7 +294,7 @@ Partial Public Class PerformanceReport
             Next
 
             ' The table is written only once, after every item and slot has been processed.
-            FillDataTableInDB(NewDT, _connectionString, ReportName)
+            FillDataTableInDB(NewDT, _connectionString, strReportTableName)
 
         Catch ex As Exception
             ' Errors are logged and not rethrown, so any failure leaves the report unwritten.

@@ -16,11 +16,11 @@ Partial Public Class PerformanceReport
 
 #End Region
     ''' <summary>
-    ''' Builds one summary row per host (and VM), instance and hour label in listCounter. Each row
+    ''' Builds one summary row per host (and VM), instance and hour label in lstTimeSlots. Each row
     ''' holds the average of every counter in Counters. All collections share counter and
     ''' groupCounter, so rows keep accumulating across hosts.
     ''' </summary>
-    Private Sub AggregateByHourOfDay(ByVal _objPerformanceCollection As List(Of PerformanceCollection), ByVal _lstCounterInstance As List(Of CounterInstance), ByVal boolVMReport As Boolean, ByVal connectionstring As String, ByVal tableName As String, ByVal listCounter As List(Of String))
+    Private Sub AggregateByHourOfDay(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal lstTimeSlots As List(Of String))
 
         Dim dt As New DataTable
         Dim dtSummary1 As New DataTable
@@ -42,7 +42,7 @@ Partial Public Class PerformanceReport
                 dtSummary1.Columns.Add("Host Name", GetType(System.String))
             End If
 
-            If boolVMReport = True Then
+            If blnIsFromVM = True Then
                 If Not dtSummary1.Columns.Contains("VM Name") Then
                     dtSummary1.Columns.Add("VM Name", GetType(System.String))
                 End If
@@ -54,10 +54,10 @@ Partial Public Class PerformanceReport
                 dtSummary1.Columns.Add("Summarize(By Every Hour of the day)", GetType(System.String))
             End If
 
-            For Each cmbobj As PerformanceCollection In _objPerformanceCollection
+            For Each cmbobj As PerformanceCollection In lstPerformanceCollection
                 ' Progress restarts for each collection and counts hour labels, not queries.
                 i = 0
-                If boolVMReport = True Then
+                If blnIsFromVM = True Then
                     VMNAME = cmbobj.VMName
                     hostname = cmbobj.HostName
                     tname = cmbobj.TaskName
@@ -67,15 +67,15 @@ Partial Public Class PerformanceReport
                     tname = cmbobj.TaskName
                     objProcessingDlg.SetReportDescription("Aggregating Hour of Day Report for Host " & mGlob.Quotes(hostname) & Space(1) & "...")
                 End If
-                Counter1 = listCounter.Count
+                Counter1 = lstTimeSlots.Count
                 objProcessingDlg.SetMaxProgressBarValue(Counter1)
-                For Each list As String In listCounter
+                For Each list As String In lstTimeSlots
                     objProcessingDlg.SetProgress(i, Counter1)
                     bool = False
                     ' With no instances to match, each counter is queried once per hour with an
                     ' empty instance name. The row then carries an empty Instance Name.
-                    If _lstCounterInstance.Count > 0 Then
-                        For Each Instanceval As CounterInstance In _lstCounterInstance
+                    If lstCounterInstance.Count > 0 Then
+                        For Each Instanceval As CounterInstance In lstCounterInstance
                             If String.Equals(Instanceval.HostName, hostname, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(Instanceval.VMName, VMNAME, StringComparison.InvariantCultureIgnoreCase) Then
                                 Dim val As String
                                 bool = False
@@ -100,17 +100,17 @@ Partial Public Class PerformanceReport
                                     ' Fill appends to an existing table, so a fresh table keeps
                                     ' each query's single AVG row separate from the previous one.
                                     dt = New DataTable
-                                    If boolVMReport = True Then
-                                        CmdString = "Select AVG([" + val + "]) AS TEST From  [" + tableName + "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
+                                    If blnIsFromVM = True Then
+                                        CmdString = "Select AVG([" + val + "]) AS TEST From  [" + strMonitorTableName + "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
                                     Else
-                                        CmdString = "Select AVG([" + val + "]) AS TEST From  [" + tableName + "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
+                                        CmdString = "Select AVG([" + val + "]) AS TEST From  [" + strMonitorTableName + "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
                                     End If
 
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim oledbconnection As String
                                         oledbconnection = "Provider=" & "Microsoft.Jet.OLEDB.4.0" & ";" & "Data Source=" & _connectionString & ""
                                         Dim DBCmd = New OleDbDataAdapter(CmdString, oledbconnection)
-                                        AddHourDayParameters(DBCmd.SelectCommand, boolVMReport, hostname, VMNAME, Instanceval.InstanceName, list)
+                                        AddHourDayParameters(DBCmd.SelectCommand, blnIsFromVM, hostname, VMNAME, Instanceval.InstanceName, list)
                                         Dim DBCmdBuilder As OleDbCommandBuilder = New OleDbCommandBuilder(DBCmd)
                                         DBCmd.Fill(dt)
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -118,7 +118,7 @@ Partial Public Class PerformanceReport
                                         ' every single AVG query.
                                         mGlob.OpenSQLConnection(objconn, ADConnectionManager.GetSQLDBName())
                                         Dim DBCmd = New SqlCommand(CmdString, objconn)
-                                        AddHourDayParameters(DBCmd, boolVMReport, hostname, VMNAME, Instanceval.InstanceName, list)
+                                        AddHourDayParameters(DBCmd, blnIsFromVM, hostname, VMNAME, Instanceval.InstanceName, list)
                                         Dim DBCmdBuilder As SqlDataAdapter = New SqlDataAdapter(DBCmd)
                                         DBCmdBuilder.Fill(dt)
                                         mGlob.CloseSQLConnection(objconn, False)
@@ -150,7 +150,7 @@ Partial Public Class PerformanceReport
                                                 If (groupCounter <= counter) Then
                                                     dtSummary1.Rows(counter - 1)(val) = value
                                                 Else
-                                                    If boolVMReport = True Then
+                                                    If blnIsFromVM = True Then
                                                         ' Rows.Add fills columns by position, so the value
                                                         ' order must match the column order built above; the
                                                         ' average goes into its counter's column. The VM Name
@@ -183,23 +183,23 @@ Partial Public Class PerformanceReport
 
 
                             dt = New DataTable
-                            If boolVMReport = True Then
-                                CmdString = "Select AVG([" + val + "]) AS TEST From  [" + tableName + "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
+                            If blnIsFromVM = True Then
+                                CmdString = "Select AVG([" + val + "]) AS TEST From  [" + strMonitorTableName + "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
                             Else
-                                CmdString = "Select AVG([" + val + "]) AS TEST From  [" + tableName + "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
+                                CmdString = "Select AVG([" + val + "]) AS TEST From  [" + strMonitorTableName + "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND  [HourDay] = @HourDay"
                             End If
 
                             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim oledbconnection As String
                                 oledbconnection = "Provider=" & "Microsoft.Jet.OLEDB.4.0" & ";" & "Data Source=" & _connectionString & ""
                                 Dim DBCmd = New OleDbDataAdapter(CmdString, oledbconnection)
-                                AddHourDayParameters(DBCmd.SelectCommand, boolVMReport, hostname, VMNAME, String.Empty, list)
+                                AddHourDayParameters(DBCmd.SelectCommand, blnIsFromVM, hostname, VMNAME, String.Empty, list)
                                 Dim DBCmdBuilder As OleDbCommandBuilder = New OleDbCommandBuilder(DBCmd)
                                 DBCmd.Fill(dt)
                             ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                                 mGlob.OpenSQLConnection(objconn, ADConnectionManager.GetSQLDBName())
                                 Dim DBCmd = New SqlCommand(CmdString, objconn)
-                                AddHourDayParameters(DBCmd, boolVMReport, hostname, VMNAME, String.Empty, list)
+                                AddHourDayParameters(DBCmd, blnIsFromVM, hostname, VMNAME, String.Empty, list)
                                 Dim DBCmdBuilder As SqlDataAdapter = New SqlDataAdapter(DBCmd)
                                 DBCmdBuilder.Fill(dt)
                                 mGlob.CloseSQLConnection(objconn, False)
@@ -216,7 +216,7 @@ Partial Public Class PerformanceReport
                                         If (groupCounter <= counter) Then
                                             dtSummary1.Rows(counter - 1)(val) = value
                                         Else
-                                            If boolVMReport = True Then
+                                            If blnIsFromVM = True Then
                                                 dtSummary1.Rows.Add(hostname, VMNAME, String.Empty, list).Item(val) = value
                                             Else
                                                 dtSummary1.Rows.Add(hostname, String.Empty, list).Item(val) = value
@@ -234,7 +234,7 @@ Partial Public Class PerformanceReport
 
             ' The summary is saved only after every collection is processed. Any exception earlier
             ' skips the save, and the Catch below only logs it.
-            Me.FillDataTableInDB(dtSummary1, _connectionString, connectionstring)
+            Me.FillDataTableInDB(dtSummary1, _connectionString, strReportTableName)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByHourofDay")

@@ -4,11 +4,11 @@ Imports System.Data.SqlClient
 Partial Public Class PerformanceReport
     Inherits DataCollectionBase
 
-    Private Function AggregateByMonth(ByVal PerformanceReportList As List(Of PerformanceCollection), _
-                                      ByVal CounterINst As List(Of Hyper_V_Suite_Common.CounterInstance), _
-                                      ByVal blnVMProp As Boolean, _
-                                      ByVal SQLDBPAth As String, _
-                                      ByVal TabName As String)
+    Private Function AggregateByMonth(ByVal lstPerformanceCollection As List(Of PerformanceCollection), _
+                                      ByVal lstCounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance), _
+                                      ByVal blnIsFromVM As Boolean, _
+                                      ByVal strReportTableName As String, _
+                                      ByVal strMonitorTableName As String)
 
         Try
 
@@ -43,7 +43,7 @@ Partial Public Class PerformanceReport
                 FinalReportList.Columns.Add("Host Name", GetType(System.String))
             End If
 
-            If blnVMProp = True Then
+            If blnIsFromVM = True Then
                 If Not FinalReportList.Columns.Contains("VM Name") Then
                     FinalReportList.Columns.Add("VM Name", GetType(System.String))
                 End If
@@ -56,8 +56,8 @@ Partial Public Class PerformanceReport
             If Not FinalReportList.Columns.Contains("Summarize(By Month)") Then
                 FinalReportList.Columns.Add("Summarize(By Month)", GetType(System.String))
             End If
-            For Each si As PerformanceCollection In PerformanceReportList
-                If blnVMProp Then
+            For Each si As PerformanceCollection In lstPerformanceCollection
+                If blnIsFromVM Then
                     strvmname = si.VMName
                     strhostname = si.HostName
                     strTaskname = si.TaskName
@@ -69,7 +69,7 @@ Partial Public Class PerformanceReport
                 ' Drives the per-month progress bar, which is reset for each host or VM.
                 intDataCount = 0
 
-                If blnVMProp = True Then
+                If blnIsFromVM = True Then
                     objProcessingDlg.SetReportDescription("Aggregating Monthly summarize report for Selected VM " + mGlob.Quotes(strvmname) + Space(1) + "in" + Space(1) + mGlob.Quotes(strhostname) + "...")
 
                 Else
@@ -90,8 +90,8 @@ Partial Public Class PerformanceReport
                     ' so all counters for the month share one row.
                     CounterDataExists = False
 
-                    If CounterINst.Count > 0 Then
-                        For Each icounter As Hyper_V_Suite_Common.CounterInstance In CounterINst
+                    If lstCounterInstance.Count > 0 Then
+                        For Each icounter As Hyper_V_Suite_Common.CounterInstance In lstCounterInstance
                             ' An instance belongs to the current item when either its host name or
                             ' its VM name matches, ignoring case.
                             If String.Equals(strhostname, icounter.HostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(strvmname, icounter.VMName, StringComparison.InvariantCultureIgnoreCase) Then
@@ -120,19 +120,19 @@ Partial Public Class PerformanceReport
                                     DtPerformnaceReport = New DataTable
 
 
-                                    If (blnVMProp) Then
+                                    If (blnIsFromVM) Then
                                         ' Column and table names cannot be passed as parameters,
                                         ' so they are placed inside brackets in the text. Only the
                                         ' filter values are parameters, listed in the same order
                                         ' as aggregateValues.
-                                        strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + TabName + "]" + _
+                                        strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + strMonitorTableName + "]" + _
                                                                 "  Where [Host Name] = " + AggregateParameterName(0) + _
                                                                 " AND [VM Name] = " + AggregateParameterName(1) + _
                                                                 " AND [Instance Name] =" + AggregateParameterName(2) + _
                                                                 " AND [Month] =" + AggregateParameterName(3) + ""
                                         aggregateValues = New String() {strhostname, strvmname, icounter.InstanceName, MonthVal}
                                     Else
-                                        strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + TabName + "]" + _
+                                        strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + strMonitorTableName + "]" + _
                                                                 "  Where [Host Name] = " + AggregateParameterName(0) + _
                                                                 " AND [Instance Name] =" + AggregateParameterName(1) + _
                                                                 " AND [Month] =" + AggregateParameterName(2) + ""
@@ -187,7 +187,7 @@ Partial Public Class PerformanceReport
                                                     ' added.
                                                     FinalReportList.Rows(skipCount - 1).Item(strInstanceCounterName) = testval
                                                 Else
-                                                    If blnVMProp Then
+                                                    If blnIsFromVM Then
                                                         ' Rows.Add assigns values by column position, so the
                                                         ' average lands in the first counter column. It
                                                         ' therefore goes under the right counter only when
@@ -211,7 +211,7 @@ Partial Public Class PerformanceReport
                                                 If intCount <= skipCount Then
                                                     FinalReportList.Rows(skipCount - 1).Item(strInstanceCounterName) = 0
                                                 Else
-                                                    If blnVMProp Then
+                                                    If blnIsFromVM Then
                                                         FinalReportList.Rows.Add(strhostname, strvmname, icounter.InstanceName, MonthVal, 0)
                                                     Else
                                                         FinalReportList.Rows.Add(strhostname, icounter.InstanceName, MonthVal, 0)
@@ -244,8 +244,8 @@ Partial Public Class PerformanceReport
 
                             DtPerformnaceReport = New DataTable
 
-                            If blnVMProp = True Then
-                                strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + TabName + "]" + _
+                            If blnIsFromVM = True Then
+                                strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + strMonitorTableName + "]" + _
                                                         "  Where [Host Name] = " + AggregateParameterName(0) + _
                                                         " AND [VM Name] = " + AggregateParameterName(1) + _
                                                         " AND [Instance Name] =" + AggregateParameterName(2) + _
@@ -253,7 +253,7 @@ Partial Public Class PerformanceReport
                                 ' Empty instance name, to match rows stored without an instance.
                                 aggregateValues = New String() {strhostname, strvmname, "", MonthVal}
                             Else
-                                strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + TabName + "]" + _
+                                strAggregateSQLString = "Select AVG([" + strInstanceCounterName + "]) AS TEST From  " + "[" + strMonitorTableName + "]" + _
                                                         "  Where [Host Name] = " + AggregateParameterName(0) + _
                                                         " AND [Instance Name] =" + AggregateParameterName(1) + _
                                                         " AND [Month] =" + AggregateParameterName(2) + ""
@@ -287,7 +287,7 @@ Partial Public Class PerformanceReport
                                         If intCount <= skipCount Then
                                             FinalReportList.Rows(skipCount - 1).Item(strInstanceCounterName) = testval
                                         Else
-                                            If blnVMProp Then
+                                            If blnIsFromVM Then
                                                 FinalReportList.Rows.Add(strhostname, strvmname, "", MonthVal, testval)
                                             Else
                                                 FinalReportList.Rows.Add(strhostname, "", MonthVal, testval)
@@ -303,7 +303,7 @@ Partial Public Class PerformanceReport
                                         If intCount <= skipCount Then
                                             FinalReportList.Rows(skipCount - 1).Item(strInstanceCounterName) = 0
                                         Else
-                                            If blnVMProp Then
+                                            If blnIsFromVM Then
                                                 FinalReportList.Rows.Add(strhostname, strvmname, "", MonthVal, 0)
                                             Else
                                                 FinalReportList.Rows.Add(strhostname, "", MonthVal, 0)
@@ -329,7 +329,7 @@ Partial Public Class PerformanceReport
 
             ' The whole summary is written once, after every host or VM and month has been
             ' processed.
-            FillDataTableInDB(FinalReportList, _connectionString, SQLDBPAth)
+            FillDataTableInDB(FinalReportList, _connectionString, strReportTableName)
 
 
         Catch ex As Exception

@@ -10,10 +10,10 @@ Partial Public Class PerformanceReport
 
     ''' <summary>
     ''' Builds one report row per entry, week and matched instance, averaging every counter from
-    ''' strTableName and saving the result as strReportName. E.g. 2 hosts with 3 matched instances
+    ''' strMonitorTableName and saving the result as strReportTableName. E.g. 2 hosts with 3 matched instances
     ''' each give 2 × 52 × 3 = 312 rows; with no counter instances each entry gets 52 rows.
     ''' </summary>
-    Private Function AggregateByWeek(ByVal objPerformanceCollection As List(Of PerformanceCollection), ByVal objCounterInstances As List(Of CounterInstance), ByVal boolVMIncluded As Boolean, ByVal strReportName As String, ByVal strTableName As String)
+    Private Function AggregateByWeek(ByVal objPerformanceCollection As List(Of PerformanceCollection), ByVal objCounterInstances As List(Of CounterInstance), ByVal boolVMIncluded As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String)
         Dim strHostName As String = "", strVMName As String = "", intCurrentRowCount As Integer = 0, strCounterInstanceNameCol As String
         Dim dtPerformanceReport As New DataTable, intProgressBarValue As Integer, boolValueRead As Boolean, rowValues As Object
         Dim strQuery As String = "", intStartRowIndex As Integer, intCurrentRow As Integer, strPerColName As String, dtWeekValues As New DataTable
@@ -98,10 +98,10 @@ Partial Public Class PerformanceReport
                                         ' Column and table names cannot be parameters, so they are
                                         ' spliced inside brackets; only the filter values go as
                                         ' parameters.
-                                        strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
+                                        strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & _
                                                    " Where [Host Name] = @HostName AND [VM Name] =@VMName AND [Instance Name]=@InstanceName AND [Week] =@Week"
                                     Else
-                                        strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
+                                        strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & _
                                                    " Where [Host Name] = @HostName AND [Instance Name]=@InstanceName AND [Week] =@Week"
                                     End If
 
@@ -194,10 +194,10 @@ Partial Public Class PerformanceReport
                             End If
                             dtWeekValues = New DataTable
                             If boolVMIncluded Then
-                                strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
+                                strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & _
                                            " Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND [Week] =@Week"
                             Else
-                                strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strTableName & "]" & " " & _
+                                strQuery = "Select AVG([" & ModifiedColName & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & _
                                            " Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Week] =@Week"
                             End If
 
@@ -263,7 +263,7 @@ Partial Public Class PerformanceReport
 
             ' The report is saved only after every entry is processed; an exception skips this, so
             ' no partial report is written.
-            FillDataTableInDB(dtPerformanceReport, _connectionString, strReportName)
+            FillDataTableInDB(dtPerformanceReport, _connectionString, strReportTableName)
         Catch ex As Exception
             ' Any failure ends the whole report and is only logged.
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByWeek")

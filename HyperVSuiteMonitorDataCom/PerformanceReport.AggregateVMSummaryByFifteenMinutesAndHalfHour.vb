@@ -23,15 +23,15 @@ Partial Public Class PerformanceReport
 #End Region
 
 #Region "Aggregates Methods"
-#Region "AggregateByFifteenMinutes"
+#Region "AggregateVMSummaryByFifteenMinutes"
     ''' <summary>
     ''' Builds one report row per host or VM, disk instance and 15-minute slot, holding the average
-    ''' of every counter in Me.Counters over the readings in tablename for that slot. The table then
-    ''' goes to DecorateExcelFile. intervaltime holds the slot labels, matched as text against
-    ''' FifteenMinutesofDay. With an empty instancelist no disk filter is applied and the disk
+    ''' of every counter in Me.Counters over the readings in strMonitorTableName for that slot. The table then
+    ''' goes to DecorateExcelFile. lstTimeSlots holds the slot labels, matched as text against
+    ''' FifteenMinutesofDay. With an empty lstCounterInstance no disk filter is applied and the disk
     ''' column is left blank.
     ''' </summary>
-    Private Sub AggregateByFifteenMinutes(ByVal pstcoll As List(Of PerformanceCollection), ByVal instancelist As List(Of Hyper_V_Suite_Common.CounterInstance), ByVal VMSummary As Boolean, ByVal ReportFullPath As String, ByVal tablename As String, ByVal intervaltime As List(Of String))
+    Private Sub AggregateVMSummaryByFifteenMinutes(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal lstTimeSlots As List(Of String))
         Dim dtResult As New DataTable
         Dim dattemp As New DataTable
         ' intcount counts the rows added to dattemp. It and CounterCount are never reset, so both
@@ -52,7 +52,7 @@ Partial Public Class PerformanceReport
             If Not dattemp.Columns.Contains("Host Name") Then
                 dattemp.Columns.Add("Host Name", GetType(String))
             End If
-            If VMSummary = True Then
+            If blnIsFromVM = True Then
                 If Not dattemp.Columns.Contains("VM Name") Then
                     dattemp.Columns.Add("VM Name", GetType(String))
                 End If
@@ -63,9 +63,9 @@ Partial Public Class PerformanceReport
             If Not dattemp.Columns.Contains("Summarize(By Every 15 minutes of the day)") Then
                 dattemp.Columns.Add("Summarize(By Every 15 minutes of the day)", GetType(String))
             End If
-            For Each pc As Hyper_V_Suite_Common.PerformanceCollection In pstcoll
+            For Each pc As Hyper_V_Suite_Common.PerformanceCollection In lstPerformanceCollection
                 Dim RowsAffected As Integer = 0
-                If VMSummary Then
+                If blnIsFromVM Then
                     strVMName = pc.VMName
                     strHostName = pc.HostName
                     strTaskName = pc.TaskName
@@ -79,15 +79,15 @@ Partial Public Class PerformanceReport
                 End If
                 ' The progress bar is rescaled for each collection. Its maximum is the slot count
                 ' and RowsAffected restarts at zero, so the bar fills once per host or VM.
-                Dim _itemscount As Integer = intervaltime.Count
+                Dim _itemscount As Integer = lstTimeSlots.Count
                 Me.objProcessingDlg.SetMaxProgressBarValue(_itemscount)
-                For Each interval As String In intervaltime
+                For Each interval As String In lstTimeSlots
                     Me.objProcessingDlg.SetProgress(RowsAffected, _itemscount)
                     ' itemfound is cleared per slot and again per instance, so each instance can
                     ' start its own row.
                     itemfound = False
-                    If instancelist.Count > 0 Then
-                        For Each iname As Hyper_V_Suite_Common.CounterInstance In instancelist
+                    If lstCounterInstance.Count > 0 Then
+                        For Each iname As Hyper_V_Suite_Common.CounterInstance In lstCounterInstance
                             ' An instance is used when either its host name or its VM name matches
                             ' the current collection, compared case-insensitively.
                             If String.Equals(iname.HostName, strHostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(iname.VMName, strVMName, StringComparison.InvariantCultureIgnoreCase) Then
@@ -114,7 +114,7 @@ Partial Public Class PerformanceReport
                                     ' parameters by position, not by name, so the values given to
                                     ' AddFilterParameters must follow the order of the
                                     ' placeholders: host, VM, disk, slot.
-                                    strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [FifteenMinutesofDay] = @p3"
+                                    strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [FifteenMinutesofDay] = @p3"
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                         Dim dadapter As New OleDbDataAdapter(strSQL, strConnection)
@@ -160,7 +160,7 @@ Partial Public Class PerformanceReport
                                                 If CounterCount <= intcount Then
                                                     dattemp.Rows((intcount - 1)).Item(_newcname) = Result
                                                 Else
-                                                    If VMSummary Then
+                                                    If blnIsFromVM Then
                                                         ' Rows.Add fills columns in the order they were
                                                         ' added; Result goes into the column of the counter
                                                         ' being read.
@@ -191,7 +191,7 @@ Partial Public Class PerformanceReport
                             ' Without instances there is no disk filter. This query has three
                             ' placeholders with the slot at @p2, and the call below passes three
                             ' values to match.
-                            strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND " & " " & " [FifteenMinutesofDay] = @p2"
+                            strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND " & " " & " [FifteenMinutesofDay] = @p2"
 
                             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
@@ -221,7 +221,7 @@ Partial Public Class PerformanceReport
                                         If CounterCount <= intcount Then
                                             dattemp.Rows((intcount - 1)).Item(_newcname) = Result
                                         Else
-                                            If VMSummary Then
+                                            If blnIsFromVM Then
                                                 dattemp.Rows.Add(strHostName, strVMName, "", interval).Item(_newcname) = Result
                                             Else
                                                 dattemp.Rows.Add(strHostName, "", interval).Item(_newcname) = Result
@@ -238,20 +238,20 @@ Partial Public Class PerformanceReport
             Next
             ' Reached only if no step threw. Any exception jumps to the Catch, which logs it, and
             ' then no report is written.
-            FillDataTableInDB(dattemp, _connectionString, ReportFullPath)
+            FillDataTableInDB(dattemp, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByHalfanHourofDay")
         End Try
     End Sub
 #End Region
 
-#Region "AggregateByHalfHour"
+#Region "AggregateVMSummaryByHalfHour"
     ''' <summary>
     ''' Same flow as the 15-minute aggregation, but slots are matched against HalfanHour. The VM
     ''' Name column is added in host mode as well, and the no-instance query keeps the disk
     ''' placeholder.
     ''' </summary>
-    Private Sub AggregateByHalfHour(ByVal pstcoll As List(Of PerformanceCollection), ByVal instancelist As List(Of Hyper_V_Suite_Common.CounterInstance), ByVal VMSummary As Boolean, ByVal ReportFullPath As String, ByVal tablename As String, ByVal intervaltime As List(Of String))
+    Private Sub AggregateVMSummaryByHalfHour(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal lstTimeSlots As List(Of String))
         Dim dtResult As New DataTable
         Dim dattemp As New DataTable
         Dim intcount As Integer = 0
@@ -278,9 +278,9 @@ Partial Public Class PerformanceReport
             If Not dattemp.Columns.Contains("Summarize(By Every Half hour of the day)") Then
                 dattemp.Columns.Add("Summarize(By Every Half hour of the day)", GetType(String))
             End If
-            For Each pc As Hyper_V_Suite_Common.PerformanceCollection In pstcoll
+            For Each pc As Hyper_V_Suite_Common.PerformanceCollection In lstPerformanceCollection
                 Dim RowsAffected As Integer = 0
-                If VMSummary Then
+                If blnIsFromVM Then
                     strVMName = pc.VMName
                     strHostName = pc.HostName
                     strTaskName = pc.TaskName
@@ -290,13 +290,13 @@ Partial Public Class PerformanceReport
                     strTaskName = pc.TaskName
                     Me.objProcessingDlg.SetReportDescription("Aggregating Every Half hour of the day summarize report for Host " & Quotes(strHostName) & Space(1) & "...")
                 End If
-                Dim _itemscount As Integer = intervaltime.Count
+                Dim _itemscount As Integer = lstTimeSlots.Count
                 Me.objProcessingDlg.SetMaxProgressBarValue(_itemscount)
-                For Each interval As String In intervaltime
+                For Each interval As String In lstTimeSlots
                     Me.objProcessingDlg.SetProgress(RowsAffected, _itemscount)
                     itemfound = False
-                    If instancelist.Count > 0 Then
-                        For Each iname As Hyper_V_Suite_Common.CounterInstance In instancelist
+                    If lstCounterInstance.Count > 0 Then
+                        For Each iname As Hyper_V_Suite_Common.CounterInstance In lstCounterInstance
                             If String.Equals(iname.HostName, strHostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(iname.VMName, strVMName, StringComparison.InvariantCultureIgnoreCase) Then
                                 itemfound = False
                                 For Each cName As String In Me.Counters.Keys
@@ -310,7 +310,7 @@ Partial Public Class PerformanceReport
                                         dattemp.Columns.Add(_newcname, GetType(Double))
                                     End If
                                     dtResult = New DataTable
-                                    strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [HalfanHour] = @p3"
+                                    strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [HalfanHour] = @p3"
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                         Dim dadapter As New OleDbDataAdapter(strSQL, strConnection)
@@ -339,7 +339,7 @@ Partial Public Class PerformanceReport
                                                 If CounterCount <= intcount Then
                                                     dattemp.Rows((intcount - 1)).Item(_newcname) = Result
                                                 Else
-                                                    If VMSummary Then
+                                                    If blnIsFromVM Then
                                                         dattemp.Rows.Add(strHostName, strVMName, iname.InstanceName, interval).Item(_newcname) = Result
                                                     Else
                                                         dattemp.Rows.Add(strHostName, iname.InstanceName, interval).Item(_newcname) = Result
@@ -364,7 +364,7 @@ Partial Public Class PerformanceReport
                                 dattemp.Columns.Add(_newcname, GetType(Double))
                             End If
                             dtResult = New DataTable
-                            strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & tablename & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [HalfanHour] = @p3"
+                            strSQL = "Select AVG([" & _newcname & "]) AS TEST From  " & "[" & strMonitorTableName & "]" & " " & " Where [Host Name] = @p0" & " AND [VM Name] = @p1" & " AND [Hard Disk Name] = @p2" & " AND " & " " & " [HalfanHour] = @p3"
 
                             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
@@ -396,7 +396,7 @@ Partial Public Class PerformanceReport
                                         If CounterCount <= intcount Then
                                             dattemp.Rows((intcount - 1)).Item(_newcname) = Result
                                         Else
-                                            If VMSummary Then
+                                            If blnIsFromVM Then
                                                 dattemp.Rows.Add(strHostName, strVMName, "", interval).Item(_newcname) = Result
                                             Else
                                                 dattemp.Rows.Add(strHostName, "", interval).Item(_newcname) = Result
@@ -411,7 +411,7 @@ Partial Public Class PerformanceReport
                     RowsAffected = RowsAffected + 1
                 Next
             Next
-            FillDataTableInDB(dattemp, _connectionString, ReportFullPath)
+            FillDataTableInDB(dattemp, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByHalfanHourofDay")
         End Try

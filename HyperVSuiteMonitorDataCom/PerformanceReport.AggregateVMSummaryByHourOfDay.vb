@@ -10,7 +10,7 @@ Partial Public Class PerformanceReport
     ''' average, with one Double column per counter, then exports it. Any exception is logged and
     ''' swallowed, and the export is then skipped.
     ''' </summary>
-    Private Sub AggregateVMSummaryByHourofDay(ByVal perfs As List(Of PerformanceCollection), ByVal cms As List(Of CounterInstance), ByVal IsByCounterInInstance As Boolean, ByVal ReportName As String, ByVal TableName As String, ByVal HourDaysList As List(Of String))
+    Private Sub AggregateVMSummaryByHourofDay(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal HourDaysList As List(Of String))
         Dim RepTable As New DataTable
         Dim repTable2 As New DataTable
         Dim cnt As Integer = 0
@@ -38,7 +38,7 @@ Partial Public Class PerformanceReport
             If Not repTable2.Columns.Contains("Summarize(By Every Hour of the day)") Then
                 repTable2.Columns.Add("Summarize(By Every Hour of the day)", GetType(String))
             End If
-            For Each obj As PerformanceCollection In perfs
+            For Each obj As PerformanceCollection In lstPerformanceCollection
                 ' Progress restarts for every VM. SetProgress runs before each hour is processed,
                 ' so the bar is last set to the hour count minus one.
                 recno = 0
@@ -54,8 +54,8 @@ Partial Public Class PerformanceReport
                     ' reset here and per instance, so the first non-null average in each group
                     ' starts a new row.
                     Flag = False
-                    If cms.Count > 0 Then
-                        For Each objCorderInstance As CounterInstance In cms
+                    If lstCounterInstance.Count > 0 Then
+                        For Each objCorderInstance As CounterInstance In lstCounterInstance
                             ' Uses Or, so an instance matches when either its host or its VM name
                             ' matches, ignoring case.
                             If String.Equals(objCorderInstance.HostName, HostDescription, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(objCorderInstance.VMName, ReportDescription, StringComparison.InvariantCultureIgnoreCase) Then
@@ -85,7 +85,7 @@ Partial Public Class PerformanceReport
                                     ' Identifiers cannot be parameters, so the column and table
                                     ' names are concatenated inside brackets. Only the values are
                                     ' parameterized.
-                                    Dim strQ As String = "Select AVG([" & strKey & "]) AS TEST From  [" & TableName & "] " & " Where [Host Name] = @HostName AND [VM Name] = " _
+                                    Dim strQ As String = "Select AVG([" & strKey & "]) AS TEST From  [" & strMonitorTableName & "] " & " Where [Host Name] = @HostName AND [VM Name] = " _
                                                 & "@VMName AND [Hard Disk Name] = @HardDiskName AND  [HourDay] = @HourDay"
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         VMQuery = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
@@ -136,7 +136,7 @@ Partial Public Class PerformanceReport
                                                     repTable2.Rows(cnt - 1)(strKey) = No
                                                 Else
                                                     '3.each rows added include one selected vm
-                                                    If IsByCounterInInstance Then
+                                                    If blnIsFromVM Then
                                                         repTable2.Rows.Add(HostDescription, ReportDescription, objCorderInstance.InstanceName, Col).Item(strKey) = No
                                                     Else
                                                         repTable2.Rows.Add(HostDescription, objCorderInstance.InstanceName, Col).Item(strKey) = No
@@ -168,7 +168,7 @@ Partial Public Class PerformanceReport
                                 repTable2.Columns.Add(strKey, GetType(Double))
                             End If
                             RepTable = New DataTable
-                            Dim strQ As String = "Select AVG([" & strKey & "]) AS TEST From  [" & TableName & "] " & " Where [Host Name] = @HostName AND [VM Name] = " _
+                            Dim strQ As String = "Select AVG([" & strKey & "]) AS TEST From  [" & strMonitorTableName & "] " & " Where [Host Name] = @HostName AND [VM Name] = " _
                                         & "@VMName AND  [HourDay] = @HourDay"
                             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                 VMQuery = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
@@ -201,7 +201,7 @@ Partial Public Class PerformanceReport
                                             repTable2.Rows(cnt - 1)(strKey) = No
                                         Else
                                             '3.each rows added include one selected vm
-                                            If IsByCounterInInstance Then
+                                            If blnIsFromVM Then
                                                 repTable2.Rows.Add(HostDescription, ReportDescription, "", Col).Item(strKey) = No
                                             Else
                                                 repTable2.Rows.Add(HostDescription, "", Col).Item(strKey) = No
@@ -219,7 +219,7 @@ Partial Public Class PerformanceReport
             Next
 
             ' The export runs once, after every VM and hour has been aggregated.
-            FillDataTableInDB(repTable2, _connectionString, ReportName)
+            FillDataTableInDB(repTable2, _connectionString, strReportTableName)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByHourofDay")
         End Try

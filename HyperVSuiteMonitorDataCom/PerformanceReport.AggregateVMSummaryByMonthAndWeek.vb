@@ -7,12 +7,12 @@ Partial Public Class PerformanceReport
     ''' <summary>
     ''' Builds one report row per host or VM, per month, and per disk instance when there are any.
     ''' Each row holds the AVG of every counter in Counters for that period, and the finished table
-    ''' is stored under dtname. pvname names the source table. Its columns must match the counter
+    ''' is stored under strReportTableName. strMonitorTableName names the source table. Its columns must match the counter
     ''' names after the same character replacement used below. If any query or conversion throws,
     ''' the error is logged and DisposeReportDataTable is never reached, so no partial table is
     ''' stored.
     ''' </summary>
-    Private Function AggregateVMSummaryByMonth(ByVal perfcollectionlist As List(Of PerformanceCollection), ByVal counterinstancelist As List(Of CounterInstance), ByVal IsByVM As Boolean, ByVal dtname As String, ByVal pvname As String) As Object
+    Private Function AggregateVMSummaryByMonth(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String) As Object
         Try
             Dim ht As HashSet(Of String)
 
@@ -48,8 +48,8 @@ Partial Public Class PerformanceReport
 
             ' RecordNumber drives the progress bar and restarts at zero for each entry, so the bar
             ' runs 0 to 12 once per host or VM.
-            For Each perf As PerformanceCollection In perfcollectionlist
-                If IsByVM Then
+            For Each perf As PerformanceCollection In lstPerformanceCollection
+                If blnIsFromVM Then
                     VMName = perf.VMName
                     ComputerNames = perf.HostName
                     TaskName = perf.TaskName
@@ -61,7 +61,7 @@ Partial Public Class PerformanceReport
 
                 Dim RecordNumber As Integer = 0
                 Dim Totalrecordnumber As Integer
-                If IsByVM Then
+                If blnIsFromVM Then
                     objProcessingDlg.SetReportDescription("Aggregating Monthly summarize report for Selected VM " + mGlob.Quotes(VMName) + Space(1) + "in" & Space(1) + mGlob.Quotes(ComputerNames) + "...")
                 Else
                     objProcessingDlg.SetReportDescription("Aggregating Monthly summarize report for Host " + mGlob.Quotes(ComputerNames) + Space(1) + "...")
@@ -79,8 +79,8 @@ Partial Public Class PerformanceReport
                     IsFirstCounterread = False
                     ' If any disk instances exist, averages come per instance and the host-or-VM
                     ' level query after the loop is skipped for this month.
-                    If counterinstancelist.Count > 0 Then
-                        For Each perfCounter As CounterInstance In counterinstancelist
+                    If lstCounterInstance.Count > 0 Then
+                        For Each perfCounter As CounterInstance In lstCounterInstance
                             ' An instance is included when either its host name or its VM name
                             ' matches, ignoring case.
                             If (String.Equals(ComputerNames, perfCounter.HostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(VMName, perfCounter.VMName, StringComparison.InvariantCultureIgnoreCase)) Then
@@ -105,7 +105,7 @@ Partial Public Class PerformanceReport
                                     ' Identifiers cannot be parameters, so the counter and table
                                     ' names go into the text inside brackets. Only the filter
                                     ' values are parameters.
-                                    strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & pvname & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Hard Disk Name] = @HardDiskName AND [Month] = @Month"
+                                    strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Hard Disk Name] = @HardDiskName AND [Month] = @Month"
                                     ' Any BackEndDatabase value other than 0 or 1 runs no query.
                                     ' dt then stays empty and no row or value is written for this
                                     ' counter.
@@ -154,7 +154,7 @@ Partial Public Class PerformanceReport
                                                 If r <= recno Then
                                                     overallreport.Rows(recno - 1)(countername_Replace) = ni
                                                 Else
-                                                    If IsByVM Then
+                                                    If blnIsFromVM Then
                                                         overallreport.Rows.Add(ComputerNames, VMName, perfCounter.InstanceName, Month, ni)
                                                     Else
                                                         overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, Month, ni)
@@ -171,7 +171,7 @@ Partial Public Class PerformanceReport
                                                 If r <= recno Then
                                                     overallreport.Rows(recno - 1)(countername_Replace) = 0.0
                                                 Else
-                                                    If IsByVM Then
+                                                    If blnIsFromVM Then
                                                         overallreport.Rows.Add(ComputerNames, VMName, perfCounter.InstanceName, Month, 0.0)
                                                     Else
                                                         overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, Month, 0.0)
@@ -202,7 +202,7 @@ Partial Public Class PerformanceReport
                         dt = New DataTable
                         ' This has the same shape as the instance query but has no Hard Disk Name
                         ' filter, so the average spans all disks of the host and VM.
-                        strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & pvname & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Month] = @Month"
+                        strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Month] = @Month"
                         If ADConnectionManager.BackEndDatabase = 0 Then
                             Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                             Dim dataAdapter As New OleDb.OleDbDataAdapter(strQuery, strConnection)
@@ -237,7 +237,7 @@ Partial Public Class PerformanceReport
                                     If r <= recno Then
                                         overallreport.Rows(recno - 1)(countername_Replace) = ni
                                     Else
-                                        If IsByVM Then
+                                        If blnIsFromVM Then
                                             overallreport.Rows.Add(ComputerNames, VMName, "", Month, ni)
                                         Else
                                             overallreport.Rows.Add(ComputerNames, "", Month, ni)
@@ -252,7 +252,7 @@ Partial Public Class PerformanceReport
                                     If r <= recno Then
                                         overallreport.Rows(recno - 1)(countername_Replace) = 0.0
                                     Else
-                                        If IsByVM Then
+                                        If blnIsFromVM Then
                                             overallreport.Rows.Add(ComputerNames, VMName, "", Month, 0.0)
                                         Else
                                             overallreport.Rows.Add(ComputerNames, "", Month, 0.0)
@@ -272,7 +272,7 @@ Partial Public Class PerformanceReport
                 Next
                 RecordNumber = 0
             Next
-            FillDataTableInDB(overallreport, _connectionString, dtname)
+            FillDataTableInDB(overallreport, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByMonth")
         End Try
@@ -285,7 +285,7 @@ Partial Public Class PerformanceReport
     ''' "Summarize(By Week)". If any query or conversion throws, the error is logged and the table
     ''' is not stored.
     ''' </summary>
-    Private Function AggregateVMSummaryByWeek(ByVal perfcollectionlist As List(Of PerformanceCollection), ByVal counterinstancelist As List(Of CounterInstance), ByVal IsByVM As Boolean, ByVal dtname As String, ByVal pvname As String) As Object
+    Private Function AggregateVMSummaryByWeek(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String) As Object
         Try
             Dim ht As HashSet(Of String)
 
@@ -324,8 +324,8 @@ Partial Public Class PerformanceReport
 
             ' c drives the progress bar and restarts at zero for each entry, so the bar runs 0 to
             ' 52 once per host or VM.
-            For Each perf As PerformanceCollection In perfcollectionlist
-                If IsByVM Then
+            For Each perf As PerformanceCollection In lstPerformanceCollection
+                If blnIsFromVM Then
                     VM_Name = perf.VMName
                     ComputerNames = perf.HostName
                     TaskName = perf.TaskName
@@ -349,8 +349,8 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetProgress(c, TotalRecordNumber)
                     ' When disk instances exist, per-instance averages replace the host-or-VM
                     ' level query for this week.
-                    If counterinstancelist.Count > 0 Then
-                        For Each perfCounter As CounterInstance In counterinstancelist
+                    If lstCounterInstance.Count > 0 Then
+                        For Each perfCounter As CounterInstance In lstCounterInstance
                             If (String.Equals(perfCounter.HostName, ComputerNames, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(perfCounter.VMName, VM_Name, StringComparison.InvariantCultureIgnoreCase)) Then
                                 ' Reset for each matching instance, so each instance gets its own
                                 ' row per week.
@@ -368,7 +368,7 @@ Partial Public Class PerformanceReport
                                     dt = New DataTable
                                     ' The counter and table names are placed in brackets in the
                                     ' text, while host, VM, disk and week are parameters.
-                                    strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & pvname & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Hard Disk Name] = @HardDiskName AND [Week] = @Week"
+                                    strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Hard Disk Name] = @HardDiskName AND [Week] = @Week"
                                     If ADConnectionManager.BackEndDatabase = 0 Then
                                         Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                                         Dim dataAdapter As New OleDb.OleDbDataAdapter(strQuery, strConnection)
@@ -408,7 +408,7 @@ Partial Public Class PerformanceReport
                                                 If r <= recno Then
                                                     overallreport.Rows(recno - 1)(countername_Replace) = ni
                                                 Else
-                                                    If IsByVM Then
+                                                    If blnIsFromVM Then
                                                         overallreport.Rows.Add(ComputerNames, VM_Name, perfCounter.InstanceName, WeekNames, ni)
                                                     Else
                                                         overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, WeekNames, ni)
@@ -424,7 +424,7 @@ Partial Public Class PerformanceReport
                                                     overallreport.Rows(recno - 1)(countername_Replace) = 0.0
 
                                                 Else
-                                                    If IsByVM Then
+                                                    If blnIsFromVM Then
                                                         overallreport.Rows.Add(ComputerNames, VM_Name, perfCounter.InstanceName, WeekNames, 0.0)
                                                     Else
                                                         overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, WeekNames, 0.0)
@@ -456,7 +456,7 @@ Partial Public Class PerformanceReport
                         dt = New DataTable
                         ' There is no Hard Disk Name filter here, so the average spans all disks
                         ' of the host and VM for the week.
-                        strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & pvname & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Week] = @Week"
+                        strQuery = "Select AVG([" & countername_Replace & "]) AS TEST From  [" & strMonitorTableName & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Week] = @Week"
                         If ADConnectionManager.BackEndDatabase = 0 Then
                             Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
                             Dim dataAdapter As New OleDb.OleDbDataAdapter(strQuery, strConnection)
@@ -491,7 +491,7 @@ Partial Public Class PerformanceReport
                                     If r <= recno Then
                                         overallreport.Rows(recno - 1)(countername_Replace) = ni
                                     Else
-                                        If IsByVM Then
+                                        If blnIsFromVM Then
                                             overallreport.Rows.Add(ComputerNames, VM_Name, "", WeekNames, ni)
                                         Else
                                             overallreport.Rows.Add(ComputerNames, "", WeekNames, ni)
@@ -507,7 +507,7 @@ Partial Public Class PerformanceReport
                                     If r <= recno Then
                                         overallreport.Rows(recno - 1)(countername_Replace) = 0.0
                                     Else
-                                        If IsByVM Then
+                                        If blnIsFromVM Then
                                             overallreport.Rows.Add(ComputerNames, VM_Name, "", WeekNames, 0.0)
                                         Else
                                             overallreport.Rows.Add(ComputerNames, "", WeekNames, 0.0)
@@ -526,7 +526,7 @@ Partial Public Class PerformanceReport
                 Next
                 c = 0
             Next
-            FillDataTableInDB(overallreport, _connectionString, dtname)
+            FillDataTableInDB(overallreport, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByWeek")
         End Try

@@ -9,9 +9,9 @@ Partial Public Class PerformanceReport
     ''' Collects Performance Info from Selected Performance Counters from all services for Day of week
     ''' This method is used for Both Enterprise Report and Host Based report
     ''' </summary>
-    Private Sub CollectDayOfWeekReport(ByVal strReportName As String, ByVal sdate As String, ByVal ByVMName As Boolean,
+    Private Sub CollectDayOfWeekReport(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean,
                                        ByVal SelectedCounters As Object,
-                                       ByVal ProcessCounter As List(Of PerformanceCollection))
+                                       ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim strTableName As String = ""
         Dim dtISExist As New DataTable
         Dim totaldays As Integer = 0
@@ -53,7 +53,7 @@ Partial Public Class PerformanceReport
 
             If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                 strPerfTblName = "tblPerformanceDayofWeek"
-                If (ByVMName = True) Then
+                If (blnIsFromVM = True) Then
                     strCountColumns = strCountColumns + "[Host Name] Text(255)," +
                                             "[VM Name] Text(255)," +
                                              "[Instance Name] Text(255)," +
@@ -67,7 +67,7 @@ Partial Public Class PerformanceReport
                 CreateTableForMdb(_connectionString, strPerfTblName, strCountColumns)
             ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
                 strPerfTblName = ADConnectionManager.GetSQLTablesName() + "tblPerformanceDayofWeek"
-                If (ByVMName = True) Then
+                If (blnIsFromVM = True) Then
                     strCountColumns = strCountColumns &
                                       "[Host Name] nvarchar(255)," &
                                       "[VM Name] nvarchar(255)," &
@@ -88,13 +88,13 @@ Partial Public Class PerformanceReport
             'Steps
             totalrows = totaldays
 
-            For Each objCollection As PerformanceCollection In ProcessCounter
+            For Each objCollection As PerformanceCollection In lstPerformanceCollection
 
                 If mblnReportCollectionCanceled = True Then Exit For
                 objCollDate = _startTime
                 Dim intStep As Integer = 0
 
-                If ByVMName = True Then
+                If blnIsFromVM = True Then
                     strVMName = objCollection.VMName
                     strHostName = objCollection.HostName
                     strTaskName = objCollection.TaskName
@@ -113,10 +113,10 @@ Partial Public Class PerformanceReport
                 Dim strInstanceQry As String = ""
 
                 If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
-                    strTableName = GetMonitorTableName(sdate)
+                    strTableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql) Then
-                    strTableName = GetMonitorTableFullName(sdate, strTaskName)
+                    strTableName = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
 
                 tmpList = New List(Of String)
@@ -201,7 +201,7 @@ Partial Public Class PerformanceReport
 
                                 dtISExist = New DataTable
 
-                                If ByVMName = True Then
+                                If blnIsFromVM = True Then
                                     If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                                         strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                         & " AND [VM Name]= " & mGlob.Quotes(strVMName) _
@@ -269,7 +269,7 @@ Partial Public Class PerformanceReport
 
                             dtISExist = New DataTable
 
-                            If ByVMName = True Then
+                            If blnIsFromVM = True Then
                                 If (ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access) Then
                                     strQuery = "Select AVG([" & strCounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) _
                                     & " AND [VM Name]= " & mGlob.Quotes(strVMName) _
@@ -324,7 +324,7 @@ Partial Public Class PerformanceReport
             Next
 
             ' create summary for the table
-            AggregateByDayOfWeek(ProcessCounter, CounterInstance, SelectedCounters, ByVMName, strReportName, strPerfTblName)
+            AggregateByDayOfWeek(lstPerformanceCollection, CounterInstance, SelectedCounters, blnIsFromVM, strReportTableName, strPerfTblName)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectDayofWeekReport")

@@ -25,7 +25,7 @@ Partial Public Class PerformanceReport
     ''' branch adds to Valuelist. Any exception is logged, the save step is skipped, and Valuelist
     ''' is returned as it stands.
     ''' </summary>
-    Private Function AggregateDayOfWeekSummary(ByVal objlstPerformanceReport As List(Of PerformanceCollection), ByVal objlstCounterInstance As List(Of CounterInstance), ByVal objlstInfoCollection As Object, ByVal isVMReport As Boolean, ByVal linkedServer As String, ByVal tableName As String) As Object
+    Private Function AggregateDayOfWeekSummary(ByVal objlstPerformanceReport As List(Of PerformanceCollection), ByVal objlstCounterInstance As List(Of CounterInstance), ByVal objlstInfoCollection As Object, ByVal isVMReport As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String) As Object
 
         Dim instancevalue As Boolean
         Dim objTempTable As DataTable
@@ -138,7 +138,7 @@ Partial Public Class PerformanceReport
                                     ' they are placed inside brackets. AVG without GROUP BY always
                                     ' returns exactly one row, and its value is NULL when nothing
                                     ' matches.
-                                    strQuery = "Select AVG([" & DCColName & "]) AS TEST From  [" & tableName & "]" & _
+                                    strQuery = "Select AVG([" & DCColName & "]) AS TEST From  [" & strMonitorTableName & "]" & _
                                     "  Where [Host Name] = @HostName" & _
                                     " AND [VM Name] = @VMName" & _
                                     " AND [Hard Disk Name] = @InstanceName" & _
@@ -260,7 +260,7 @@ Partial Public Class PerformanceReport
                             objTempTable = New DataTable
                             ' Same query as the instance case but with no Hard Disk Name filter,
                             ' so every disk row of that weekday is averaged together.
-                            strQuery = "Select AVG([" & counterColumnName_copy & "]) AS TEST From  [" & tableName & "]" & _
+                            strQuery = "Select AVG([" & counterColumnName_copy & "]) AS TEST From  [" & strMonitorTableName & "]" & _
                             "  Where [Host Name] = @HostName" & _
                             " AND [VM Name] = @VMName" & _
                             " AND [Weekday] = @WeekDayName"
@@ -343,7 +343,7 @@ Partial Public Class PerformanceReport
             Next
 
             'storing the summary by day of week results in DB
-            FillDataTableInDB(objTempVMDT, _connectionString, linkedServer)
+            FillDataTableInDB(objTempVMDT, _connectionString, strReportTableName)
         Catch ex As Exception
             ' Logged under the name AggregateVMSummaryByDayOfWeek, not this method's name.
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByDayOfWeek")

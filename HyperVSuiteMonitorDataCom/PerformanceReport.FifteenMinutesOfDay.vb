@@ -11,7 +11,7 @@ Partial Public Class PerformanceReport
 
 #Region "Iternal "
 
-    Private Sub CollectFifteenMinutesofDay(ByVal strInputID As String, ByVal strReportTables As String, ByVal pBlnVM As Boolean, ByVal pPerformanceCollection As List(Of PerformanceCollection))
+    Private Sub CollectFifteenMinutesofDay(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim strdbtable As String = ""
         Dim objDatatable As New DataTable
         Dim dsThValues As DateTime
@@ -50,7 +50,7 @@ Partial Public Class PerformanceReport
             Next
             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strSqlTable = "tblPerformanceFifteenMinutesofDay"
-                If pBlnVM = True Then
+                If blnIsFromVM = True Then
                     strColumnNames += "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[FifteenMinutesofDay] Text(255)"
                 Else
                     strColumnNames += "[Host Name] Text(255),[Instance Name] Text(255),[FifteenMinutesofDay] Text(255)"
@@ -58,20 +58,20 @@ Partial Public Class PerformanceReport
                 CreateTableForMdb(_connectionString, strSqlTable, strColumnNames)
             ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strSqlTable = ADConnectionManager.GetSQLTablesName & "tblPerformanceFifteenMinutesofDay"
-                If pBlnVM = True Then
+                If blnIsFromVM = True Then
                     strColumnNames += "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[FifteenMinutesofDay] nvarchar(255)"
                 Else
                     strColumnNames += "[Host Name] nvarchar(255),[Instance Name] nvarchar(255),[FifteenMinutesofDay] nvarchar(255)"
                 End If
                 CreateTableForSql(_connectionString, strSqlTable, strColumnNames)
             End If
-            For Each objPerform As PerformanceCollection In pPerformanceCollection
+            For Each objPerform As PerformanceCollection In lstPerformanceCollection
                 If mblnReportCollectionCanceled = True Then
                     Exit For
                 End If
                 RepDateTime = _startTime
                 Dim intCount As Integer = 0
-                If pBlnVM = True Then
+                If blnIsFromVM = True Then
                     strVMName = objPerform.VMName
                     strHostName = objPerform.HostName
                     strTaskName = objPerform.TaskName
@@ -84,10 +84,10 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetMaxProgressBarValue(intTotalRecordsCount)
                 Dim Instencename As String = ""
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    strdbtable = GetMonitorTableName(strReportTables)
+                    strdbtable = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    strdbtable = GetMonitorTableFullName(strReportTables, strTaskName)
+                    strdbtable = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
                 colReportDet = New List(Of String)
                 If _isVmReport = True Then
@@ -135,7 +135,7 @@ Partial Public Class PerformanceReport
                                     strColumn = strColumn.Replace("/", " ")
                                 End If
                                 objDatatable = New DataTable
-                                If pBlnVM = True Then
+                                If blnIsFromVM = True Then
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= #" & RepDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dsThValues.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -176,7 +176,7 @@ Partial Public Class PerformanceReport
                                 strColumn = strColumn.Replace("/", " ")
                             End If
                             objDatatable = New DataTable
-                            If pBlnVM = True Then
+                            If blnIsFromVM = True Then
                                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strSelectCommand = "Select AVG([" & strCounterName & "]) AS TEST From " & strdbtable & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & RepDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dsThValues.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -210,7 +210,7 @@ Partial Public Class PerformanceReport
                     intCount = intCount + 1
                 Next
             Next
-            AggregateByFifteenMinutesOfDay(pPerformanceCollection, CounterInstance, pBlnVM, strInputID, strSqlTable, colInstanceName)
+            AggregateByFifteenMinutesOfDay(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strSqlTable, colInstanceName)
             Exit Sub
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectFifteenMinutesofDay")

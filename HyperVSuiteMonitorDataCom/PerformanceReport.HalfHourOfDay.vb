@@ -12,7 +12,7 @@ Partial Public Class PerformanceReport
 
 #Region "Private Functions"
 
-    Private Sub CollectHalfHourofDay(ByVal Source As String, ByVal DataCollection As String, ByVal TaskType As Boolean, ByVal PerformanceData As List(Of PerformanceCollection))
+    Private Sub CollectHalfHourofDay(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim strCreateSQLQuery As String = ""
         Dim objDS As Object = Nothing
         Dim objConn As Object = Nothing
@@ -63,7 +63,7 @@ Partial Public Class PerformanceReport
             Next
             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strTableName = "tblPerformanceHalfanHour"
-                If TaskType Then
+                If blnIsFromVM Then
                     strColumns = strColumns & "[Host Name] " & "Text(255)" & "," & "[VM Name] " & "Text(255)" & "," & "[Instance Name] " & "Text(255)" & "," & "[HalfanHour] " & "Text(255)"
                 Else
                     strColumns = strColumns & "[Host Name] " & "Text(255)" & "," & "[Instance Name] " & "Text(255)" & "," & "[HalfanHour] " & "Text(255)"
@@ -71,20 +71,20 @@ Partial Public Class PerformanceReport
                 CreateTableForMdb(_connectionString, strTableName, strColumns)
             ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strTableName = ADConnectionManager.GetSQLTablesName() & "tblPerformanceHalfanHour"
-                If TaskType Then
+                If blnIsFromVM Then
                     strColumns = strColumns & "[Host Name] " & "nvarchar(255)" & "," & "[VM Name] " & "nvarchar(255)" & "," & "[Instance Name] " & "nvarchar(255)" & "," & "[HalfanHour] " & "nvarchar(255)"
                 Else
                     strColumns = strColumns & "[Host Name] " & "nvarchar(255)" & "," & "[Instance Name] " & "nvarchar(255)" & "," & "[HalfanHour] " & "nvarchar(255)"
                 End If
                 CreateTableForSql(_connectionString, strTableName, strColumns)
             End If
-            For Each objLstPerfCollection As PerformanceCollection In PerformanceData
+            For Each objLstPerfCollection As PerformanceCollection In lstPerformanceCollection
                 If mblnReportCollectionCanceled = True Then
                     Exit For
                 End If
                 objStartDate = _startTime
                 intProgress = 0
-                If TaskType Then
+                If blnIsFromVM Then
                     strVM = objLstPerfCollection.VMName
                     strHost = objLstPerfCollection.HostName
                     strTaskName = objLstPerfCollection.TaskName
@@ -98,10 +98,10 @@ Partial Public Class PerformanceReport
                 strSQLQuery = ""
                 'Get the Instance names
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    strCreateSQLQuery = GetMonitorTableName(DataCollection)
+                    strCreateSQLQuery = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    strCreateSQLQuery = GetMonitorTableFullName(DataCollection, strTaskName)
+                    strCreateSQLQuery = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
                 objCounter = New List(Of String)
                 If _isVmReport Then
@@ -147,7 +147,7 @@ Partial Public Class PerformanceReport
                                     OriCnt = OriCnt.Replace("/", " ")
                                 End If
                                 objDTPerfData = New DataTable
-                                If TaskType Then
+                                If blnIsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -188,7 +188,7 @@ Partial Public Class PerformanceReport
                                 OriCnt = OriCnt.Replace("/", " ")
                             End If
                             objDTPerfData = New DataTable
-                            If TaskType Then
+                            If blnIsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -221,7 +221,7 @@ Partial Public Class PerformanceReport
                     intProgress += 1
                 Next
             Next
-            AggregateByHalfHourOfDay(PerformanceData, CounterInstance, TaskType, Source, strTableName, objAllCounterInstanceList)
+            AggregateByHalfHourOfDay(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strTableName, objAllCounterInstanceList)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectHourofDay")
         End Try

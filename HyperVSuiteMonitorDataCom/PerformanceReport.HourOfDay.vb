@@ -3,7 +3,7 @@ Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport
     Inherits DataCollectionBase
 
-    Private Sub CollectHourOfDay(strReportTitle As String, strReportType As String, blnDetailed As Boolean, prfReportParameters As List(Of PerformanceCollection))
+    Private Sub CollectHourOfDay(strReportTableName As String, strMonitorName As String, blnIsFromVM As Boolean, lstPerformanceCollection As List(Of PerformanceCollection))
 
         Dim strDataTableName As String = ""
         Dim strCollectionCommand As String = ""
@@ -67,7 +67,7 @@ Partial Public Class PerformanceReport
             If ADConnectionManager.BackEndDatabase = 0 Then
 
                 strTableName = "tblPerformanceDayofHour"
-                If blnDetailed Then
+                If blnIsFromVM Then
                     strColumns = strColumns & "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[HourDay] Text(255)"
                 Else
                     strColumns = strColumns & "[Host Name] Text(255),[Instance Name] Text(255),[HourDay] Text(255)"
@@ -77,7 +77,7 @@ Partial Public Class PerformanceReport
 
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                 strTableName = ADConnectionManager.GetSQLTablesName() & "tblPerformanceDayofHour"
-                If blnDetailed Then
+                If blnIsFromVM Then
                     strColumns = strColumns & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[HourDay] nvarchar(255)"
                 Else
                     strColumns = strColumns & "[Host Name] nvarchar(255),[Instance Name] nvarchar(255),[HourDay] nvarchar(255)"
@@ -85,14 +85,14 @@ Partial Public Class PerformanceReport
                 CreateTableForSql(_connectionString, strTableName, strColumns)
             End If
 
-            For Each prdCollection As PerformanceCollection In prfReportParameters
+            For Each prdCollection As PerformanceCollection In lstPerformanceCollection
 
                 If mblnReportCollectionCanceled Then Exit For
 
                 dblCollectionStartTime = _startTime
                 Dim iTtimeTakingMinute As Integer = 0
 
-                If (blnDetailed) Then
+                If (blnIsFromVM) Then
                     strVMName = prdCollection.VMName
                     strHostName = prdCollection.HostName
                     strTaskName = prdCollection.TaskName
@@ -105,13 +105,13 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetMaxProgressBarValue(iMax)
                 Dim strDailyInstanceCondition As String = ""
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    strDataTableName = GetMonitorTableName(strReportType)
+                    strDataTableName = GetMonitorTableName(strMonitorName)
 
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
 
 
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    strDataTableName = GetMonitorTableFullName(strReportType, strTaskName)
+                    strDataTableName = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
                 Dim dvcCollection As List(Of String) = New List(Of String)
                 If (Not _isVmReport) Then
@@ -164,7 +164,7 @@ Partial Public Class PerformanceReport
                                 End If
 
                                 dtCollection = New DataTable
-                                If blnDetailed = True Then
+                                If blnIsFromVM = True Then
                                     If ADConnectionManager.BackEndDatabase = 0 Then
                                         strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
@@ -219,7 +219,7 @@ Partial Public Class PerformanceReport
                             End If
                             dtCollection = New DataTable
 
-                            If blnDetailed = True Then
+                            If blnIsFromVM = True Then
                                 If ADConnectionManager.BackEndDatabase = 0 Then
                                     strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From " & strDataTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
@@ -261,7 +261,7 @@ Partial Public Class PerformanceReport
                     iTtimeTakingMinute += 1
                 Next
             Next
-            AggregateByHourOfDay(prfReportParameters, CounterInstance, blnDetailed, strReportTitle, strTableName, lstHours)
+            AggregateByHourOfDay(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strTableName, lstHours)
         Catch ex As Exception
 
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectHourofDay")

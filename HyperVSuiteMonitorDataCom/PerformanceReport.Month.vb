@@ -7,7 +7,7 @@ Partial Public Class PerformanceReport
 
 #Region "Monthly Performance Report Collection"
 
-    Private Sub CollectMonthReport(ByVal TaskGUID As String, ByVal CounterCategoryName As String, ByVal VMWiseCollection As Boolean, ByVal PerformanceResults As List(Of PerformanceCollection))
+    Private Sub CollectMonthReport(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim CollectionTableName As String = ""
         Dim dtMonthlyReport As New DataTable()
 
@@ -51,7 +51,7 @@ Partial Public Class PerformanceReport
             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                 strCollectionTable = "tblPerformanceMontly"
 
-                If VMWiseCollection = True Then
+                If blnIsFromVM = True Then
                     strFieldsList = strFieldsList & "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[Month] Text(255)"
                 Else
                     strFieldsList = strFieldsList & "[Host Name] Text(255),[Instance Name] Text(255),[Month] Text(255)"
@@ -60,7 +60,7 @@ Partial Public Class PerformanceReport
 
             ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
                 strCollectionTable = ADConnectionManager.GetSQLTablesName & "tblPerformanceMontly"
-                If VMWiseCollection = True Then
+                If blnIsFromVM = True Then
                     strFieldsList = strFieldsList & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[Month] nvarchar(255)"
                 Else
                     strFieldsList = strFieldsList & "[Host Name] nvarchar(255),[Instance Name] nvarchar(255),[Month] nvarchar(255)"
@@ -69,14 +69,14 @@ Partial Public Class PerformanceReport
 
             End If
 
-            For Each PerformanceResult In PerformanceResults
+            For Each PerformanceResult In lstPerformanceCollection
                 If mblnReportCollectionCanceled Then Exit For
                 dtStartingTime = _startTime
                 Dim intMontliesIteration As Integer
                 intMontliesIteration = 0
 
 
-                If VMWiseCollection Then
+                If blnIsFromVM Then
                     strVMName = PerformanceResult.VMName
                     strHostName = PerformanceResult.HostName
                     strTaskName = PerformanceResult.TaskName
@@ -88,10 +88,10 @@ Partial Public Class PerformanceReport
                 End If
                 Dim strCounterInstanceQuery As String = ""
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    CollectionTableName = GetMonitorTableName(CounterCategoryName)
+                    CollectionTableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    CollectionTableName = GetMonitorTableFullName(CounterCategoryName, strTaskName)
+                    CollectionTableName = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
                 Dim lstInstances As New List(Of String)
                 If _isVmReport = True Then
@@ -149,7 +149,7 @@ Partial Public Class PerformanceReport
                                 End If
 
                                 dtMonthlyReport = New DataTable()
-                                If VMWiseCollection Then
+                                If blnIsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -192,7 +192,7 @@ Partial Public Class PerformanceReport
                                 CounterName1 = CounterName1.Replace("/", " ")
                             End If
                             dtMonthlyReport = New DataTable()
-                            If VMWiseCollection Then
+                            If blnIsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                     strQuery = "Select AVG([" & CounterInfo & "]) AS TEST From  " & CollectionTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtFirstOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndOfMonth.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -227,7 +227,7 @@ Partial Public Class PerformanceReport
                     intMontliesIteration = intMontliesIteration + 1
                 Next
             Next
-            AggregateByMonth(PerformanceResults, CounterInstance, VMWiseCollection, TaskGUID, strCollectionTable)
+            AggregateByMonth(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strCollectionTable)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectMonthReport")
         End Try

@@ -3,7 +3,7 @@ Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
-    Private Sub CollectVMSummaryDayofWeekReport(ByVal strTaskId As String, ByVal strSQLTableName As String, ByVal blnCrossReference As Boolean, ByVal vmStatistics As Object, ByVal vmObjects As List(Of PerformanceCollection))
+    Private Sub CollectVMSummaryDayofWeekReport(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal SelectedCounters As Object, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim strValueQuery As String = ""
         Dim strCreateQueryCount As String = ""
         Dim strFullQuery As String = ""
@@ -15,7 +15,7 @@ Partial Public Class PerformanceReport
             Dim nameValue As String = String.Empty
             Dim HostName As String = String.Empty
             Dim VMName As String = String.Empty
-            For Each Obj As Object In vmStatistics
+            For Each Obj As Object In SelectedCounters
 
                 Dim strColName As String = Obj.Key
                 If strColName.Contains("\") Or strColName.Contains(".") Or strColName.Contains("/") Then
@@ -50,7 +50,7 @@ Partial Public Class PerformanceReport
             Dim intSetProgress As Integer = CInt(DateDiff(DateInterval.Day, _startTime, _endTime))
             Dim dnt As Integer = intSetProgress
             Dim loopvalue As Integer
-            For Each objHyperV In vmObjects
+            For Each objHyperV In lstPerformanceCollection
                 If mblnReportCollectionCanceled = True Then
                     Exit For
                 End If
@@ -62,10 +62,10 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetReportDescription("Collecting Day of week summarize report for VM " + Quotes(VMName) + Space(1) + "in" + Space(1) + Quotes(HostName) + "...")
                 strFullQuery = ""
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    strTableName = GetMonitorTableName(strSQLTableName)
+                    strTableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(nameValue, "DataCollector", CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    strTableName = GetMonitorTableFullName(strSQLTableName, nameValue)
+                    strTableName = GetMonitorTableFullName(strMonitorName, nameValue)
                 End If
 
                 objCounterInstance = New List(Of String)
@@ -100,7 +100,7 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetProgress(intProgress, dnt)
                     If objCounterInstance.Count > 0 Then
                         For Each InstanceName In objCounterInstance
-                            For Each obj In vmStatistics
+                            For Each obj In SelectedCounters
                                 Dim strColName As String = obj.Key
                                 Dim strColName1 As String = strColName
 
@@ -135,7 +135,7 @@ Partial Public Class PerformanceReport
 
                         Next
                     Else
-                        For Each obj In vmStatistics
+                        For Each obj In SelectedCounters
                             Dim strColName As String = obj.Key
                             Dim strColName1 As String = strColName
 
@@ -172,7 +172,7 @@ Partial Public Class PerformanceReport
                     startdate = preDate
                 Next
             Next
-            AggregateDayOfWeekSummary(vmObjects, CounterInstance, vmStatistics, blnCrossReference, strTaskId, strNewTableName)
+            AggregateDayOfWeekSummary(lstPerformanceCollection, CounterInstance, SelectedCounters, blnIsFromVM, strReportTableName, strNewTableName)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryDayofWeekReport")
         End Try

@@ -9,7 +9,7 @@ Partial Public Class PerformanceReport
 #End Region
 
 #Region "Private Methods"
-    Private Sub CollectFifteenMinutesofDay2(ByVal StoredIn As String, ByVal MonitorName As String, ByVal Total As Boolean, ByVal lstPerformanceCollections As List(Of PerformanceCollection))
+    Private Sub CollectVMSummaryFifteenMinutesofDay(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim strTableName As String = ""
         Dim objOledbdt As New DataTable
         Dim Counter As Integer = 0
@@ -74,7 +74,7 @@ Partial Public Class PerformanceReport
              & " nvarchar(255),[Hard Disk Name] nvarchar(255),[FifteenMinutesofDay] nvarchar(255)"
                 Call CreateTableForSql(_connectionString, TableName, strValues)
             End If
-            For Each objPerformanceCollection As PerformanceCollection In lstPerformanceCollections
+            For Each objPerformanceCollection As PerformanceCollection In lstPerformanceCollection
                 If mblnReportCollectionCanceled Then
                     Exit For
                 End If
@@ -82,9 +82,9 @@ Partial Public Class PerformanceReport
                 currentTimeInterval = _startTime
                 Dim intProgressCounter As Integer
                 intProgressCounter = 0
-                ' The names are refreshed only when Total is set. Otherwise the previous
+                ' The names are refreshed only when blnIsFromVM is set. Otherwise the previous
                 ' collection's names, or empty strings, are used.
-                If Total Then
+                If blnIsFromVM Then
                     CurrentVMName = objPerformanceCollection.VMName
                     CurrentHostName = objPerformanceCollection.HostName
                     CurrentTaskName = objPerformanceCollection.TaskName
@@ -93,13 +93,13 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetMaxProgressBarValue(NumElements)
                 strCounters = ""
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    strTableName = GetMonitorTableName(MonitorName)
+                    strTableName = GetMonitorTableName(strMonitorName)
                     ' _collectorPath is set only for the Access backend and is passed to
                     ' GetHardDiskNames.
                     _collectorPath = CStr(GetListFilePath(CurrentTaskName, "DataCollector", mGlob.CurrentPath("", True)))
 
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    strTableName = GetMonitorTableFullName(MonitorName, CurrentTaskName)
+                    strTableName = GetMonitorTableFullName(strMonitorName, CurrentTaskName)
                 End If
 
                 VMHardDiskNames = New List(Of String)()
@@ -246,7 +246,7 @@ Partial Public Class PerformanceReport
 
             ' This also runs after cancellation, so it receives whatever rows were stored up to
             ' that point.
-            AggregateByFifteenMinutes(lstPerformanceCollections, CounterInstance, Total, StoredIn, TableName, ListFifteenMinutesofDay)
+            AggregateVMSummaryByFifteenMinutes(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, TableName, ListFifteenMinutesofDay)
         Catch ex As Exception
             ' Errors are logged and not rethrown. Rows stored before the failure remain in the
             ' summary table.

@@ -5,7 +5,7 @@ Partial Public Class PerformanceReport
     Inherits DataCollectionBase
 #Region "Private Members"
 #End Region
-    Private Sub CollectHalfHourSummary(ByVal strHostName As String, ByVal strConstr As String, ByVal blnIsNewReport As Boolean, ByVal objPerformanceCollection As List(Of PerformanceCollection))
+    Private Sub CollectHalfHourSummary(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim strCounterInstanceCollectionName As String = ""
         Dim dtPerformance As New DataTable
         Dim intTimeDiff As Integer = 0
@@ -61,7 +61,7 @@ Partial Public Class PerformanceReport
                 CreateTableForSql(_connectionString, strTableName, strColumns)
             End If
 
-            For Each objCounter As PerformanceCollection In objPerformanceCollection
+            For Each objCounter As PerformanceCollection In lstPerformanceCollection
                 If mblnReportCollectionCanceled Then Exit For
                 dtTotalTime = _startTime
                 intProgress = 0
@@ -74,10 +74,10 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetMaxProgressBarValue(intTotalHalfHours)
                 strHardDiskINRange = ""
                 If BackEndDatabase = 0 Then
-                    strCounterInstanceCollectionName = GetMonitorTableName(strConstr)
+                    strCounterInstanceCollectionName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", CurrentPath("", True)))
                 ElseIf BackEndDatabase = 1 Then
-                    strCounterInstanceCollectionName = GetMonitorTableFullName(strConstr, strTaskName)
+                    strCounterInstanceCollectionName = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
                 objlist = New List(Of String)
                 If BackEndDatabase = 0 Then
@@ -203,7 +203,7 @@ Partial Public Class PerformanceReport
                     intProgress += 1
                 Next
             Next
-            AggregateByHalfHour(objPerformanceCollection, CounterInstance, blnIsNewReport, strHostName, strTableName, lstTime)
+            AggregateVMSummaryByHalfHour(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strTableName, lstTime)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryHourofDay")
         End Try

@@ -5,11 +5,11 @@ Partial Public Class PerformanceReport
 
 
     ''' <summary>
-    ''' Builds one row set per hour bucket for each item in performanceList, then hands every hour
+    ''' Builds one row set per hour bucket for each item in lstPerformanceCollection, then hands every hour
     ''' label seen to the aggregation step. Each hour is averaged per hard disk where the item has
     ''' any, otherwise over all of its rows.
     ''' </summary>
-    Private Sub CollectHourOfDay2(ByVal reportName As String, ByVal monitorType As String, ByVal isVMReport As Boolean, ByVal performanceList As List(Of PerformanceCollection))
+    Private Sub CollectVMSummaryHourOfDay(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
 
         Dim resultTable As New DataTable
         Dim totalHours As Integer = 0
@@ -86,7 +86,7 @@ Partial Public Class PerformanceReport
             End If
 
 
-            For Each performanceItem As PerformanceCollection In performanceList
+            For Each performanceItem As PerformanceCollection In lstPerformanceCollection
 
                 ' Leaving early still runs the aggregation call after the loops, using whatever
                 ' was stored so far.
@@ -100,7 +100,7 @@ Partial Public Class PerformanceReport
                 Dim progressValue As Integer = 0
 
 
-                If isVMReport = True Then
+                If blnIsFromVM = True Then
 
                     currentVMName = performanceItem.VMName
                     currentHostName = performanceItem.HostName
@@ -125,13 +125,13 @@ Partial Public Class PerformanceReport
                 Dim hardDiskQuery As String = ""
 
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    tableName = GetMonitorTableName(monitorType)
+                    tableName = GetMonitorTableName(strMonitorName)
 
                     _collectorPath = CStr(GetListFilePath(currentTaskName, "DataCollector", mGlob.CurrentPath()))
 
 
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    tableName = GetMonitorTableFullName(monitorType, currentTaskName)
+                    tableName = GetMonitorTableFullName(strMonitorName, currentTaskName)
 
                 End If
 
@@ -311,7 +311,7 @@ Partial Public Class PerformanceReport
 
             Next
 
-            Call AggregateVMSummaryByHourofDay(performanceList, CounterInstance, isVMReport, reportName, summaryTableName, hourDayList)
+            Call AggregateVMSummaryByHourofDay(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, summaryTableName, hourDayList)
 
 
         Catch ex As Exception

@@ -12,7 +12,7 @@ Partial Public Class PerformanceReport
   
 
 
-    Private Sub CollectVMSummaryMonthReport(ByVal reportName As String, ByVal monitorType As String, ByVal forVMs As Boolean, ByVal collections As List(Of PerformanceCollection))
+    Private Sub CollectVMSummaryMonthReport(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim tableName As String = ""
         Dim resultTable As New DataTable
         Dim monthCount As Integer = 0
@@ -58,14 +58,14 @@ Partial Public Class PerformanceReport
                 CreateTableForSql(_connectionString, monthlyTableName, columns)
             End If
 
-            For Each collection As PerformanceCollection In collections
+            For Each collection As PerformanceCollection In lstPerformanceCollection
                 If mblnReportCollectionCanceled Then
                     Exit For
                 End If
                 currentMonth = _startTime
                 progress = 0
 
-                If forVMs Then
+                If blnIsFromVM Then
                     currentVM = collection.VMName
                     currentHost = collection.HostName
                     currentTask = collection.TaskName
@@ -78,10 +78,10 @@ Partial Public Class PerformanceReport
 
                 Dim diskQuery As String = ""
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    tableName = GetMonitorTableName(monitorType)
+                    tableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(currentTask, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    tableName = GetMonitorTableFullName(monitorType, currentTask)
+                    tableName = GetMonitorTableFullName(strMonitorName, currentTask)
                 End If
 
                 hardDiskNames = New List(Of String)
@@ -189,7 +189,7 @@ Partial Public Class PerformanceReport
                 Next
             Next
 
-            AggregateVMSummaryByMonth(collections, CounterInstance, forVMs, reportName, monthlyTableName)
+            AggregateVMSummaryByMonth(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, monthlyTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryMonthReport")
         End Try

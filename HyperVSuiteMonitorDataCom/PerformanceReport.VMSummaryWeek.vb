@@ -6,7 +6,7 @@ Imports System.Data.OleDb
 Partial Public Class PerformanceReport
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
-    Private Sub CollectVMSummaryWeeklyReport(ByVal stCurrentPath As String, ByVal strFilePrefix As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceReportCollection As List(Of PerformanceCollection))
+    Private Sub CollectVMSummaryWeeklyReport(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
 
         Dim objCollection As PerformanceCollection
         Dim strTempTableName As String = ""
@@ -56,7 +56,7 @@ Partial Public Class PerformanceReport
 
             intdays = DateDiff(DateInterval.Day, _startTime, _endTime)
             Dim tempintdays As Integer = intdays
-            For Each objCollection In lstPerformanceReportCollection
+            For Each objCollection In lstPerformanceCollection
                 If mblnReportCollectionCanceled Then Exit For
                 dt = _startTime
                 KeyCounter = 0
@@ -73,10 +73,10 @@ Partial Public Class PerformanceReport
                 End If
                 strSelectSQL = ""
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    strTempTableName = GetMonitorTableName(strFilePrefix)
+                    strTempTableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(strHardDiskTaskName, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    strTempTableName = GetMonitorTableFullName(strFilePrefix, strHardDiskTaskName)
+                    strTempTableName = GetMonitorTableFullName(strMonitorName, strHardDiskTaskName)
                 End If
                 lstInstance = New List(Of String)
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
@@ -173,7 +173,7 @@ Partial Public Class PerformanceReport
                     dt = dt1
                 Next
             Next
-            AggregateVMSummaryByWeek(lstPerformanceReportCollection, CounterInstance, blnIsFromVM, stCurrentPath, strCounterTableName)
+            AggregateVMSummaryByWeek(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strCounterTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryWeeklyReport")
         End Try

@@ -6,7 +6,7 @@ Partial Public Class PerformanceReport
     Inherits DataCollectionBase
 
 
-    Private Sub CollectWeeklyReport(ByVal strReportName As String, ByVal strTitle As String, ByVal bln As Boolean, ByVal pc As List(Of PerformanceCollection))
+    Private Sub CollectWeeklyReport(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
         Dim intProgressValue As Integer
         Dim strSqlText As String = ""
         Dim objCmd = Nothing
@@ -44,7 +44,7 @@ Partial Public Class PerformanceReport
             Next
             If ADConnectionManager.BackEndDatabase = 0 Then
                 strTableName = "tblPerformanceWeekly"
-                If bln = True Then                                                     '0.1.2            'if report for VM
+                If blnIsFromVM = True Then                                                     '0.1.2            'if report for VM
                     strCounters = strCounters & "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[Week] Text(255)"                                                         '0.1.2
                 Else                                                                 '0.1.2            'if report for all hosts
                     strCounters = strCounters & "[Host Name] Text(255),[Instance Name] Text(255),[Week] Text(255)"                                                        '0.1.2
@@ -52,7 +52,7 @@ Partial Public Class PerformanceReport
                 CreateTableForMdb(_connectionString, strTableName, strCounters)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                 strTableName = ADConnectionManager.GetSQLTablesName & "tblPerformanceWeekly"
-                If bln = True Then                                                 '0.1.2           'if report for VM
+                If blnIsFromVM = True Then                                                 '0.1.2           'if report for VM
                     strCounters = strCounters & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[Week] nvarchar(255)"                                                        '0.1.2
                 Else                                                                 '0.1.2            'if report for all hosts
                     strCounters = strCounters & "[Host Name] nvarchar(255),[Instance Name] nvarchar(255),[Week] nvarchar(255)"                                                         '0.1.2
@@ -63,7 +63,7 @@ Partial Public Class PerformanceReport
             Dim objCalendar As Calendar = objDateFormatInfo.Calendar
             intReportDurationBefore = DateDiff(DateInterval.Day, _startTime, _endTime, FirstDayOfWeek.Sunday)                '0.1.2
             Dim intRDB As Integer = intReportDurationBefore
-            For Each objPerformanceCollection In pc
+            For Each objPerformanceCollection In lstPerformanceCollection
                 If mblnReportCollectionCanceled = True Then
                     Exit For
                 End If
@@ -72,7 +72,7 @@ Partial Public Class PerformanceReport
                 dtStartDate = _startTime
                 objProcessingDlg.SetMaxProgressBarValue(intRDB)                                             '0.1.2
 
-                If bln = True Then                                                    '0.1.2         'if report for VM
+                If blnIsFromVM = True Then                                                    '0.1.2         'if report for VM
                     strVMName = objPerformanceCollection.VMName
                     strHostName = objPerformanceCollection.HostName
                     strTaskName = objPerformanceCollection.TaskName
@@ -85,10 +85,10 @@ Partial Public Class PerformanceReport
 
                 Dim strSqlReportText As String = ""
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    strSqlText = GetMonitorTableName(strTitle)
+                    strSqlText = GetMonitorTableName(strMonitorName)
                     Me._collectorPath = CStr(Me.GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    strSqlText = GetMonitorTableFullName(strTitle, strTaskName)
+                    strSqlText = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
 
 
@@ -149,7 +149,7 @@ Partial Public Class PerformanceReport
                                     dt = New DataTable
                                     'to retrieve the average vlaue                                                            'reports for average,min,max number of samples are retrieved from database 
                                     'generate the select statement based in counters and pass it to ADO functions
-                                    If bln = True Then                                                '0.1.2       'report for vm
+                                    If blnIsFromVM = True Then                                                '0.1.2       'report for vm
                                         If ADConnectionManager.BackEndDatabase = 0 Then
                                             strSQL = "Select AVG([" & strCounter & "]) AS TEST From  " & strSqlText & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(instancename) & " AND [Time Stamped Recorded] >= #" & dtSDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                         ElseIf ADConnectionManager.BackEndDatabase = 1 Then
@@ -188,7 +188,7 @@ Partial Public Class PerformanceReport
                                     strColumnName = strColumnName.Replace("/", " ")
                                 End If
                                 dt = New DataTable
-                                If bln = True Then                                                         '0.1.2    'report for vm                 'to retrieve the average vlaue reports for average,min,max number of samples are retrieved from database 
+                                If blnIsFromVM = True Then                                                         '0.1.2    'report for vm                 'to retrieve the average vlaue reports for average,min,max number of samples are retrieved from database 
                                     If ADConnectionManager.BackEndDatabase = 0 Then
                                         'generate the select statement based in counters and pass it to ADO functions
                                         strSQL = "Select AVG([" & strCounter & "]) AS TEST From  " & strSqlText &
@@ -226,7 +226,7 @@ Partial Public Class PerformanceReport
                     dtStartDate = dtNextStartDate
                 Next
             Next
-            AggregateByWeek(pc, Me.CounterInstance, bln, strReportName, strTableName)
+            AggregateByWeek(lstPerformanceCollection, Me.CounterInstance, blnIsFromVM, strReportTableName, strTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectWeeklyReport")
         End Try

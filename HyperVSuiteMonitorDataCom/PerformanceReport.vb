@@ -183,7 +183,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                 ' collectors. Host reports always use lstHost.
                 If ISFromVM = True Then
                     If String.Equals(_reportName, "VM Summary", StringComparison.InvariantCultureIgnoreCase) Then
-                        CollectFifteenMinutesofDay2(strTableName, _reportName, ISFromVM, lstVM)
+                        CollectVMSummaryFifteenMinutesofDay(strTableName, _reportName, ISFromVM, lstVM)
                     Else
                         CollectFifteenMinutesofDay(strTableName, _reportName, ISFromVM, lstVM)
                     End If
@@ -205,7 +205,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                 CheckAndCreateDBForReport(_reportName, _connectionString, _reportType, Counters, strTableName, "Summarize(By Every Hour of the day)")
                 If ISFromVM = True Then
                     If String.Equals(_reportName, "VM Summary", StringComparison.InvariantCultureIgnoreCase) Then
-                        CollectHourOfDay2(strTableName, _reportName, ISFromVM, lstVM)
+                        CollectVMSummaryHourOfDay(strTableName, _reportName, ISFromVM, lstVM)
                     Else
                         CollectHourOfDay(strTableName, _reportName, ISFromVM, lstVM)
                     End If
