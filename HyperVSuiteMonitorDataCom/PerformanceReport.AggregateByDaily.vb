@@ -14,7 +14,7 @@ Partial Public Class PerformanceReport
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
 
-    Private Function AggregateByDaily(ByVal monitorName As String, ByVal startValue As String, ByVal endValue As String, ByVal includeVm As Boolean, ByVal reportTableName As String, ByVal performanceList As List(Of Hyper_V_Suite_Common.PerformanceCollection)) As Object
+    Private Function AggregateByDaily(ByVal strMonitorName As String, ByVal strCompareField As String, ByVal strInstanceName As String, ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal lstPerformanceCollection As List(Of Hyper_V_Suite_Common.PerformanceCollection)) As Object
         Dim rowCounted As Boolean = False
         Dim resultTable As New DataTable
         Dim mincounter As Integer = 0
@@ -54,7 +54,7 @@ Partial Public Class PerformanceReport
             If summaryTable.Columns.Contains("Host Name") = False Then
                 summaryTable.Columns.Add("Host Name", GetType(System.String))
             End If
-            If includeVm = True Then
+            If blnIsFromVM = True Then
                 If summaryTable.Columns.Contains("VM Name") = False Then
                     summaryTable.Columns.Add("VM Name", GetType(System.String))
                 End If
@@ -68,11 +68,11 @@ Partial Public Class PerformanceReport
 
             dayCount = CInt(DateDiff(DateInterval.Day, _startTime, _endTime))
             maxProgress = dayCount
-            For Each perfItem In performanceList
+            For Each perfItem In lstPerformanceCollection
 
                 currentDay = _startTime
                 progressValue = 0
-                If includeVm = True Then
+                If blnIsFromVM = True Then
                     currentVm = perfItem.VMName
                     currentHost = perfItem.HostName
                     currentTask = perfItem.TaskName
@@ -86,10 +86,10 @@ Partial Public Class PerformanceReport
                 instanceQuery = ""
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
 
-                    tableName = GetMonitorTableName(monitorName)
+                    tableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(currentTask, "DataCollector", Hyper_V_Suite_Common.mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    tableName = GetMonitorTableFullName(monitorName, currentTask)
+                    tableName = GetMonitorTableFullName(strMonitorName, currentTask)
                 End If
 
                 instanceNames = New List(Of String)()
@@ -162,7 +162,7 @@ Partial Public Class PerformanceReport
                                 End If
 
                                 resultTable = New System.Data.DataTable()
-                                If includeVm = True Then
+                                If blnIsFromVM = True Then
 
 
                                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
@@ -205,7 +205,7 @@ Partial Public Class PerformanceReport
                                             If mincounter <= rowCount Then
                                                 summaryTable.Rows(rowCount - 1)(columnName) = value
                                             Else
-                                                If includeVm = True Then
+                                                If blnIsFromVM = True Then
                                                     summaryTable.Rows.Add(currentHost, currentVm, instance, dayText).Item(columnName) = value
                                                 Else
                                                     summaryTable.Rows.Add(currentHost, instance, dayText).Item(columnName) = value
@@ -242,7 +242,7 @@ Partial Public Class PerformanceReport
                             End If
 
                             resultTable = New System.Data.DataTable()
-                            If includeVm = True Then
+                            If blnIsFromVM = True Then
 
 
                                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
@@ -279,7 +279,7 @@ Partial Public Class PerformanceReport
                                         If mincounter <= rowCount Then
                                             summaryTable.Rows(rowCount - 1)(counterColumn) = avgValue
                                         Else
-                                            If includeVm = True Then
+                                            If blnIsFromVM = True Then
                                                 summaryTable.Rows.Add(currentHost, currentVm, "", dayLabel).Item(counterColumn) = avgValue
                                             Else
                                                 summaryTable.Rows.Add(currentHost, "", dayLabel).Item(counterColumn) = avgValue
@@ -301,7 +301,7 @@ Partial Public Class PerformanceReport
                 Next
 
             Next
-            Me.FillDataTableInDB(summaryTable, _connectionString, reportTableName)
+            Me.FillDataTableInDB(summaryTable, _connectionString, strReportTableName)
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByDaily")
         End Try

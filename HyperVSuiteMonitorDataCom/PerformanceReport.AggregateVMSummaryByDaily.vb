@@ -7,7 +7,7 @@ Imports Hyper_V_Suite_Common.mGlob
 Partial Public Class PerformanceReport
     Inherits DataCollectionBase
 
-    Private Function AggregateVMSummaryByDaily(ByVal str_InputRptName As String, ByVal strDescription As String, ByVal str_Filterby As String, ByVal bln_IsAllVMs As Boolean, ByVal str_VirtHostName As String, ByVal list_collection As List(Of PerformanceCollection)) As Object
+    Private Function AggregateVMSummaryByDaily(ByVal strMonitorName As String, ByVal strCompareField As String, ByVal strInstanceName As String, ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal lstPerformanceCollection As List(Of PerformanceCollection)) As Object
         Dim strTableName As String = ""
         Dim strSqlQry As String = ""
         Dim intColIndex As Integer = 0
@@ -32,7 +32,7 @@ Partial Public Class PerformanceReport
             If Not dataTblFullDsrc.Columns.Contains("Host Name") Then
                 dataTblFullDsrc.Columns.Add("Host Name", GetType(System.String))
             End If
-            If bln_IsAllVMs = True Then
+            If blnIsFromVM = True Then
                 If Not dataTblFullDsrc.Columns.Contains("VM Name") Then
                     dataTblFullDsrc.Columns.Add("VM Name", GetType(System.String))
                 End If
@@ -49,10 +49,10 @@ Partial Public Class PerformanceReport
 
             Dim intCount As Integer
             intCount = noOfdays
-            For Each objCollection As PerformanceCollection In list_collection
+            For Each objCollection As PerformanceCollection In lstPerformanceCollection
                 dtCollectionDate = _startTime
                 Dim intNoOfCounters As Integer = 0
-                If bln_IsAllVMs Then
+                If blnIsFromVM Then
                     strVMname = objCollection.VMName
                     strHostName = objCollection.HostName
                     strTaskName = objCollection.TaskName
@@ -64,10 +64,10 @@ Partial Public Class PerformanceReport
                 End If
                 Dim strQuery As String = ""
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    strTableName = GetMonitorTableName(str_InputRptName)
+                    strTableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(GetListFilePath(strTaskName, "DataCollector", mGlob.CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    strTableName = GetMonitorTableFullName(str_InputRptName, strTaskName)
+                    strTableName = GetMonitorTableFullName(strMonitorName, strTaskName)
                 End If
                 objColList = New List(Of String)
                 If _isVmReport Then
@@ -121,7 +121,7 @@ Partial Public Class PerformanceReport
                                     dataTblFullDsrc.Columns.Add(strcounterName1, GetType(System.Double))
                                 End If
                                 sourceDataTable = New DataTable
-                                If bln_IsAllVMs Then
+                                If blnIsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
                                         strSqlQry = "Select AVG([" & strcounterName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMname) & " AND [Hard Disk Name] =" & Quotes(strColArray) & " AND [Time Stamped Recorded] >= #" & dtLastDateRecorded.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtCollectedDateStde.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
@@ -149,7 +149,7 @@ Partial Public Class PerformanceReport
                                             If intColIndex <= dagridcounter Then
                                                 dataTblFullDsrc.Rows(dagridcounter - 1).Item(strcounterName1) = decCounterValue
                                             Else
-                                                If bln_IsAllVMs Then
+                                                If blnIsFromVM Then
                                                     dataTblFullDsrc.Rows.Add(strHostName, strVMname, strColArray, strDateRecorded).Item(strcounterName1) = decCounterValue
                                                 Else
                                                     dataTblFullDsrc.Rows.Add(strHostName, strColArray, strDateRecorded).Item(strcounterName1) = decCounterValue
@@ -200,7 +200,7 @@ Partial Public Class PerformanceReport
                                         If intColIndex <= dagridcounter Then
                                             dataTblFullDsrc.Rows(dagridcounter - 1).Item(strcounterName1) = decCounterValue
                                         Else
-                                            If bln_IsAllVMs Then
+                                            If blnIsFromVM Then
                                                 dataTblFullDsrc.Rows.Add(strHostName, strVMname, "", strDateRecorded).Item(strcounterName1) = decCounterValue
                                             Else
                                                 dataTblFullDsrc.Rows.Add(strHostName, "", strDateRecorded).Item(strcounterName1) = decCounterValue
@@ -218,7 +218,7 @@ Partial Public Class PerformanceReport
                 Next
             Next
 
-            FillDataTableInDB(dataTblFullDsrc, _connectionString, str_VirtHostName)
+            FillDataTableInDB(dataTblFullDsrc, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByDaily")
         End Try

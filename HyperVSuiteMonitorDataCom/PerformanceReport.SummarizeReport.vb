@@ -8,7 +8,7 @@ Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport
     Inherits Hyper_V_Suite_Common.DataCollectionBase
 
-    Private Function SummarizeReport(ByVal reportName As String, ByVal reserved1 As String, ByVal reserved2 As String, ByVal isVm As Boolean, ByVal targetTable As String, ByVal performanceList As List(Of Hyper_V_Suite_Common.PerformanceCollection)) As Object
+    Private Function SummarizeReport(ByVal strMonitorName As String, ByVal strCompareField As String, ByVal strInstanceName As String, ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal lstPerformanceCollection As List(Of Hyper_V_Suite_Common.PerformanceCollection)) As Object
         Dim tempValue1 As Object = Nothing
         Dim tempValue2 As Object = Nothing
         Dim isSummarized As Boolean = False
@@ -39,7 +39,7 @@ Partial Public Class PerformanceReport
             If summaryTable.Columns.Contains("Host Name") = False Then
                 summaryTable.Columns.Add("Host Name", GetType(String))
             End If
-            If (isVm = True) Then
+            If (blnIsFromVM = True) Then
                 If summaryTable.Columns.Contains("VM Name") = False Then
                     summaryTable.Columns.Add("VM Name", GetType(String))
                 End If
@@ -51,10 +51,10 @@ Partial Public Class PerformanceReport
                 summaryTable.Columns.Add("Summarize(Raw Data)", GetType(String))
             End If
 
-            For Each perfItem As Hyper_V_Suite_Common.PerformanceCollection In performanceList
+            For Each perfItem As Hyper_V_Suite_Common.PerformanceCollection In lstPerformanceCollection
                 instanceQuery = ""
                 startTime = _startTime
-                If isVm = True Then
+                If blnIsFromVM = True Then
                     currentVm = perfItem.VMName
                     currentHost = perfItem.HostName
                     currentTask = perfItem.TaskName
@@ -64,10 +64,10 @@ Partial Public Class PerformanceReport
                 End If
 
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    tableName = GetMonitorTableName(reportName)
+                    tableName = GetMonitorTableName(strMonitorName)
                     _collectorPath = GetListFilePath(currentTask, "DataCollector", mGlob.CurrentPath("", True))
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    tableName = GetMonitorTableFullName(reportName, currentTask)
+                    tableName = GetMonitorTableFullName(strMonitorName, currentTask)
                 End If
                 instanceNames = New List(Of String)
                 If _isVmReport = True Then
@@ -117,7 +117,7 @@ Partial Public Class PerformanceReport
                                 summaryTable.Columns.Add(columnName, GetType(Double))
                             End If
                             resultTable = New DataTable
-                            If isVm = True Then
+                            If blnIsFromVM = True Then
                                 If ADConnectionManager.BackEndDatabase = 0 Then
                                     query = "Select Distinct [" & counterName & "],[Time Stamped Recorded]  From  " & tableName & " Where [Host Name] =" & mGlob.Quotes(currentHost) & " AND [VM Name]= " & mGlob.Quotes(currentVm) & " AND [Instance Name] =" & mGlob.Quotes(instanceName) & " AND [Time Stamped Recorded] >= #" & startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
@@ -153,7 +153,7 @@ Partial Public Class PerformanceReport
                                             summaryTable.Rows(firstRow + rowIndex - 1).Item(columnName) = counterValue
 
                                         Else
-                                            If isVm = True Then
+                                            If blnIsFromVM = True Then
                                                 summaryTable.Rows.Add(currentHost, currentVm, instanceName, recordedTime).Item(columnName) = counterValue
                                             Else
                                                 summaryTable.Rows.Add(currentHost, instanceName, recordedTime).Item(columnName) = counterValue
@@ -187,7 +187,7 @@ Partial Public Class PerformanceReport
                             summaryTable.Columns.Add(columnName, GetType(Double))
                         End If
                         resultTable = New DataTable
-                        If isVm = True Then
+                        If blnIsFromVM = True Then
                             If ADConnectionManager.BackEndDatabase = 0 Then
                                 query = "Select [" & counterName & "],[Time Stamped Recorded]  From  " & tableName & " Where [Host Name] =" & mGlob.Quotes(currentHost) & " AND [VM Name]= " & mGlob.Quotes(currentVm) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & endTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
@@ -221,7 +221,7 @@ Partial Public Class PerformanceReport
                                         summaryTable.Rows(firstRow + valueIndex - 1).Item(columnName) = counterValue
 
                                     Else
-                                        If isVm = True Then
+                                        If blnIsFromVM = True Then
                                             summaryTable.Rows.Add(currentHost, currentVm, String.Empty, recordedTime).Item(columnName) = counterValue
                                         Else
                                             summaryTable.Rows.Add(currentHost, String.Empty, recordedTime).Item(columnName) = counterValue
@@ -238,7 +238,7 @@ Partial Public Class PerformanceReport
                 End If
 
             Next
-            FillDataTableInDB(summaryTable, _connectionString, targetTable)
+            FillDataTableInDB(summaryTable, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "SummarizeReport")
         End Try

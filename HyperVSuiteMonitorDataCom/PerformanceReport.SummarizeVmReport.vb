@@ -4,8 +4,8 @@ Partial Public Class PerformanceReport
 
 
 
-    Private Function SummarizeVmReport(ByVal BS_Database As String, ByVal SrcTable As String, ByVal FileName As String, ByVal PieChart As Boolean, ByVal ChartType As String, _
-    ByVal pclist As List(Of PerformanceCollection)) As Object
+    Private Function SummarizeVmReport(ByVal strMonitorName As String, ByVal strCompareField As String, ByVal strInstanceName As String, ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, _
+    ByVal lstPerformanceCollection As List(Of PerformanceCollection)) As Object
         Try
             Dim StrSQL As String = "" : Dim dtHardDisk As DataTable : Dim dtSummary As DataTable
             Dim HyperV As Object = Nothing : Dim Table As Object = Nothing
@@ -20,7 +20,7 @@ Partial Public Class PerformanceReport
             If Not dtSummary.Columns.Contains("Host Name") Then
                 dtSummary.Columns.Add("Host Name", GetType(String))
             End If
-            If PieChart AndAlso Not dtSummary.Columns.Contains("VM Name") Then
+            If blnIsFromVM AndAlso Not dtSummary.Columns.Contains("VM Name") Then
                 dtSummary.Columns.Add("VM Name", GetType(String))
             End If
             If Not dtSummary.Columns.Contains("Hard Disk Name") Then
@@ -29,9 +29,9 @@ Partial Public Class PerformanceReport
             If Not dtSummary.Columns.Contains("Summarize(Raw Data)") Then
                 dtSummary.Columns.Add("Summarize(Raw Data)", GetType(String))
             End If
-            For Each pcinfo As PerformanceCollection In pclist
+            For Each pcinfo As PerformanceCollection In lstPerformanceCollection
                 Dim strSQLVMName As String = "" : StarDateTime = _startTime
-                If PieChart Then
+                If blnIsFromVM Then
                     strVMName = pcinfo.VMName
                     strHostName = pcinfo.HostName
                     diskname = pcinfo.TaskName
@@ -41,10 +41,10 @@ Partial Public Class PerformanceReport
                 End If
 
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                    TempTable = GetMonitorTableName(BS_Database)
+                    TempTable = GetMonitorTableName(strMonitorName)
                     _collectorPath = CStr(Me.GetListFilePath(diskname, "DataCollector", CurrentPath("", True)))
                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                    TempTable = GetMonitorTableFullName(BS_Database, diskname)
+                    TempTable = GetMonitorTableFullName(strMonitorName, diskname)
                 End If
                 lstdiskNames = New List(Of String)
                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
@@ -92,7 +92,7 @@ Partial Public Class PerformanceReport
                                         If count <= calc Then
                                             dtSummary.Rows(dtSummary.Rows.Count - calc + count - 1).Item(HardDiskName) = numvalue
                                         Else
-                                            If PieChart Then
+                                            If blnIsFromVM Then
                                                 dtSummary.Rows.Add(strHostName, strVMName, diskName2, DatTimevalue).Item(HardDiskName) = numvalue
                                             Else
                                                 dtSummary.Rows.Add(strHostName, diskName2, DatTimevalue).Item(HardDiskName) = numvalue
@@ -137,7 +137,7 @@ Partial Public Class PerformanceReport
                                     If count < calc Then
                                         dtSummary.Rows(count - 1).Item(HardDiskName) = numvalue
                                     Else
-                                        If PieChart Then
+                                        If blnIsFromVM Then
                                             dtSummary.Rows.Add(strHostName, strVMName, "", DatTimevalue).Item(HardDiskName) = numvalue
                                         Else
                                             dtSummary.Rows.Add(strHostName, "", DatTimevalue).Item(HardDiskName) = numvalue
@@ -151,7 +151,7 @@ Partial Public Class PerformanceReport
                 End If
 
             Next
-            FillDataTableInDB(dtSummary, _connectionString, ChartType)
+            FillDataTableInDB(dtSummary, _connectionString, strReportTableName)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "SummarizeVMSummaryReport")
         End Try
