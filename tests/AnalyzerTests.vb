@@ -4,7 +4,7 @@ Imports Hyper_V_Suite_Reporter_Analyzer
 Imports Xunit
 
 ''' <summary>
-''' Issue 8: 006's DataHandler makes and names the suite database on the SQL Server stand-in
+''' 006's DataHandler makes and names the suite database on the SQL Server stand-in
 ''' (port SQLSTUB_PORT, default 14330), and 005's VMMonitor queries and collects into it. Each test
 ''' works in a database of its own.
 ''' </summary>

@@ -4,7 +4,7 @@ Imports ProductConfiguration
 Imports Xunit
 
 ''' <summary>
-''' Issue 3: the jobs of 007's mGlob (paths, logging, settings files, string helpers). The data
+''' The jobs of 007's mGlob (paths, logging, settings files, string helpers). The data
 ''' folder is put under a temporary folder through the suite's own configuration file.
 ''' </summary>
 <Collection("Common")>

@@ -3,7 +3,7 @@ Imports Hyper_V_Suite_Common
 Imports Xunit
 
 ''' <summary>
-''' Issue 5: 007's database helpers on the SQL Server stand-in (through SqlClient and through the
+''' 007's database helpers on the SQL Server stand-in (through SqlClient and through the
 ''' ADO stand-in with provider sqloledb).
 ''' </summary>
 <Collection("Common")>

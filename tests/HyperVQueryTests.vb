@@ -3,7 +3,7 @@ Imports Hyper_V_Suite_Common
 Imports Xunit
 
 ''' <summary>
-''' Issue 6: 007's Hyper-V queries against the lab hosts of stubs/HyperVLab.xml (WMI stand-in):
+''' 007's Hyper-V queries against the lab hosts of stubs/HyperVLab.xml (WMI stand-in):
 ''' hv-lab-01 runs Windows 6.1 (root\virtualization), hv-lab-02 Windows 6.3 (root\virtualization\v2),
 ''' hv-lab-09 answers ping but no WMI.
 ''' </summary>

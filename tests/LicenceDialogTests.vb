@@ -4,7 +4,7 @@ Imports ZalvaVik
 Imports Xunit
 
 ''' <summary>
-''' Issue 4: the licence dialogs, driven as a user drives them under Xvfb: registering a key
+''' The licence dialogs, driven as a user drives them under Xvfb: registering a key
 ''' (LicenseForm), requesting one (frmRegister, falling back to EmailWindow when no mail handler is
 ''' there), sending the request by SMTP (to the sink that tests/run starts) and the About dialog.
 ''' </summary>

@@ -4,7 +4,7 @@ Imports ZalvaVik
 Imports Xunit
 
 ''' <summary>
-''' Issue 2: Fennodex_LicEvaluation.Evaluation and its status queries, set up the way 007's
+''' Fennodex_LicEvaluation.Evaluation and its status queries, set up the way 007's
 ''' mGlob.ShowAboutDialog sets it up, over evaluation files in a temporary application folder.
 ''' </summary>
 <Collection("Licence")>

@@ -12,7 +12,7 @@ Public Class MonitorScheduleCollection
 End Class
 
 ''' <summary>
-''' Issue 11: 003 (HyperVMonitorSchedule) run as the scheduled task runs it: the Task Scheduler
+''' 003 (HyperVMonitorSchedule) run as the scheduled task runs it: the Task Scheduler
 ''' stand-in's "run now" starts it for a task whose schedule is in the suite database on the SQL
 ''' Server stand-in (port SQLSTUB_PORT, default 14330), with HOME (and so its data folder) in a
 ''' temporary folder. A window manager (matchbox-window-manager) runs on the display, so that the

@@ -4,7 +4,7 @@ Imports Hyper_V_Suite_Common
 Imports Xunit
 
 ''' <summary>
-''' Issue 7: 008's VMMonitor collects the counters and VM summaries of the lab's Hyper-V hosts
+''' 008's VMMonitor collects the counters and VM summaries of the lab's Hyper-V hosts
 ''' (stubs/HyperVLab.xml, through the PowerShell and WMI stand-ins) into the task's collector tables
 ''' on the SQL Server stand-in (port SQLSTUB_PORT, default 14330), called as 005's VMMonitor calls it.
 ''' Each test works in a database of its own.

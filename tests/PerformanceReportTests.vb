@@ -4,7 +4,7 @@ Imports Hyper_V_Suite_Reporter_Analyzer
 Imports Xunit
 
 ''' <summary>
-''' Issue 9: performance reports of every type for host counters, VM counters and the VM summary,
+''' Performance reports of every type for host counters, VM counters and the VM summary,
 ''' through 005's PerformanceReport.Collect (which hands on to 008's PerformanceReport and its
 ''' progress dialog), from collector rows of two hosts and their VMs over several days in the task's
 ''' collector tables on the SQL Server stand-in. Each test works in a database of its own.

@@ -9,7 +9,7 @@ Public Class SchedulerCollection
 End Class
 
 ''' <summary>
-''' Issue 10: 001 (HyperVDataCollectorEvaluator) run as its own process under Xvfb, with HOME (and so
+''' 001 (HyperVDataCollectorEvaluator) run as its own process under Xvfb, with HOME (and so
 ''' its data folder) in a temporary folder, driven with xdotool as a user drives it; a message box is
 ''' read through its Ctrl+C copy. Tasks go to the Task Scheduler stand-in's folder.
 ''' </summary>

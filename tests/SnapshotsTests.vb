@@ -5,7 +5,7 @@ Imports Hyper_V_Suite_Reporter_DataCom
 Imports Xunit
 
 ''' <summary>
-''' Issue 12: 009's VMSnapshotsInfo collects each tab of the Snapshots report from the lab's Hyper-V
+''' 009's VMSnapshotsInfo collects each tab of the Snapshots report from the lab's Hyper-V
 ''' hosts (stubs/HyperVLab.xml: hv-lab-01 on root\virtualization, hv-lab-02 on root\virtualization\v2)
 ''' into the report's tables on the SQL Server stand-in, made by 006's DataHandler, as the suite's
 ''' reporter calls it: for a domain (scan options 0, 1, 2), a host and a VM. Each run has a database
