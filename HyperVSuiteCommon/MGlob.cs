@@ -899,7 +899,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "HasInvalidAccountNameChars");
 				ProjectData.ClearProjectError();
 			}
@@ -945,7 +944,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "IsValidAccountNamer");
 				result = false;
 				ProjectData.ClearProjectError();
@@ -969,7 +967,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "ShowTip");
 				ProjectData.ClearProjectError();
 			}
@@ -1170,7 +1167,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				result = false;
 				ProjectData.ClearProjectError();
 			}
@@ -1634,7 +1630,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "GetReportsSQLTablesPrefixName");
 				ProjectData.ClearProjectError();
 			}
@@ -1673,7 +1668,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "VirtualMachineGUID");
 				ProjectData.ClearProjectError();
 			}
@@ -1710,7 +1704,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "GetVirtualMachineNameFromGUID");
 				ProjectData.ClearProjectError();
 			}
@@ -1825,7 +1818,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				num = Information.Err().Number;
 				string description = Information.Err().Description;
 				check = false;
@@ -1866,7 +1858,6 @@ namespace Hyper_V_Suite_Common
 				catch (Exception exc)
 				{
 					ProjectData.SetProjectError(exc);
-					Exception exc2 = exc;
 					WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "OpenSQLConnection");
 					check = false;
 					ProjectData.ClearProjectError();
@@ -1898,7 +1889,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "CloseSQLConnection");
 				check = false;
 				ProjectData.ClearProjectError();
@@ -1936,7 +1926,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "ZapSQLTable");
 				ProjectData.ClearProjectError();
 			}
@@ -1981,7 +1970,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				errorNumber = Information.Err().Number;
 				errorDescription = Information.Err().Description;
 				result = false;
@@ -2037,7 +2025,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				result = false;
 				// -2147217900 (0x80040E14) is the generic command-text error. It is not logged, so
 				// callers can probe queries that may fail.
@@ -2101,7 +2088,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				result = false;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "OpenRecordsetExWithLocation");
 				ProjectData.ClearProjectError();
@@ -2125,7 +2111,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "GetSQLRecordSet");
 				ProjectData.ClearProjectError();
 			}
@@ -2237,8 +2222,7 @@ namespace Hyper_V_Suite_Common
 				if (!directoryInfo.FullName.Equals(new DirectoryInfo(oldPath).FullName, StringComparison.InvariantCultureIgnoreCase) && oldPath.EndsWith("\\Pelvera Virtualization Management Suite", StringComparison.InvariantCultureIgnoreCase))
 				{
 					var settingsCopierConfirmationDialog = new Hyper_V_Suite_Common.Dialogs.SettingsCopierConfirmationDialog();
-					var dialogResult = new DialogResult();
-					dialogResult = settingsCopierConfirmationDialog.ShowDialog();
+					var dialogResult = settingsCopierConfirmationDialog.ShowDialog();
 					blnIsPathChanged = true;
 					if (dialogResult == DialogResult.OK)
 					{
@@ -2307,10 +2291,9 @@ namespace Hyper_V_Suite_Common
 				if (moveFiles)
 				{
 					var files = source.GetFiles();
-					var array = files;
-					for (var i = 0; i < array.Length; i++)
+					for (var i = 0; i < files.Length; i++)
 					{
-						var fileInfo = array[i];
+						var fileInfo = files[i];
 						try
 						{
 							fileInfo.MoveTo(Path.Combine(destination.FullName, fileInfo.Name));
@@ -2318,7 +2301,6 @@ namespace Hyper_V_Suite_Common
 						catch (Exception exc)
 						{
 							ProjectData.SetProjectError(exc);
-							var exc2 = exc;
 							WriteToLog(Information.Err().Number, Information.Err().Description, "Common-CopyDirectoryRecursively", "MoveFiles");
 							ProjectData.ClearProjectError();
 						}
@@ -2327,10 +2309,9 @@ namespace Hyper_V_Suite_Common
 				else
 				{
 					var files = source.GetFiles();
-					var array = files;
-					for (var i = 0; i < array.Length; i++)
+					for (var i = 0; i < files.Length; i++)
 					{
-						var fileInfo = array[i];
+						var fileInfo = files[i];
 						try
 						{
 							// CopyTo does not overwrite, so a file that already exists at the
@@ -2341,17 +2322,15 @@ namespace Hyper_V_Suite_Common
 						catch (Exception exc)
 						{
 							ProjectData.SetProjectError(exc);
-							var exc2 = exc;
 							WriteToLog(Information.Err().Number, Information.Err().Description, "Common", "CopyDirectoryRecursively-CopyFiles");
 							ProjectData.ClearProjectError();
 						}
 					}
 				}
 				var directories = source.GetDirectories();
-				var array2 = directories;
-				for (var i = 0; i < array2.Length; i++)
+				for (var i = 0; i < directories.Length; i++)
 				{
-					var directoryInfo = array2[i];
+					var directoryInfo = directories[i];
 					// The new data folder may lie inside the old one: it is not copied into itself.
 					if (directoryInfo.FullName.Equals(new DirectoryInfo(CommonUserDataPath).FullName, StringComparison.InvariantCultureIgnoreCase))
 					{
@@ -2367,7 +2346,6 @@ namespace Hyper_V_Suite_Common
 					catch (Exception exc)
 					{
 						ProjectData.SetProjectError(exc);
-						var exc2 = exc;
 						WriteToLog(Information.Err().Number, Information.Err().Description, "Common", "CopyDirectoryRecursively -Recursive");
 						ProjectData.ClearProjectError();
 					}
@@ -2399,7 +2377,6 @@ namespace Hyper_V_Suite_Common
 					catch (Exception exc)
 					{
 						ProjectData.SetProjectError(exc);
-						Exception exc2 = exc;
 						WriteToLog(Information.Err().Number, Information.Err().Description, "Common", "CopyDirectoryRecursively-Delete empty directory");
 						ProjectData.ClearProjectError();
 					}
@@ -2443,7 +2420,6 @@ namespace Hyper_V_Suite_Common
 			catch (InvalidOperationException exc)
 			{
 				ProjectData.SetProjectError(exc);
-				var exc2 = exc;
 				flag = true;
 				WriteToLog(Information.Err().Number, Information.Err().Description, "Common", "EnsureApplicationInstanceRunning");
 				ProjectData.ClearProjectError();
@@ -2451,7 +2427,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				var exc2 = exc;
 				flag = true;
 				WriteToLog(Information.Err().Number, Information.Err().Description, "Common", "EnsureApplicationInstanceRunning");
 				ProjectData.ClearProjectError();
@@ -2590,7 +2565,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description + " - " + strComputerName, "mGlob", "IsHostingComputerSystem");
 				flag = false;
 				result = flag;
@@ -2682,7 +2656,6 @@ namespace Hyper_V_Suite_Common
 				catch (Exception exc)
 				{
 					ProjectData.SetProjectError(exc);
-					Exception exc2 = exc;
 					ProjectData.ClearProjectError();
 				}
 			}
@@ -2754,7 +2727,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "LoadExistingProfiles");
 				ProjectData.ClearProjectError();
 			}
@@ -2846,7 +2818,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "GetPDCName");
 				ProjectData.ClearProjectError();
 			}
@@ -3134,7 +3105,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				// On failure the COM references are only dropped, not closed.
 				if (obj != null)
 				{
@@ -3199,7 +3169,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				text = "";
 				ProjectData.ClearProjectError();
 			}
@@ -3254,7 +3223,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "GetSidUsage");
 				ProjectData.ClearProjectError();
 			}
@@ -3289,7 +3257,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "CheckandCreateDatabaseSettings");
 				ProjectData.ClearProjectError();
 				return;
@@ -3360,7 +3327,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "CreateDatabaseXMLFile");
 				ProjectData.ClearProjectError();
 				return;
@@ -3385,7 +3351,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "CheckandCreateTaskSettings");
 				ProjectData.ClearProjectError();
 				return;
@@ -3408,10 +3373,9 @@ namespace Hyper_V_Suite_Common
 					dataTable.Columns.Add("BackEnd");
 					dataTable.Columns.Add("IsSingleDatabaseSupported");
 					dataTable.Columns.Add("EnumMode");
-					var newTable = dataTable;
 					var array = new DataColumn[1];
 					array[0] = dataTable.Columns["TaskName"];
-					newTable.PrimaryKey = array;
+					dataTable.PrimaryKey = array;
 					var dataRow = dataTable.NewRow();
 					dataRow[0] = TaskName;
 					dataRow[1] = BackEnd;
@@ -3459,7 +3423,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "CreateTaskXMLFile");
 				ProjectData.ClearProjectError();
 				return;
@@ -3500,7 +3463,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "RemoveFromTaskXML");
 				ProjectData.ClearProjectError();
 			}
@@ -3527,7 +3489,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				result = false;
 				ProjectData.ClearProjectError();
 			}
@@ -3557,7 +3518,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "ZapSQLTable");
 				ProjectData.ClearProjectError();
 			}
@@ -3604,7 +3564,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "CheckSQLdbExistence");
 				CloseSQLConnection(ref sqlConnection, false);
 				ProjectData.ClearProjectError();
@@ -3646,7 +3605,6 @@ namespace Hyper_V_Suite_Common
 			catch (Exception exc)
 			{
 				ProjectData.SetProjectError(exc);
-				Exception exc2 = exc;
 				WriteToLog(Information.Err().Number, Information.Err().Description, MODULE_NAME, "GetDBNameForSQL");
 				ProjectData.ClearProjectError();
 			}
