@@ -16,10 +16,10 @@ Partial Public Class PerformanceReport
 
     'Added for Day of Week Report
     Private Function AggregateByDayOfWeek(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of CounterInstance), ByVal counter As Object, ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String) As Object
-        ' For each host or VM in lstPerformanceCollection and each weekday, this averages every counter in counter.
-        ' When lstCounterInstance has entries it does so per matching counter instance. It builds one row
-        ' per instance and day, with one column per counter, saves the table through
-        ' FillDataTableInDB and returns Valuelist for the chart.
+        ' For each host or VM in lstPerformanceCollection and each weekday, this averages every
+        ' counter in counter. When lstCounterInstance has entries it does so per matching counter
+        ' instance. It builds one row per instance and day, with one column per counter, saves the
+        ' table through FillDataTableInDB and returns Valuelist for the chart.
         Dim cmd1, strCond As String
 
 
@@ -93,7 +93,8 @@ Partial Public Class PerformanceReport
 
                 ECount = weekdays.Count
 
-                ' The bar counts days, 0 to 6, and restarts for each host or VM in lstPerformanceCollection.
+                ' The bar counts days, 0 to 6, and restarts for each host or VM in
+                ' lstPerformanceCollection.
                 objProcessingDlg.SetMaxProgressBarValue(ECount)
                 For Each day In weekdays
 
@@ -156,7 +157,7 @@ Partial Public Class PerformanceReport
                                                 ""
                                     End If
                                     ' 0 selects the Access file at _connectionString through Jet,
-                                    ' and 1 selects SQL Server. Any other lstPerformanceCollection runs no query,
+                                    ' and 1 selects SQL Server. Any other value runs no query,
                                     ' leaves dtRpt1 empty and adds nothing for this counter.
                                     If ADConnectionManager.BackEndDatabase = 0 Then
                                         Dim ConString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _connectionString
@@ -220,10 +221,10 @@ Partial Public Class PerformanceReport
                                                 Else
                                                     If blnIsFromVM = True Then
                                                         ' The array is positional: host, VM, instance, day,
-                                                        ' then the lstPerformanceCollection. The lstPerformanceCollection lands in the first
+                                                        ' then the value. The value lands in the first
                                                         ' counter column, because counter columns are always
                                                         ' added after the fixed columns. A new row therefore
-                                                        ' always takes the first counter's lstPerformanceCollection, and the
+                                                        ' always takes the first counter's value, and the
                                                         ' block's later counters are written into Rows(i -
                                                         ' 1) by name.
                                                         dtRptMatrix.Rows.Add(New Object() {strHostName, strVMName, cntrdsply.InstanceName, day, valuerpt})

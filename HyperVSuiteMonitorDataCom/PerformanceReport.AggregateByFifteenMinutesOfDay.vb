@@ -6,9 +6,9 @@ Partial Public Class PerformanceReport
 #Region "Fifteen Minutes of a day"
 
     ''' <summary>
-    ''' Builds one summary table for all items in lstPerformanceCollection and stores it under strReportTableName. Each
-    ''' row is one host (and VM when blnIsFromVM), one instance and one slot from
-    ''' ColFifteenMinutesofDay, with one Double column per counter holding the AVG from
+    ''' Builds one summary table for all items in lstPerformanceCollection and stores it under
+    ''' strReportTableName. Each row is one host (and VM when blnIsFromVM), one instance and one
+    ''' slot from ColFifteenMinutesofDay, with one Double column per counter holding the AVG from
     ''' strMonitorTableName.
     ''' </summary>
     Private Sub AggregateByFifteenMinutesOfDay(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal CounterInstance As List(Of CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal ColFifteenMinutesofDay As List(Of String))
@@ -33,8 +33,8 @@ Partial Public Class PerformanceReport
 
         Try
 
-            ' Column order matters: the positional Rows.Add calls below fill Host Name, VM
-            ' Name (only when blnIsFromVM), Instance Name and the slot, in the order the columns were
+            ' Column order matters: the positional Rows.Add calls below fill Host Name, VM Name
+            ' (only when blnIsFromVM), Instance Name and the slot, in the order the columns were
             ' created; the value goes into the column of the counter being read.
             If Not NewDT.Columns.Contains("Host Name") Then
                 NewDT.Columns.Add("Host Name", GetType(System.String))

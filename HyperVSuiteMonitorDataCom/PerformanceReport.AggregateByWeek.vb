@@ -10,8 +10,9 @@ Partial Public Class PerformanceReport
 
     ''' <summary>
     ''' Builds one report row per entry, week and matched instance, averaging every counter from
-    ''' strMonitorTableName and saving the result as strReportTableName. E.g. 2 hosts with 3 matched instances
-    ''' each give 2 × 52 × 3 = 312 rows; with no counter instances each entry gets 52 rows.
+    ''' strMonitorTableName and saving the result as strReportTableName. E.g. 2 hosts with 3 matched
+    ''' instances each give 2 × 52 × 3 = 312 rows; with no counter instances each entry gets 52
+    ''' rows.
     ''' </summary>
     Private Function AggregateByWeek(ByVal objPerformanceCollection As List(Of PerformanceCollection), ByVal objCounterInstances As List(Of CounterInstance), ByVal boolVMIncluded As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String)
         Dim strHostName As String = "", strVMName As String = "", intCurrentRowCount As Integer = 0, strCounterInstanceNameCol As String

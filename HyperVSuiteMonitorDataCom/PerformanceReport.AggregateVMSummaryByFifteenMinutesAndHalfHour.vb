@@ -26,10 +26,10 @@ Partial Public Class PerformanceReport
 #Region "AggregateVMSummaryByFifteenMinutes"
     ''' <summary>
     ''' Builds one report row per host or VM, disk instance and 15-minute slot, holding the average
-    ''' of every counter in Me.Counters over the readings in strMonitorTableName for that slot. The table then
-    ''' goes to DecorateExcelFile. lstTimeSlots holds the slot labels, matched as text against
-    ''' FifteenMinutesofDay. With an empty lstCounterInstance no disk filter is applied and the disk
-    ''' column is left blank.
+    ''' of every counter in Me.Counters over the readings in strMonitorTableName for that slot. The
+    ''' table then goes to DecorateExcelFile. lstTimeSlots holds the slot labels, matched as text
+    ''' against FifteenMinutesofDay. With an empty lstCounterInstance no disk filter is applied and
+    ''' the disk column is left blank.
     ''' </summary>
     Private Sub AggregateVMSummaryByFifteenMinutes(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal lstTimeSlots As List(Of String))
         Dim dtResult As New DataTable

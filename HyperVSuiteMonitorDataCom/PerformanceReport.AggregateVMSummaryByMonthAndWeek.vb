@@ -7,10 +7,10 @@ Partial Public Class PerformanceReport
     ''' <summary>
     ''' Builds one report row per host or VM, per month, and per disk instance when there are any.
     ''' Each row holds the AVG of every counter in Counters for that period, and the finished table
-    ''' is stored under strReportTableName. strMonitorTableName names the source table. Its columns must match the counter
-    ''' names after the same character replacement used below. If any query or conversion throws,
-    ''' the error is logged and DisposeReportDataTable is never reached, so no partial table is
-    ''' stored.
+    ''' is stored under strReportTableName. strMonitorTableName names the source table. Its columns
+    ''' must match the counter names after the same character replacement used below. If any query
+    ''' or conversion throws, the error is logged and DisposeReportDataTable is never reached, so no
+    ''' partial table is stored.
     ''' </summary>
     Private Function AggregateVMSummaryByMonth(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String) As Object
         Try

@@ -5,9 +5,9 @@ Partial Public Class PerformanceReport
 
 
     ''' <summary>
-    ''' Builds one row set per hour bucket for each item in lstPerformanceCollection, then hands every hour
-    ''' label seen to the aggregation step. Each hour is averaged per hard disk where the item has
-    ''' any, otherwise over all of its rows.
+    ''' Builds one row set per hour bucket for each item in lstPerformanceCollection, then hands
+    ''' every hour label seen to the aggregation step. Each hour is averaged per hard disk where the
+    ''' item has any, otherwise over all of its rows.
     ''' </summary>
     Private Sub CollectVMSummaryHourOfDay(ByVal strReportTableName As String, ByVal strMonitorName As String, ByVal blnIsFromVM As Boolean, ByVal lstPerformanceCollection As List(Of PerformanceCollection))
 

@@ -66,7 +66,8 @@ Partial Public Class VMSnapshotsInfo
 
             ' intScanOption chooses the host list. Pass 0 uses all domain servers: tblServers when
             ' EnumMode is 0, otherwise tblADServers. Pass 1 uses the domain summary hosts. Pass 2
-            ' uses the profile's computers, also filtered by the profile name in mstrScanProfileName.
+            ' uses the profile's computers, also filtered by the profile name in
+            ' mstrScanProfileName.
             Select Case intScanOption
                 Case 0
                     If EnumMode = 0 Then

@@ -17,7 +17,7 @@ Partial Public Class VMSnapshotsInfo
     ''' <summary>
     ''' Fetch the details about Network Connectivity details for Snapshots
     ''' </summary>
-    ''' <param name="abtracttype">intScanOption=0 for all snapshots in selected AD containers, intScanOption=1 for all snapshots in selected domains and snapshots for selected servers and its child VMs intScanOption=2 for all snapshots of the profile added computers and its child VMs</param>
+    ''' <param name="intScanOption">intScanOption=0 for all snapshots in selected AD containers, intScanOption=1 for all snapshots in selected domains and snapshots for selected servers and its child VMs intScanOption=2 for all snapshots of the profile added computers and its child VMs</param>
     ''' <remarks></remarks>
     Private Sub GetSnapshotsNetworkReport(ByVal intScanOption As Int16, ByVal strReportDBName As String)
 
@@ -88,8 +88,8 @@ Partial Public Class VMSnapshotsInfo
                 'Process computers in the profile
                 strADMainTable = strReportDBName
                 strSQLTable = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                ' Profile mode narrows the domain filter to the profile named in mstrScanProfileName, for example
-                ' [Domain Name] = "X" AND [Profile Name] = "P".
+                ' Profile mode narrows the domain filter to the profile named in
+                ' mstrScanProfileName, for example [Domain Name] = "X" AND [Profile Name] = "P".
                 StrDomain = StrDomain & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
 

@@ -17,9 +17,9 @@ Partial Public Class VMSnapshotsInfo
 
     ''' <summary>
     ''' Fills the snapshot processor report for one source list. One row goes in per snapshot of
-    ''' every VM on every reachable virtualization host. A VM with no snapshot list still gets
-    ''' one row. intScanOption picks the list: 0 for domain servers, 1 for the domain summary host list, 2
-    ''' for a profile's computer list.
+    ''' every VM on every reachable virtualization host. A VM with no snapshot list still gets one
+    ''' row. intScanOption picks the list: 0 for domain servers, 1 for the domain summary host list,
+    ''' 2 for a profile's computer list.
     ''' </summary>
     Private Sub GetSnapshotsProcessorReport(ByVal intScanOption As Short, ByVal strReportDBName As String)
         Dim strAN As String

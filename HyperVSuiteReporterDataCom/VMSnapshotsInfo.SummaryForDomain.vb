@@ -10,10 +10,10 @@ Partial Public Class VMSnapshotsInfo
 #Region " Report Generating Functions Related To Computer Category "
 
     ''' <summary>
-    ''' Collects snapshot rows for every host listed for the current domain. intScanOption picks
-    ''' the source list: 0 for the domain computers, 1 for the domain summary hosts list, 2 for a
-    ''' profile's computer list (narrowed by mstrScanProfileName). strReportDBName is handed to every
-    ''' connection and table helper.
+    ''' Collects snapshot rows for every host listed for the current domain. intScanOption picks the
+    ''' source list: 0 for the domain computers, 1 for the domain summary hosts list, 2 for a
+    ''' profile's computer list (narrowed by mstrScanProfileName). strReportDBName is handed to
+    ''' every connection and table helper.
     ''' </summary>
     Private Sub GetSnapshotsReport(ByVal intScanOption As Int16, ByVal strReportDBName As String)
         Dim objConn As Object = Nothing
