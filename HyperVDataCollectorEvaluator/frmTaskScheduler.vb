@@ -276,7 +276,7 @@ Public Class frmTaskScheduler
 
     Private Sub CreateFile(ByVal strFilePath As String)
         Try
-            System.IO.File.Create(strFilePath)
+            System.IO.File.Create(strFilePath).Dispose()
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "HyperVDataCollectorEvaluator", "CreateFile")
         End Try
