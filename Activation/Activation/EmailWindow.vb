@@ -468,7 +468,7 @@ Friend Class EmailWindow
                 Dim plainView As AlternateView = AlternateView.CreateAlternateViewFromString(strBody, Nothing, "text/plain")
                 ' Only LF is replaced, so "A" & vbCrLf & "B" becomes "A" & vbCr & "<br />B" in the
                 ' HTML view.
-                Dim strHtmpMailData As String = strBody.Replace(vbLf, "<br />")
+                Dim strHtmpMailData As String = System.Net.WebUtility.HtmlEncode(strBody).Replace(vbLf, "<br />")
                 Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(strHtmpMailData, Nothing, "text/html")
 
                 Dim fileStream As MemoryStream = New MemoryStream()
@@ -489,6 +489,7 @@ Friend Class EmailWindow
                     blnMailSent = True
 
                     objMailMessage.Attachments.Clear()
+                    smtp.Dispose()
                     smtp = Nothing
                 Catch exSmtFailedRecipient As System.Net.Mail.SmtpFailedRecipientsException
                     blnMailSent = False
@@ -525,7 +526,9 @@ Friend Class EmailWindow
                     MessageBox.Show(ex.Message, gstrProductLongName & " - SM", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End Try
                 objMailMessage.Attachments.Clear()
+                If smtp IsNot Nothing Then smtp.Dispose()
                 smtp = Nothing
+                objMailMessage.Dispose()
                 attachmentStream.Dispose()
                 fileStream.Dispose()
             Else
@@ -629,9 +632,9 @@ Friend Class EmailWindow
     Private Function GetDisplayNameOfADUser(ByVal strADUserName As String) As String
 
         Dim strUserName As String = String.Empty
-        Dim objDomainDirectoryEntry As DirectoryEntry
-        Dim objDirectorySearcher As DirectorySearcher
-        Dim objSearchResults As SearchResultCollection
+        Dim objDomainDirectoryEntry As DirectoryEntry = Nothing
+        Dim objDirectorySearcher As DirectorySearcher = Nothing
+        Dim objSearchResults As SearchResultCollection = Nothing
         Dim objSearchResult As SearchResult
         Dim strADPath As String = String.Empty
         Dim strADObjectName As String = String.Empty
@@ -683,6 +686,10 @@ Friend Class EmailWindow
             WriteToLogFile(gstrProductLogFilePath, Err.Number, ex.Message, "E-MailWindow", "CurrentlyLoggedonUserName")
             ' A failure is only logged, so the From box then starts empty.
             Return String.Empty
+        Finally
+            If objSearchResults IsNot Nothing Then objSearchResults.Dispose()
+            If objDirectorySearcher IsNot Nothing Then objDirectorySearcher.Dispose()
+            If objDomainDirectoryEntry IsNot Nothing Then objDomainDirectoryEntry.Dispose()
         End Try
 
     End Function
