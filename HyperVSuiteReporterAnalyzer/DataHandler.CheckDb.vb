@@ -66,6 +66,8 @@ Partial Public Class DataHandler
                                 Exit Function
                             End If
                     End Select
+                    con.Close()
+                    con = Nothing
                 End If
         End Select
         ' From here on the result stays False unless the end is reached, which is what the caller
