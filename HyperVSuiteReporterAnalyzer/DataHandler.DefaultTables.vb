@@ -225,13 +225,13 @@ Partial Public Class DataHandler
                 End If
 
                 If AStr_ObjectName = "ServerList" Then
-                    If CheckTable(AStr_Server, "tblADDomains") Then
-                        If Not CheckColumn(AStr_Server, "tblADDomains", "IsHost") Then
+                    If CheckTable(AStr_Server, ADConnectionManager.GetSQLTablesName() & LStr_Identifier & "tblADDomains") Then
+                        If Not CheckColumn(AStr_Server, ADConnectionManager.GetSQLTablesName() & LStr_Identifier & "tblADDomains", "IsHost") Then
                             LObj_Cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName() & LStr_Identifier & "tblADDomains] add [IsHost] nvarchar(5)", , 128S)
                         End If
                     End If
-                    If CheckTable(AStr_Server, "tblADServers") Then
-                        If Not CheckColumn(AStr_Server, "tblADServers", "IsHost") Then
+                    If CheckTable(AStr_Server, ADConnectionManager.GetSQLTablesName() & LStr_Identifier & "tblADServers") Then
+                        If Not CheckColumn(AStr_Server, ADConnectionManager.GetSQLTablesName() & LStr_Identifier & "tblADServers", "IsHost") Then
                             LObj_Cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName() & LStr_Identifier & "tblADServers] add [IsHost] nvarchar(5)", , 128S)
                         End If
                     End If
@@ -320,6 +320,7 @@ Partial Public Class DataHandler
 
             LObj_Catelog = Nothing
             LObj_Table = Nothing
+            mGlob.CloseDBConnectionEx(LObj_Cn)
             LObj_Cn = Nothing
 
         End If
