@@ -541,7 +541,8 @@ Partial Public Class DataHandler
 
             End If
 
-            ' Only the creation connection is closed here.
+            ' The check connection and the creation connection are both closed here.
+            CloseDBConnectionEx(lObj_Conn)
             CloseDBConnectionEx(lObj_ConnCreate)
         Catch ex As Exception
             ' In a VB Catch block, Err is filled from the caught exception, so its number and
@@ -549,6 +550,7 @@ Partial Public Class DataHandler
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckSQLDBTables")
             ' Closes the creation connection on the failure path too. Any tables created before
             ' the failure are left in place.
+            CloseDBConnectionEx(lObj_Conn)
             CloseDBConnectionEx(lObj_ConnCreate)
         End Try
 
