@@ -133,6 +133,9 @@ Partial Public Class DataHandler
         Catch ex As Exception
             WriteToLog(VB.Err.Number, VB.Err.Description, MODULE_NAME, "ResourceTableExistsSQL")
 
+        Finally
+            If PObjAdoRst IsNot Nothing AndAlso PObjAdoRst.State <> 0 Then PObjAdoRst.Close()
+            PObjAdoRst = Nothing
         End Try
         Return TableNotExist
     End Function
