@@ -167,6 +167,12 @@ Imports Hyper_V_Suite_Common
         Catch ex As Exception
             ' Inside Catch, Err carries the number and description of the caught exception.
             Call mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckNewTables")
+        Finally
+            ' State 0 means closed, so only a connection still open is closed here.
+            If Not objConn Is Nothing Then
+                If objConn.State <> 0 Then objConn.Close()
+                objConn = Nothing
+            End If
         End Try
     End Sub
 
