@@ -377,6 +377,9 @@ Partial Public Class PerformanceReport
             FillDataTableInDB(dtRptMatrix, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByDayOfWeek")
+            If SQLDBCon IsNot Nothing AndAlso SQLDBCon.State <> ConnectionState.Closed Then
+                mGlob.CloseSQLConnection(SQLDBCon, False)
+            End If
         End Try
 
         Return Valuelist
