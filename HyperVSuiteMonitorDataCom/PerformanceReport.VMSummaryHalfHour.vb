@@ -27,7 +27,7 @@ Partial Public Class PerformanceReport
             _startTime = _startTime.AddMinutes(-intMinutes)
 
             intMinutes = _endTime.Minute
-            intMinutes = 30 - intMinutes
+            intMinutes = If(intMinutes > 0, 60 - intMinutes, 30)
             _endTime = _endTime.AddMinutes(intMinutes)
 
             intTimeDiff = DateDiff(DateInterval.Hour, _startTime, _endTime)
@@ -126,7 +126,7 @@ Partial Public Class PerformanceReport
                                     " Where [Host Name] =" & Quotes(objServerhostname) & _
                                     " AND [VM Name]= " & Quotes(strVMName) & _
                                     " AND [Hard Disk Name] =" & Quotes(strHardDisk) & _
-                                    " AND [Time Stamped Recorded] >= #" & dtTotalTime & "# AND [Time Stamped Recorded] <= #" & dtEndDate & "#"
+                                    " AND [Time Stamped Recorded] >= #" & dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
 
                                 ElseIf BackEndDatabase = 1 Then
                                     strTotalQuery = "Select AVG([" & key & "]) AS TEST From  " & strCounterInstanceCollectionName & _
@@ -172,7 +172,7 @@ Partial Public Class PerformanceReport
                                 strTotalQuery = "Select AVG([" & key & "]) AS TEST From  " & strCounterInstanceCollectionName & _
                                 " Where [Host Name] =" & Quotes(objServerhostname) & _
                                 " AND [VM Name]= " & Quotes(strVMName) & _
-                                " AND [Time Stamped Recorded] >= #" & dtTotalTime & "# AND [Time Stamped Recorded] <= #" & dtEndDate & "#"
+                                " AND [Time Stamped Recorded] >= #" & dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
 
                             ElseIf BackEndDatabase = 1 Then
                                 strTotalQuery = "Select AVG([" & key & "]) AS TEST From  " & strCounterInstanceCollectionName & _
