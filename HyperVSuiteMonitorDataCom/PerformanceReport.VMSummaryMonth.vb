@@ -120,6 +120,7 @@ Partial Public Class PerformanceReport
                     endDateText = monthEnd.ToShortDateString() & " 23:59:59"
                     Dim startDate As Date = Date.Parse(startDateText)
                     Dim endDate As Date = Date.Parse(endDateText)
+                    If endDate > _endTime Then endDate = _endTime
                     nextMonth = monthEnd.AddDays(1)
 
                     If hardDiskNames.Count > 0 Then
