@@ -176,6 +176,7 @@ Partial Public Class PerformanceReport
             AggregateVMSummaryByWeek(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strCounterTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryWeeklyReport")
+            Throw
         End Try
     End Sub
 
