@@ -175,6 +175,7 @@ Partial Public Class PerformanceReport
             AggregateDayOfWeekSummary(lstPerformanceCollection, CounterInstance, SelectedCounters, blnIsFromVM, strReportTableName, strNewTableName)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryDayofWeekReport")
+            Throw
         End Try
     End Sub
 
