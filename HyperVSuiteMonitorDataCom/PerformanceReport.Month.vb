@@ -133,6 +133,7 @@ Partial Public Class PerformanceReport
                     strQueryEndOfMonth = EndOfMonth.ToShortDateString() & " 23:59:59"
                     dtFirstOfMonth = Convert.ToDateTime(strQueryFirstOfMonth)
                     dtEndOfMonth = Convert.ToDateTime(strQueryEndOfMonth)
+                    If dtEndOfMonth > _endTime Then dtEndOfMonth = _endTime
                     Dim NewTime As DateTime = EndOfMonth.AddDays(1)
                     If lstInstances.Count > 0 Then
                         For Each Instance In lstInstances
