@@ -176,7 +176,7 @@ Partial Public Class PerformanceReport
                                                     dtresult2.Rows.Add(Host, strVmName, SQLdr, timestrValue, dblValue)
                                                 Else
 
-                                                    dtresult2.Rows.Add(Host, SQLdr, timestrValue, dblValue)
+                                                    dtresult2.Rows.Add(Host, "", SQLdr, timestrValue, dblValue)
                                                 End If
 
                                                 condflag = condflag + 1
@@ -249,7 +249,7 @@ Partial Public Class PerformanceReport
                                                 dtresult2.Rows.Add(Host, strVmName, "", timestrValue, dblValue)
                                             Else
 
-                                                dtresult2.Rows.Add(Host, "", timestrValue, dblValue)
+                                                dtresult2.Rows.Add(Host, "", "", timestrValue, dblValue)
                                             End If
 
                                             condflag = condflag + 1
