@@ -167,14 +167,17 @@ Partial Public Class PerformanceReport
                                         ' single query, so no connection stays open between
                                         ' counters.
                                         OpenSQLConnection(objSQLDB, ADConnectionManager.GetSQLDBName)
-                                        Dim objSQLCommand As New SqlCommand(strQuery, objSQLDB)
-                                        objSQLCommand.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
-                                        objSQLCommand.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
-                                        objSQLCommand.Parameters.AddWithValue("@InstanceName", If(objCounterInstance.InstanceName, String.Empty))
-                                        objSQLCommand.Parameters.AddWithValue("@WeekDayName", Weekdayname)
-                                        Dim objSQLAdapter As New SqlDataAdapter(objSQLCommand)
-                                        objSQLAdapter.Fill(objTempTable)
-                                        CloseSQLConnection(objSQLDB, False)
+                                        Try
+                                            Dim objSQLCommand As New SqlCommand(strQuery, objSQLDB)
+                                            objSQLCommand.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
+                                            objSQLCommand.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
+                                            objSQLCommand.Parameters.AddWithValue("@InstanceName", If(objCounterInstance.InstanceName, String.Empty))
+                                            objSQLCommand.Parameters.AddWithValue("@WeekDayName", Weekdayname)
+                                            Dim objSQLAdapter As New SqlDataAdapter(objSQLCommand)
+                                            objSQLAdapter.Fill(objTempTable)
+                                        Finally
+                                            CloseSQLConnection(objSQLDB, False)
+                                        End Try
                                     End If
 
                                     'purpose of the for loop is to loop thru all the values stored in the dt for score.
@@ -208,7 +211,7 @@ Partial Public Class PerformanceReport
                                                         ' column (index 4).
                                                         objTempVMDT.Rows.Add(HostName, VMName, objCounterInstance.InstanceName, Weekdayname, CounterValue)
                                                     Else
-                                                        objTempVMDT.Rows.Add(HostName, objCounterInstance.InstanceName, Weekdayname, CounterValue)
+                                                        objTempVMDT.Rows.Add(HostName, "", objCounterInstance.InstanceName, Weekdayname, CounterValue)
                                                     End If
                                                     rowcount = rowcount + 1
                                                 End If
@@ -310,7 +313,7 @@ Partial Public Class PerformanceReport
                                             If isVMReport Then
                                                 objTempVMDT.Rows.Add(HostName, VMName, "", Weekdayname, CounterValue)
                                             Else
-                                                objTempVMDT.Rows.Add(HostName, "", Weekdayname, CounterValue)
+                                                objTempVMDT.Rows.Add(HostName, "", "", Weekdayname, CounterValue)
                                             End If
                                             rowcount = rowcount + 1
                                         End If
@@ -415,6 +418,10 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "StoreFifteenMinutesofDayPropertiesIntoDB")
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                mGlob.CloseRecordset(objRecordset, True)
+                mGlob.CloseConnection(objConnection)
+            End If
         End Try
     End Sub
 
