@@ -84,6 +84,8 @@ Partial Public Class PerformanceReport
             ' Errors are logged and swallowed, and the caller gets no sign that the sample was
             ' lost.
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "StoreMontlyPropertiesIntoDB")
+            mGlob.CloseRecordset(rsDB, True)
+            mGlob.CloseConnection(dbcon)
         End Try
     End Sub
 
@@ -146,6 +148,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "StoreDayofWeekPropertiesIntoDB")
+            mGlob.CloseRecordset(rsDB, True)
+            mGlob.CloseConnection(dbcon)
         End Try
     End Sub
 
@@ -204,6 +208,8 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "StoreWeeklyPropertiesIntoDB")
+            mGlob.CloseRecordset(rsDB, True)
+            mGlob.CloseConnection(dbcon)
         End Try
     End Sub
 
@@ -282,6 +288,7 @@ Partial Public Class PerformanceReport
             ' Inside Catch, Err is filled from the caught exception, so Err.Number and
             ' Err.Description describe that exception.
             mGlob.WriteToLog(Err.Number, Err.Description, "DataCollection-PerformanceReports", "StoreFifteenMinutesofDayPropertiesIntoSQLDB")
+            If dbcon.State <> System.Data.ConnectionState.Closed Then mGlob.CloseSQLConnection(dbcon, True)
         End Try
     End Sub
     ''' <summary>
@@ -338,6 +345,7 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "DataCollection-PerformanceReports", "StoreDayofHourPropertiesIntoSQLDB")
+            If dbcon.State <> System.Data.ConnectionState.Closed Then mGlob.CloseSQLConnection(dbcon, True)
         End Try
     End Sub
 
@@ -397,6 +405,7 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "DataCollection-PerformanceReports", "StoreDayofWeekPropertiesIntoSQLDB")
+            If dbcon.State <> System.Data.ConnectionState.Closed Then mGlob.CloseSQLConnection(dbcon, True)
         End Try
     End Sub
 
