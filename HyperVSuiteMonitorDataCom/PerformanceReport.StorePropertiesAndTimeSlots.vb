@@ -81,6 +81,7 @@ Partial Public Class PerformanceReport
             ' are what gets logged. The exception is not rethrown, so the caller cannot tell that
             ' the row was not stored.
             WriteToLog(Err.Number, Err.Description, "DataCollection-PerformanceReports", "StoreMontlyPropertiesIntoSQLDB")
+            sqlConnection1.Dispose()
         End Try
 
 
@@ -148,6 +149,7 @@ Partial Public Class PerformanceReport
         Catch ex As Exception
             ' Failures are logged under this method's name and swallowed.
             WriteToLog(Err.Number, Err.Description, "DataCollection-PerformanceReports", "StoreDayofHourPropertiesIntoSQLDB")
+            sqlConnection1.Dispose()
         End Try
 
     End Sub
@@ -214,6 +216,7 @@ Partial Public Class PerformanceReport
         Catch ex As Exception
             ' Failures are logged under this method's name and swallowed.
             WriteToLog(Err.Number, Err.Description, "DataCollection-PerformanceReports", "StoreWeeklyPropertiesIntoSQLDB")
+            sqlConnection1.Dispose()
         End Try
 
     End Sub
