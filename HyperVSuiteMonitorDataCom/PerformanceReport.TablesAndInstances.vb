@@ -44,6 +44,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "FillChartDataFromDB")
+        Finally
+            If sqlCon IsNot Nothing AndAlso sqlCon.State <> ConnectionState.Closed Then CloseSQLConnection(sqlCon, False)
         End Try
     End Sub
     ''' <summary>
@@ -56,7 +58,7 @@ Partial Public Class PerformanceReport
         End Select
     End Function
     Private Sub CreateTableForMdb(ByVal strFilePath As String, ByVal strTableName As String, ByVal strColoumnName As String)
-        Dim objCon As Object
+        Dim objCon As Object = Nothing
         Try
 
             ' An existing table is zapped first so the Create Table below does not hit a duplicate
@@ -74,6 +76,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CreateTableForMDB")
+        Finally
+            If objCon IsNot Nothing AndAlso objCon.State <> 0 Then CloseConnection(objCon)
         End Try
     End Sub
 
@@ -92,6 +96,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CreateTableForSql")
+        Finally
+            If objCon IsNot Nothing AndAlso objCon.State <> 0 Then CloseDBConnectionEx(objCon)
         End Try
     End Sub
     ''' <summary>
@@ -104,7 +110,7 @@ Partial Public Class PerformanceReport
         Dim objTable As Object
         Dim blnReturn As Boolean = False
         If (Len(strFilePath)) Then
-
+          Try
 
             objCatalog = CreateObject("ADOX.Catalog")
             objTable = CreateObject("ADOX.Table")
@@ -121,6 +127,9 @@ Partial Public Class PerformanceReport
             objTable = Nothing
             CloseConnection(objCon)
             objCon = Nothing
+          Finally
+            If objCon IsNot Nothing AndAlso objCon.State <> 0 Then CloseConnection(objCon)
+          End Try
         End If
         Return blnReturn
     End Function
@@ -263,6 +272,12 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "fillDataTableinDB")
+        Finally
+            If objRS IsNot Nothing AndAlso objRS.State <> 0 Then
+                If objRS.EditMode <> 0 Then objRS.CancelUpdate()
+                CloseRecordset(objRS, True)
+            End If
+            If objCon IsNot Nothing AndAlso objCon.State <> 0 Then CloseConnection(objCon)
         End Try
     End Sub
     Private Sub FillDataTableInSqlDB(ByVal dtData As DataTable, ByVal strFilePath As String, ByVal strTableName As String)
@@ -325,6 +340,8 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "FillDataTableinSQLDB")
+        Finally
+            If sqlcon IsNot Nothing AndAlso sqlcon.State <> ConnectionState.Closed Then CloseSQLConnection(sqlcon, True)
         End Try
     End Sub
     ''' <summary>
