@@ -229,6 +229,7 @@ Partial Public Class PerformanceReport
             AggregateByWeek(lstPerformanceCollection, Me.CounterInstance, blnIsFromVM, strReportTableName, strTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectWeeklyReport")
+            Throw
         End Try
     End Sub
 
