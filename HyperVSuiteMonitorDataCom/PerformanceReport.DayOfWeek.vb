@@ -328,6 +328,7 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectDayofWeekReport")
+            Throw
 
         End Try
 
