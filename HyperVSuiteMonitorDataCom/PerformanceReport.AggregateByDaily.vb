@@ -66,7 +66,7 @@ Partial Public Class PerformanceReport
                 summaryTable.Columns.Add("Summarize(By Day)", GetType(System.String))
             End If
 
-            dayCount = CInt(DateDiff(DateInterval.Day, _startTime, _endTime))
+            dayCount = CInt(DateDiff(DateInterval.Day, _startTime.Date, _endTime.Date))
             maxProgress = dayCount
             For Each perfItem In lstPerformanceCollection
 
