@@ -155,11 +155,14 @@ Partial Public Class PerformanceReport
                                         ' The SQL connection is opened and closed around every
                                         ' single query, once per counter, instance and month.
                                         mGlob.OpenSQLConnection(SQLConnection, ADConnectionManager.GetSQLDBName())
-                                        Dim mySQLCommand As New SqlCommand(strAggregateSQLString, SQLConnection)
-                                        AddAggregateParameters(mySQLCommand, aggregateValues)
-                                        Dim MySqlAdapter As New SqlDataAdapter(mySQLCommand)
-                                        MySqlAdapter.Fill(DtPerformnaceReport)
-                                        mGlob.CloseSQLConnection(SQLConnection, False)
+                                        Try
+                                            Dim mySQLCommand As New SqlCommand(strAggregateSQLString, SQLConnection)
+                                            AddAggregateParameters(mySQLCommand, aggregateValues)
+                                            Dim MySqlAdapter As New SqlDataAdapter(mySQLCommand)
+                                            MySqlAdapter.Fill(DtPerformnaceReport)
+                                        Finally
+                                            mGlob.CloseSQLConnection(SQLConnection, False)
+                                        End Try
                                     End If
 
 
@@ -269,11 +272,14 @@ Partial Public Class PerformanceReport
 
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                                 mGlob.OpenSQLConnection(SQLConnection, ADConnectionManager.GetSQLDBName())
-                                Dim mySQLCommand As New SqlCommand(strAggregateSQLString, SQLConnection)
-                                AddAggregateParameters(mySQLCommand, aggregateValues)
-                                Dim MySqlAdapter As New SqlDataAdapter(mySQLCommand)
-                                MySqlAdapter.Fill(DtPerformnaceReport)
-                                mGlob.CloseSQLConnection(SQLConnection, False)
+                                Try
+                                    Dim mySQLCommand As New SqlCommand(strAggregateSQLString, SQLConnection)
+                                    AddAggregateParameters(mySQLCommand, aggregateValues)
+                                    Dim MySqlAdapter As New SqlDataAdapter(mySQLCommand)
+                                    MySqlAdapter.Fill(DtPerformnaceReport)
+                                Finally
+                                    mGlob.CloseSQLConnection(SQLConnection, False)
+                                End Try
                             End If
 
                             If DtPerformnaceReport.Rows.Count > 0 Then
