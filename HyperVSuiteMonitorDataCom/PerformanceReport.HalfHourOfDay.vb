@@ -42,7 +42,7 @@ Partial Public Class PerformanceReport
             intMinutes = _startTime.Minute
             _startTime = _startTime.AddMinutes(-intMinutes)
             intMinutes = _endTime.Minute
-            intMinutes = 30 - intMinutes
+            intMinutes = If(intMinutes > 0, 60 - intMinutes, 30)
             _endTime = _endTime.AddMinutes(intMinutes)
             intCounter = CInt(DateAndTime.DateDiff(DateInterval.Hour, _startTime, _endTime))
             Dim objStartDate As Date
@@ -149,15 +149,15 @@ Partial Public Class PerformanceReport
                                 objDTPerfData = New DataTable
                                 If blnIsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
+                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
+                                        strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From " & strCreateSQLQuery & "  Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(ContInstance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                     End If
                                 End If
                                 strTimeInterval = objEndTime.ToShortTimeString
@@ -190,15 +190,15 @@ Partial Public Class PerformanceReport
                             objDTPerfData = New DataTable
                             If blnIsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
+                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [VM Name]= " & mGlob.Quotes(strVM) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & objStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & objEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
+                                    strWhereCondition = "Select AVG([" & cnt & "]) AS TEST From  " & strCreateSQLQuery & " Where [Host Name] =" & mGlob.Quotes(strHost) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(objStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(objEndTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                 End If
                             End If
                             strTimeInterval = objEndTime.ToShortTimeString
