@@ -44,7 +44,7 @@ Partial Public Class PerformanceReport
 
             intMinute = _endTime.Minute
 
-            intMinute = 60 - intMinute
+            intMinute = (60 - intMinute) Mod 60
             _endTime = _endTime.AddMinutes(intMinute)
 
             lngRows = DateDiff(DateInterval.Hour, _startTime, _endTime)
@@ -166,18 +166,18 @@ Partial Public Class PerformanceReport
                                 dtCollection = New DataTable
                                 If blnIsFromVM = True Then
                                     If ADConnectionManager.BackEndDatabase = 0 Then
-                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
 
 
                                 Else
 
                                     If ADConnectionManager.BackEndDatabase = 0 Then
-                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(dateValue) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
@@ -221,15 +221,15 @@ Partial Public Class PerformanceReport
 
                             If blnIsFromVM = True Then
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From " & strDataTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From " & strDataTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & " Where [Host Name] =" & Quotes(strHostName) & " AND [VM Name]= " & Quotes(strVMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strCollectionCommand = "Select AVG([" & counterName & "]) AS TEST From  " & strDataTableName & "  Where [Host Name] =" & Quotes(strHostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Quotes(dblCollectionStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(dblEndTime1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
 
