@@ -140,15 +140,15 @@ Partial Public Class PerformanceReport
 
                                 If (isMultipleVM = True) Then
                                     If (ADConnectionManager.BackEndDatabase = 0) Then
-                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + Hyper_V_Suite_Common.mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
+                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + Hyper_V_Suite_Common.mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] < #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
                                     ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
-                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= " + mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
+                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= " + mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] < " + mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                                     End If
                                 Else
                                     If (ADConnectionManager.BackEndDatabase = 0) Then
-                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
+                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] < #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
                                     ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
-                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= " + Hyper_V_Suite_Common.mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Hyper_V_Suite_Common.mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
+                                        ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(Instance) + " AND [Time Stamped Recorded] >= " + Hyper_V_Suite_Common.mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] < " + Hyper_V_Suite_Common.mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                                     End If
                                 End If
 
@@ -173,9 +173,9 @@ Partial Public Class PerformanceReport
                                                 dtPerfTable.Rows(iColIndex - 1).Item(strCounterOriginal) = CounterValue
                                             Else
                                                 If (isMultipleVM = True) Then
-                                                    dtPerfTable.Rows.Add(StrHostName, TempVMName, Instance, strDate, CounterValue)
+                                                    dtPerfTable.Rows.Add(StrHostName, TempVMName, Instance, strDate).Item(strCounterOriginal) = CounterValue
                                                 Else
-                                                    dtPerfTable.Rows.Add(StrHostName, Instance, strDate, CounterValue)
+                                                    dtPerfTable.Rows.Add(StrHostName, Instance, strDate).Item(strCounterOriginal) = CounterValue
                                                 End If
                                                 iColIndex = iColIndex + 1
                                             End If
@@ -208,15 +208,15 @@ Partial Public Class PerformanceReport
 
                             If (isMultipleVM = True) Then
                                 If (ADConnectionManager.BackEndDatabase = 0) Then
-                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + Hyper_V_Suite_Common.mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
+                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + Hyper_V_Suite_Common.mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] < #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
                                 ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
-                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " + mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
+                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [VM Name]= " + mGlob.Quotes(TempVMName) + " AND [Instance Name] =" + mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " + mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] < " + mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                                 End If
                             Else
                                 If (ADConnectionManager.BackEndDatabase = 0) Then
-                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
+                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" + StartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] < #" + ToTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
                                 ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
-                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " + Hyper_V_Suite_Common.mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Hyper_V_Suite_Common.mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
+                                    ExecutedSqlWithNewCounter = "Select AVG([" + KeyPair + "]) AS TEST From  " + CounterTable + " Where [Host Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(StrHostName) + " AND [Instance Name] =" + Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " + Hyper_V_Suite_Common.mGlob.Quotes(StartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] < " + Hyper_V_Suite_Common.mGlob.Quotes(ToTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                                 End If
                             End If
 
@@ -241,9 +241,9 @@ Partial Public Class PerformanceReport
                                             dtPerfTable.Rows(iColIndex - 1).Item(strCounterOriginal) = CounterValue
                                         Else
                                             If (isMultipleVM = True) Then
-                                                dtPerfTable.Rows.Add(StrHostName, TempVMName, "", strDate, CounterValue)
+                                                dtPerfTable.Rows.Add(StrHostName, TempVMName, "", strDate).Item(strCounterOriginal) = CounterValue
                                             Else
-                                                dtPerfTable.Rows.Add(StrHostName, "", strDate, CounterValue)
+                                                dtPerfTable.Rows.Add(StrHostName, "", strDate).Item(strCounterOriginal) = CounterValue
                                             End If
                                             iColIndex = iColIndex + 1
                                         End If
