@@ -227,11 +227,12 @@ Partial Public Class PerformanceReport
                                                 objFinalTable.Rows(rwsCnt - 1)(actCntName) = resultvalue
                                             Else
                                                 If isVM Then
-                                                    objFinalTable.Rows.Add(strHostName, strVMName, z, TimStmpRec, resultvalue)
+                                                    objFinalTable.Rows.Add(strHostName, strVMName, z, TimStmpRec)
                                                 Else
-                                                    objFinalTable.Rows.Add(strHostName, z, TimStmpRec, resultvalue)
+                                                    objFinalTable.Rows.Add(strHostName, z, TimStmpRec)
                                                 End If
                                                 rwsCnt = rwsCnt + 1
+                                                objFinalTable.Rows(rwsCnt - 1)(actCntName) = resultvalue
                                             End If
 
                                         End If
@@ -299,15 +300,18 @@ Partial Public Class PerformanceReport
                                         TimStmp = CntByday & "-" & tst
                                         TimStmpRec = CutOffDte.ToShortDateString & "(" & TimStmp & ")"
 
+                                        Me.Valuelist.Add(New KeyValuePair(Of String, Double)(TimStmpRec, resultvalue))
+
                                         If resultvaluenew <= rwsCnt Then
                                             objFinalTable.Rows(rwsCnt - 1)(actCntName) = resultvalue
                                         Else
                                             If isVM Then
-                                                objFinalTable.Rows.Add(strHostName, strVMName, "", TimStmpRec, resultvalue)
+                                                objFinalTable.Rows.Add(strHostName, strVMName, "", TimStmpRec)
                                             Else
-                                                objFinalTable.Rows.Add(strHostName, "", TimStmpRec, resultvalue)
+                                                objFinalTable.Rows.Add(strHostName, "", TimStmpRec)
                                             End If
                                             rwsCnt = rwsCnt + 1
+                                            objFinalTable.Rows(rwsCnt - 1)(actCntName) = resultvalue
                                         End If
 
                                     End If
