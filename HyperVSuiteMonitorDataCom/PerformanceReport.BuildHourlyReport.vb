@@ -158,11 +158,11 @@ Partial Public Class PerformanceReport
 
                                 If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
 
-                                    SQL = "Select AVG([" & strCounter & "]) AS TEST From " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Hard Disk Name] =" & Quotes(strInstanceList) & " AND [Time Stamped Recorded] >= #" & startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & (endTime.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
+                                    SQL = "Select AVG([" & strCounter & "]) AS TEST From " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Hard Disk Name] =" & Quotes(strInstanceList) & " AND [Time Stamped Recorded] >= #" & startTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & (endTime.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
 
                                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
 
-                                    SQL = "Select AVG([" & strCounter & "]) AS TEST From  " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Hard Disk Name] =" & Quotes(strInstanceList) & " AND [Time Stamped Recorded] >= " & Quotes(startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    SQL = "Select AVG([" & strCounter & "]) AS TEST From  " & (strTableName) & " Where [Host Name] =" & Quotes(mHostName) & " AND [VM Name]= " & Quotes(mVMName) & " AND [Hard Disk Name] =" & Quotes(strInstanceList) & " AND [Time Stamped Recorded] >= " & Quotes(startTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(endTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                                 End If
 
@@ -184,12 +184,13 @@ Partial Public Class PerformanceReport
                                                 dtValue.Rows(iRow - 1)(VolumeName) = mValue
                                             Else
                                                 If mIsGroup = True Then
-                                                    dtValue.Rows.Add(mHostName, mVMName, strInstanceList, qValue, mValue)
+                                                    dtValue.Rows.Add(mHostName, mVMName, strInstanceList, qValue)
                                                 Else
-                                                    dtValue.Rows.Add(mHostName, strInstanceList, qValue, mValue)
+                                                    dtValue.Rows.Add(mHostName, strInstanceList, qValue)
                                                 End If
 
                                                 iRow = iRow + 1
+                                                dtValue.Rows(iRow - 1)(VolumeName) = mValue
 
                                             End If
                                         End If
@@ -253,12 +254,13 @@ Partial Public Class PerformanceReport
                                             dtValue.Rows(iRow - 1)(VolumeName) = mValue
                                         Else
                                             If mIsGroup = True Then
-                                                dtValue.Rows.Add(mHostName, mVMName, "", qValue, mValue)
+                                                dtValue.Rows.Add(mHostName, mVMName, "", qValue)
                                             Else
-                                                dtValue.Rows.Add(mHostName, "", qValue, mValue)
+                                                dtValue.Rows.Add(mHostName, "", qValue)
                                             End If
 
                                             iRow = iRow + 1
+                                            dtValue.Rows(iRow - 1)(VolumeName) = mValue
                                         End If
 
                                     End If
