@@ -12,13 +12,13 @@ Partial Public Class VMMonitor
     ''' logged, not thrown.
     ''' </summary>
     Private Sub MonitorHostStorage(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DataCollectionDatabasename As String, ByVal AgentVersionNumber As String, ByVal DSNasDatabase As String)
+        Dim objTable As Object = Nothing
+        Dim objRS As Object = Nothing
+        Dim IsStoragePercentUsed As Boolean = False
+        Dim flag As Boolean = False
         Try
             Dim objCounterColl As ArrayList = New ArrayList
-            Dim objTable As Object = Nothing
-            Dim objRS As Object = Nothing
-            Dim IsStoragePercentUsed As Boolean = False
             Dim pingTime As Long = 0
-            Dim flag As Boolean = False
 
 
             If (IsHostPinging(HostName, pingTime)) Then
@@ -83,6 +83,7 @@ Partial Public Class VMMonitor
                                             varCounterValuefloat = countPerf.NextValue()
                                         End If
                                         varCounterValue = varCounterValuefloat
+                                        countPerf.Dispose()
                                         ' Dots are removed to form the column name, e.g. counter
                                         ' "Avg. Disk Queue Length" is written to column "Avg Disk
                                         ' Queue Length".
@@ -98,12 +99,14 @@ Partial Public Class VMMonitor
                                 End If
                             Next
                         End If
+                        flag = False
                         If (ADConnectionManager.BackEndDatabase = 0) Then
                             CloseRecordset(objRS, True)
                         Else
                             CloseRecordsetEx(objRS)
                         End If
                     End If
+                    IsStoragePercentUsed = False
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseConnection(objTable)
                     Else
@@ -113,6 +116,20 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorHostStorage", "")
+            If IsStoragePercentUsed Then
+                If flag Then
+                    If (ADConnectionManager.BackEndDatabase = 0) Then
+                        CloseRecordset(objRS, True)
+                    Else
+                        CloseRecordsetEx(objRS)
+                    End If
+                End If
+                If (ADConnectionManager.BackEndDatabase = 0) Then
+                    CloseConnection(objTable)
+                Else
+                    CloseDBConnectionEx(objTable)
+                End If
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -306,6 +323,7 @@ Partial Public Class VMMonitor
                                                     varCounterValuefloat = countPerf.NextValue()
                                                 End If
                                                 varCounterValue = varCounterValuefloat
+                                                countPerf.Dispose()
                                                 If (countervarible.Contains(".")) Then
                                                     countervarible = countervarible.Replace(".", "")
                                                 End If
@@ -345,18 +363,18 @@ Partial Public Class VMMonitor
     ''' names.
     ''' </summary>
     Private Sub MonitorVMNetwork(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DSNasDatabase As String, ByVal ShowActvMonitorVM As Boolean, ByVal lstActiveVMs As List(Of String))
+        Dim objTable As Object = Nothing
+        Dim objRS As Object = Nothing
+        Dim IsStoragePercentUsed As Boolean = False
+        Dim flag As Boolean = False
         Try
             Dim instances() As String
             Dim objPerfCounterCat As PerformanceCounterCategory
             Dim objCounterColl As ArrayList = New ArrayList
             Dim iCount As Integer
             Dim vmName As String
-            Dim objTable As Object = Nothing
-            Dim objRS As Object = Nothing
-            Dim IsStoragePercentUsed As Boolean = False
 
             Dim pingTime As Long = 0
-            Dim flag As Boolean = False
             ' Unlike the other methods, a failed ping is only logged. The database is still opened
             ' and counters are still read. The log text begins with the pingTime value.
             If (IsHostPinging(HostName, pingTime)) Then
@@ -439,6 +457,24 @@ Partial Public Class VMMonitor
                     Next
 
 
+                    flag = False
+                    If (ADConnectionManager.BackEndDatabase = 0) Then
+                        CloseRecordset(objRS, True)
+                    Else
+                        CloseRecordsetEx(objRS)
+                    End If
+                End If
+                IsStoragePercentUsed = False
+                If (ADConnectionManager.BackEndDatabase = 0) Then
+                    CloseConnection(objTable)
+                Else
+                    CloseDBConnectionEx(objTable)
+                End If
+            End If
+        Catch ex As Exception
+            WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMNetwork", "")
+            If IsStoragePercentUsed Then
+                If flag Then
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseRecordset(objRS, True)
                     Else
@@ -451,8 +487,6 @@ Partial Public Class VMMonitor
                     CloseDBConnectionEx(objTable)
                 End If
             End If
-        Catch ex As Exception
-            WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMNetwork", "")
         End Try
     End Sub
 #End Region
