@@ -140,6 +140,7 @@ Partial Public Class VMMonitor
                                                 If myCounterValue = 0 Then
                                                     myCounterValue = mycounter.NextValue()
                                                 End If
+                                                mycounter.Dispose()
 
                                                 Dim value As Double = myCounterValue
                                                 ' Dots are removed to form the column name, so a
@@ -183,6 +184,13 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMStorage", "")
+            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
+                CloseRecordset(rs_HYMON_VMMonitor_Storage, True)
+                CloseConnection(HYMON_Conn)
+            Else
+                CloseRecordsetEx(rs_HYMON_VMMonitor_Storage)
+                CloseDBConnectionEx(HYMON_Conn)
+            End If
         End Try
 
     End Sub
@@ -281,6 +289,7 @@ Partial Public Class VMMonitor
         Catch ex As Exception
             mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, strHostName & Space(3) & Err.Description, "DataCollection-MonitorInfo", "IsHostPinging", "")
         Finally
+            objPing.Dispose()
             objPing = Nothing
             options = Nothing
         End Try
@@ -391,9 +400,9 @@ Partial Public Class VMMonitor
                 End Select
 
 
-                ' A second VM with the same ElementName makes Add throw; the error is logged and
-                ' the entries added so far are still returned.
-                VMStateCollection.Add(M_objItemByQ("ElementName").ToString(), VMState)
+                ' A second VM with the same ElementName replaces the state stored for the earlier
+                ' one.
+                VMStateCollection(M_objItemByQ("ElementName").ToString()) = VMState
 
             Next
 
