@@ -471,7 +471,7 @@ Partial Public Class VMMonitor
             VMNetworkCounters.Clear()
             HostNetworkInstances.Clear()
             VMStorageCounters.Clear()
-            VMStorageInstances = Nothing
+            VMStorageInstances.Clear()
         End Try
     End Sub
 End Class
