@@ -235,6 +235,7 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' instead of those of the previous snapshot.
                                                                         strAutomaticStartAction = ""
                                                                         strAutomaticStopAction = ""
+                                                                        strSmartPagingFileLocation = ""
                                                                         ' This sets a zero delay, so a failed lookup shows
                                                                         ' "Automatic Start Delay =0 Seconds".
                                                                         AutomaticStartDelay = TimeSpan.Parse("00000000000000:000000:000")
@@ -255,6 +256,7 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' them empty. This is harmless because the insert
                                                                         ' loop takes those values from the variables, not
                                                                         ' from the row.
+                                                                        CollectionDataTable.Rows.Clear()
                                                                         CollectionDataTable.Rows.Add(strDomainName, varServerName, strVMName, SnapshotName)
 
                                                                         Try
@@ -270,8 +272,10 @@ Partial Public Class VMSnapshotsInfo
                                                                             ' swallowed, and the start, stop and snapshot action
                                                                             ' values then keep their reset defaults.
                                                                             objWMIService = New Management.ManagementScope("\\" & varServerName & "\root\virtualization")
-                                                                            objWMIService.Options.Username = mstrUserName
-                                                                            objWMIService.Options.Password = mstrPassword
+                                                                            If Not varServerName.Equals(Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                                                                                objWMIService.Options.Username = mstrUserName
+                                                                                objWMIService.Options.Password = mstrPassword
+                                                                            End If
 
                                                                             objWMIService.Connect()
                                                                             If objWMIService.IsConnected Then
@@ -550,6 +554,12 @@ Partial Public Class VMSnapshotsInfo
                         Hyper_V_Suite_Common.CloseRecordsetEx(objReportRecordSet)
                     End If
 
+                ElseIf blnQueryConnectionOpen Then
+                    If ADConnectionManager.BackEndDatabase = 0 Then
+                        Hyper_V_Suite_Common.CloseConnection(objQueryConnection)
+                    Else
+                        Hyper_V_Suite_Common.CloseDBConnectionEx(objQueryConnection)
+                    End If
                 End If
                 'Close the connection to the database
                 If ADConnectionManager.BackEndDatabase = 0 Then
@@ -559,7 +569,7 @@ Partial Public Class VMSnapshotsInfo
                 End If
             End If
         Catch ex As Exception
-
+            WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
         End Try
     End Sub
 
