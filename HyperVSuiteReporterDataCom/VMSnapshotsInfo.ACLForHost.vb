@@ -109,10 +109,10 @@ Partial Public Class VMSnapshotsInfo
                         End If
 
                         Dim dicSnapshots As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails) = Nothing
-                        objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Hyper_V_Suite_Common.mGlob.Quotes(mstrHostName), vbNewLine, strCurrentMachine))
 
                         For Each objSnapshots As KeyValuePair(Of String, String) In dicVMs
                             strCurrentMachine = objSnapshots.Key
+                            objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Hyper_V_Suite_Common.mGlob.Quotes(mstrHostName), vbNewLine, strCurrentMachine))
 
                             ' An entry named like the host itself gets no row, but it still counts
                             ' toward progress.
