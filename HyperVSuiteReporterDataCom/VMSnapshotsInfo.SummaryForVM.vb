@@ -95,6 +95,11 @@ Partial Public Class VMSnapshotsInfo
             End If
 
 
+            If lngDistributionHost = 0 Then
+                Call WriteToLog(Err.Number, "Unable to connect to Hyper-V on -" & strComputerName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReportForVM")
+                Return
+            End If
+
             ' Only one VM is processed, so the maximum is 1 once its state has been read.
             objProcessingDlg.SetMaxProgressBarValue(lngDistributionHost)
 
@@ -173,7 +178,7 @@ Partial Public Class VMSnapshotsInfo
                                         ' A blank CreationTime, or one that converts to 1/1/1601
                                         ' (the zero value of a Windows file time), is stored as an
                                         ' empty string rather than as a date.
-                                        If String.IsNullOrWhiteSpace(CStr(ObjectGroup("CreationTime"))) = True Or CDate(WMIHelper.WMIDateToString(ObjectGroup("CreationTime"))) = CDate("#1/1/1601#") Then
+                                        If String.IsNullOrWhiteSpace(CStr(ObjectGroup("CreationTime"))) = True OrElse CDate(WMIHelper.WMIDateToString(ObjectGroup("CreationTime"))) = CDate("#1/1/1601#") Then
                                             objHostRecordset("Creation Time") = ""
                                         Else
                                             objHostRecordset("Creation Time") = WMIHelper.WMIDateToString(ObjectGroup("CreationTime"))
