@@ -239,34 +239,26 @@ Partial Public Class VMSnapshotsInfo
                                 objProcessingDlg.SetProgress(nProcessingRecords, nTotalRecords)
                                 rsInfoStatus.MoveNext()
                             Loop
-                            ' Cleanup runs inward to outward. Each recordset and connection is
-                            ' closed only at the level where it was shown to have opened.
-                            If ADConnectionManager.BackEndDatabase = 0 Then
-                                CloseRecordset(rsInfoStatus, True)
-                            Else
-                                CloseRecordsetEx(rsInfoStatus)
-                            End If
-                        End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
-                            CloseConnection(objConnStatus)
-                        Else
-                            CloseDBConnectionEx(objConnStatus)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
-                        CloseRecordset(rsInfo, True)
-                    Else
-                        CloseRecordsetEx(rsInfo)
-                    End If
-                End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(objConn)
-                Else
-                    CloseDBConnectionEx(objConn)
                 End If
             End If
         Catch ex As Exception
-
+            SetErrorInfo(strReportDBName, strHostName, mstrTabName, mstrTabName, Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport", "Snapshots", TimeStamp)
+        Finally
+            ' Cleanup runs inward to outward. Each recordset and connection is
+            ' closed only if it was shown to have opened.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                If blnFirstTimeStatus Then CloseRecordset(rsInfoStatus, True)
+                If blnConnStateStatus Then CloseConnection(objConnStatus)
+                If blnFirstTime Then CloseRecordset(rsInfo, True)
+                If blnConnState Then CloseConnection(objConn)
+            Else
+                If blnFirstTimeStatus Then CloseRecordsetEx(rsInfoStatus)
+                If blnConnStateStatus Then CloseDBConnectionEx(objConnStatus)
+                If blnFirstTime Then CloseRecordsetEx(rsInfo)
+                If blnConnState Then CloseDBConnectionEx(objConn)
+            End If
         End Try
     End Sub
 
