@@ -91,7 +91,13 @@ Partial Public Class VMSnapshotsInfo
                             WriteToLog(Err.Number, "Unable to get VM for -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
                             Exit Sub
                         End If
+                    Else
+                        WriteToLog(Err.Number, "Unable to connect to virtualization namespace on -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
+                        Exit Sub
                     End If
+                Else
+                    WriteToLog(Err.Number, "Not a hosting computer system -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
+                    Exit Sub
                 End If
             Else
                 WriteToLog(Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
@@ -122,8 +128,8 @@ Partial Public Class VMSnapshotsInfo
                         End If
 
                         objLoggedOnUsers = Nothing
-                        objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrHostName), vbNewLine, strVMName))
                         strVMName = mstrVMName
+                        objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrHostName), vbNewLine, strVMName))
                         ' A VM name equal to the host name, or a cancelled report, writes no rows
                         ' at all.
                         If Not String.Equals(strVMName, strHostName, System.StringComparison.InvariantCultureIgnoreCase) And Not mblnReportCollectionCanceled Then
