@@ -89,6 +89,9 @@ Partial Public Class VMSnapshotsInfo
                             Exit Sub
                         End If
                     End If
+                Else
+                    WriteToLog(Err.Number, "Computer is not a Hyper-V host -" & strCloudHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReportForVM")
+                    Exit Sub
                 End If
             Else
                 'Error -- Unable to Bind
