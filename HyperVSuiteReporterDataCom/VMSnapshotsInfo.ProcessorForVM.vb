@@ -69,7 +69,7 @@ Partial Public Class VMSnapshotsInfo
             strCurrentVMName = mstrVMName
             Dim responseTime As Long = 0
             ' The Else that logs and exits pairs only with this ping check. A host that answers
-            ' the ping but fails the later checks continues with intTotalVMs at 0.
+            ' the ping but fails the later checks leaves intTotalVMs at 0 and exits below.
             If WMIHostHelper.IsHostPinging(strHostName, responseTime) Then
                 If WMIHostHelper.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
 
@@ -109,6 +109,10 @@ Partial Public Class VMSnapshotsInfo
                 End If
             Else
                 mGlob.WriteToLog(Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReportForVM")
+                Exit Sub
+            End If
+            If intTotalVMs = 0 Then
+                mGlob.WriteToLog(Err.Number, "Unable to connect to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReportForVM")
                 Exit Sub
             End If
             objProcessingDlg.SetMaxProgressBarValue(intTotalVMs)
