@@ -94,6 +94,9 @@ Partial Public Class VMSnapshotsInfo
                             Exit Sub
                         End If
                     End If
+                Else
+                    WriteToLog(Err.Number, "Not a Hyper-V host -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForVM")
+                    Exit Sub
                 End If
             Else
                 WriteToLog(Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForVM")
