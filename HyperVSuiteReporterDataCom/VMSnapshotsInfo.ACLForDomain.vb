@@ -256,34 +256,25 @@ Partial Public Class VMSnapshotsInfo
                                 objProcessingDlg.SetProgress(intLoopVar, intRecordCount)
                                 rs.MoveNext()
                             Loop
-                            ' Each connection and recordset is closed only inside the branch where
-                            ' it was opened successfully.
-                            If ADConnectionManager.BackEndDatabase = 0 Then
-                                mGlob.CloseRecordset(rs, True)
-                            Else
-                                mGlob.CloseRecordsetEx(rs)
-                            End If
-                        End If
-                        If ADConnectionManager.BackEndDatabase = 0 Then
-                            mGlob.CloseConnection(cn2)
-                        Else
-                            mGlob.CloseDBConnectionEx(cn2)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = 0 Then
-                        mGlob.CloseRecordset(rs2, True)
-                    Else
-                        mGlob.CloseRecordsetEx(rs2)
-                    End If
-                End If
-                If ADConnectionManager.BackEndDatabase = 0 Then
-                    mGlob.CloseConnection(cn)
-                Else
-                    mGlob.CloseDBConnectionEx(cn)
                 End If
             End If
         Catch ex As Exception
-
+            mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReport")
+        Finally
+            ' Each connection and recordset is closed only when it was opened successfully.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                If blnstatus4 Then mGlob.CloseRecordset(rs, True)
+                If blnstatus3 Then mGlob.CloseConnection(cn2)
+                If blnstatus2 Then mGlob.CloseRecordset(rs2, True)
+                If blnstatus Then mGlob.CloseConnection(cn)
+            Else
+                If blnstatus4 Then mGlob.CloseRecordsetEx(rs)
+                If blnstatus3 Then mGlob.CloseDBConnectionEx(cn2)
+                If blnstatus2 Then mGlob.CloseRecordsetEx(rs2)
+                If blnstatus Then mGlob.CloseDBConnectionEx(cn)
+            End If
         End Try
     End Sub
 
