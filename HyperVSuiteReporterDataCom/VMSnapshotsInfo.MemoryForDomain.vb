@@ -326,6 +326,7 @@ Partial Public Class VMSnapshotsInfo
                 End If
             End If
         Catch ex As Exception
+            mGlob.WriteToLog(Err.Number, (ex.Message & " Collecting data for " & mstrDomainName), "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport")
         End Try
     End Sub
 
