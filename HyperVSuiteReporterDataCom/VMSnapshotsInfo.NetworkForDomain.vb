@@ -59,7 +59,6 @@ Partial Public Class VMSnapshotsInfo
         Dim strAdapter As String
         Dim strConnectionName As String
         Dim strConnectionType As String
-        Dim strConnectionTypeV As String
         Dim strMACAddSpe As String = ""
         Dim strDHCPGuard As String = ""
         Dim strRouterGuard As String = ""
@@ -243,7 +242,6 @@ Partial Public Class VMSnapshotsInfo
                                                                         strAdapter = ""
                                                                         strConnectionName = ""
                                                                         strConnectionType = ""
-                                                                        strConnectionTypeV = ""
                                                                         strMACAddSpe = ""
                                                                         strDHCPGuard = ""
                                                                         strNICTeaming = ""
@@ -265,7 +263,7 @@ Partial Public Class VMSnapshotsInfo
                                                                                 Else
                                                                                     Call HyperVCommonUtilities.VMSummaryInformation.GetSnapshotNetworkAdapter(strChildPartition, objScopeForProcessTrace, strAdapter)
                                                                                     Call HyperVCommonUtilities.VMSummaryInformation.GetSnapShotNetworkAdvancedFeaturesV(strChildPartition, objScopeForProcessTrace, strMACAddSpe, strDHCPGuard, strRouterGuard, strPortMirroringMode, strNICTeaming)
-                                                                                    Call HyperVCommonUtilities.VMSummaryInformation.GetVirtualSwitchForV(strChildPartition, objScopeForProcessTrace, strConnectionName, strConnectionTypeV)
+                                                                                    Call HyperVCommonUtilities.VMSummaryInformation.GetVirtualSwitchForV(strChildPartition, objScopeForProcessTrace, strConnectionName, strConnectionType)
                                                                                 End If
                                                                             Catch ex As Exception
                                                                                 ' A failure in any of the network queries is
@@ -367,6 +365,21 @@ Partial Public Class VMSnapshotsInfo
                         CloseRecordsetEx(objRs)
                     End If
 
+                Else
+                    If bIsRecordSetWOpen Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
+                            CloseRecordset(objRsW, True)
+                        Else
+                            CloseRecordsetEx(objRsW)
+                        End If
+                    End If
+                    If bMapiDBWOpen Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
+                            CloseConnection(objMapiDBW)
+                        Else
+                            CloseDBConnectionEx(objMapiDBW)
+                        End If
+                    End If
                 End If
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
                     CloseConnection(objMapiDB)
@@ -376,7 +389,7 @@ Partial Public Class VMSnapshotsInfo
             End If
 
         Catch ex As Exception
-
+            WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport")
         End Try
 
     End Sub
