@@ -359,6 +359,7 @@ Partial Public Class VMSnapshotsInfo
             End If
 
         Catch objException As Exception
+            WriteToLog(Err.Number, objException.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport")
         End Try
 
     End Sub
