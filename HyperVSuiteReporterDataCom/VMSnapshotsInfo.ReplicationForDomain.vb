@@ -304,6 +304,21 @@ Partial Public Class VMSnapshotsInfo
                     Else
                         CloseRecordsetEx(adoRSSource)
                     End If
+                Else
+                    If bOpenADO_Dest2 Then
+                        If ADConnectionManager.BackEndDatabase = DBType.SQL Then
+                            CloseRecordset(adoRSDest, True)
+                        Else
+                            CloseRecordsetEx(adoRSDest)
+                        End If
+                    End If
+                    If bOpenADO_Dest Then
+                        If ADConnectionManager.BackEndDatabase = DBType.SQL Then
+                            CloseConnection(adoCN_2)
+                        Else
+                            CloseDBConnectionEx(adoCN_2)
+                        End If
+                    End If
                 End If
                 If ADConnectionManager.BackEndDatabase = DBType.SQL Then
                     CloseConnection(adoCN)
@@ -313,6 +328,7 @@ Partial Public Class VMSnapshotsInfo
             End If
 
         Catch ex As Exception
+            WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport")
         End Try
     End Sub
 
