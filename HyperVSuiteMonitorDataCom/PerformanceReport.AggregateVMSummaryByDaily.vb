@@ -44,7 +44,7 @@ Partial Public Class PerformanceReport
             If Not dataTblFullDsrc.Columns.Contains("Summarize(By Day)") Then
                 dataTblFullDsrc.Columns.Add("Summarize(By Day)", GetType(System.String))
             End If
-            noOfdays = CInt(DateDiff(DateInterval.Day, _startTime, _endTime, _
+            noOfdays = CInt(DateDiff(DateInterval.Day, _startTime.Date, _endTime.Date, _
                                                         FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
 
             Dim intCount As Integer

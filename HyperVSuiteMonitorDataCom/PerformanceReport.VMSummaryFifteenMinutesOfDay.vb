@@ -31,12 +31,12 @@ Partial Public Class PerformanceReport
             ' 08:00:30.
             PlusDays = _startTime.Minute
             _startTime = _startTime.AddMinutes(-PlusDays)
-            ' The end is moved to minute 15 of its own hour, so 10:05 becomes 10:15. A second call
-            ' leaves both ends unchanged.
+            ' The end is rounded up to the next hour, so 10:05 becomes 11:00. A second call leaves
+            ' both ends unchanged.
             PlusDays = _endTime.Minute
-            PlusDays = 15 - PlusDays
+            PlusDays = (60 - PlusDays) Mod 60
             _endTime = _endTime.AddMinutes(PlusDays)
-            ' There are four intervals per hour. From 08:00 to 10:15 this gives 2 hours, so 8
+            ' There are four intervals per hour. From 08:00 to 10:00 this gives 2 hours, so 8
             ' intervals covering 08:00 to 10:00.
             Counter = CInt(DateDiff(DateInterval.Hour, _startTime, _endTime))
             Dim currentTimeInterval As Date = _startTime
@@ -162,11 +162,11 @@ Partial Public Class PerformanceReport
                                 If ADConnectionManager.BackEndDatabase = 0 Then
                                     StringSelectFrom = "Select AVG([" & strCounter & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & ToSqlStringLiteral(CurrentHostName) & " AND [VM Name]= " & ToSqlStringLiteral(CurrentVMName) & " AND [Hard Disk Name] =" & ToSqlStringLiteral(objVMHardDiskName) _
                                   & " AND [Time Stamped Recorded] >= #" & currentTimeInterval.ToString("yyyy-MM-dd HH:mm:ss") _
-                                  & "# AND [Time Stamped Recorded] <= #" & dt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                  & "# AND [Time Stamped Recorded] < #" & dt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                                     StringSelectFrom = "Select AVG([" & strCounter & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & ToSqlStringLiteral(CurrentHostName) & " AND [VM Name]= " & ToSqlStringLiteral(CurrentVMName) & " AND [Hard Disk Name] =" & ToSqlStringLiteral(objVMHardDiskName) _
                                 & " AND [Time Stamped Recorded] >= " & Quotes(currentTimeInterval.ToString("yyyy-MM-dd HH:mm:ss")) _
-                                & " AND [Time Stamped Recorded] <= " & Quotes(dt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                & " AND [Time Stamped Recorded] < " & Quotes(dt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
 
                                 tmrToTime = dt.ToShortTimeString
@@ -207,11 +207,11 @@ Partial Public Class PerformanceReport
                             If ADConnectionManager.BackEndDatabase = 0 Then
                                 StringSelectFrom = "Select AVG([" & strCounter & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & ToSqlStringLiteral(CurrentHostName) & " AND [VM Name]= " & ToSqlStringLiteral(CurrentVMName) _
                                               & " AND [Time Stamped Recorded] >= #" & currentTimeInterval.ToString("yyyy-MM-dd HH:mm:ss") _
-                                              & "# AND [Time Stamped Recorded] <= #" & dt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                              & "# AND [Time Stamped Recorded] < #" & dt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                                 StringSelectFrom = "Select AVG([" & strCounter & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & ToSqlStringLiteral(CurrentHostName) & " AND [VM Name]= " & ToSqlStringLiteral(CurrentVMName) _
                                & " AND [Time Stamped Recorded] >= " & Quotes(currentTimeInterval.ToString("yyyy-MM-dd HH:mm:ss")) _
-                               & " AND [Time Stamped Recorded] <= " & Quotes(dt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                               & " AND [Time Stamped Recorded] < " & Quotes(dt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
 

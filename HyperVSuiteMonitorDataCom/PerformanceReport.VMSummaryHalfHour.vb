@@ -126,7 +126,7 @@ Partial Public Class PerformanceReport
                                     " Where [Host Name] =" & Quotes(objServerhostname) & _
                                     " AND [VM Name]= " & Quotes(strVMName) & _
                                     " AND [Hard Disk Name] =" & Quotes(strHardDisk) & _
-                                    " AND [Time Stamped Recorded] >= #" & dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
+                                    " AND [Time Stamped Recorded] >= #" & dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# AND [Time Stamped Recorded] < #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
 
                                 ElseIf BackEndDatabase = 1 Then
                                     strTotalQuery = "Select AVG([" & key & "]) AS TEST From  " & strCounterInstanceCollectionName & _
@@ -134,7 +134,7 @@ Partial Public Class PerformanceReport
                                     " AND [VM Name]= " & Quotes(strVMName) & _
                                     " AND [Hard Disk Name] =" & Quotes(strHardDisk) & _
                                     " AND [Time Stamped Recorded] >= " & Quotes(dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss")) & _
-                                    " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    " AND [Time Stamped Recorded] < " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 strTime = dtEndDate.ToShortTimeString()
                                 FillChartDataFromDB(dtPerformance, strTotalQuery, HostName)
@@ -172,14 +172,14 @@ Partial Public Class PerformanceReport
                                 strTotalQuery = "Select AVG([" & key & "]) AS TEST From  " & strCounterInstanceCollectionName & _
                                 " Where [Host Name] =" & Quotes(objServerhostname) & _
                                 " AND [VM Name]= " & Quotes(strVMName) & _
-                                " AND [Time Stamped Recorded] >= #" & dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
+                                " AND [Time Stamped Recorded] >= #" & dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# AND [Time Stamped Recorded] < #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#"
 
                             ElseIf BackEndDatabase = 1 Then
                                 strTotalQuery = "Select AVG([" & key & "]) AS TEST From  " & strCounterInstanceCollectionName & _
                                 " Where [Host Name] =" & Quotes(objServerhostname) & _
                                 " AND [VM Name]= " & Quotes(strVMName) & _
                                 " AND [Time Stamped Recorded] >= " & Quotes(dtTotalTime.ToString("yyyy-MM-dd HH:mm:ss")) & _
-                                " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                " AND [Time Stamped Recorded] < " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             strTime = dtEndDate.ToShortTimeString()
                             FillChartDataFromDB(dtPerformance, strTotalQuery, HostName)

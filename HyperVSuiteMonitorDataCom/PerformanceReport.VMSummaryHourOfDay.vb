@@ -35,9 +35,8 @@ Partial Public Class PerformanceReport
 
 
             minuteValue = _endTime.Minute
-            ' Rounds the end up to the next hour. An end already on the hour still moves a full
-            ' hour: 11:20 and 11:00 both become 12:00.
-            minuteValue = 60 - minuteValue
+            ' Rounds the end up to the next hour: 11:20 becomes 12:00, and 11:00 stays.
+            minuteValue = (60 - minuteValue) Mod 60
             _endTime = _endTime.AddMinutes(minuteValue)
 
 
@@ -205,9 +204,9 @@ Partial Public Class PerformanceReport
 
                                     ' Both bounds are inclusive, so a sample stamped exactly on
                                     ' the hour counts in both adjacent buckets.
-                                    avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Hard Disk Name] =" & SqlText(instance) & " AND [Time Stamped Recorded] >= #" & intervalStart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & intervalEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Hard Disk Name] =" & SqlText(instance) & " AND [Time Stamped Recorded] >= #" & intervalStart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & intervalEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                                    avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Hard Disk Name] =" & SqlText(instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Hard Disk Name] =" & SqlText(instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(intervalEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
 
                                 toTime = intervalEnd.ToShortTimeString
@@ -267,9 +266,9 @@ Partial Public Class PerformanceReport
 
                             If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
 
-                                avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= #" & intervalStart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & intervalEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= #" & intervalStart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & intervalEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.MsSql Then
-                                avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                avgQuery = "Select AVG([" & counterName & "]) AS TEST From  " & tableName & " Where [Host Name] =" & SqlText(currentHostName) & " AND [VM Name]= " & SqlText(currentVMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(intervalStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(intervalEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
                             toTime = intervalEnd.ToShortTimeString
