@@ -304,6 +304,7 @@ Partial Public Class PerformanceReport
             Me.FillDataTableInDB(summaryTable, _connectionString, strReportTableName)
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateByDaily")
+            Throw
         End Try
         Return Valuelist
     End Function

@@ -221,6 +221,7 @@ Partial Public Class PerformanceReport
             FillDataTableInDB(dataTblFullDsrc, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "AggregateVMSummaryByDaily")
+            Throw
         End Try
 
         Return Valuelist

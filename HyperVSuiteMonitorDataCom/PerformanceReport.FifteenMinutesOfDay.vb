@@ -214,6 +214,7 @@ Partial Public Class PerformanceReport
             Exit Sub
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectFifteenMinutesofDay")
+            Throw
         End Try
     End Sub
 #End Region

@@ -224,6 +224,7 @@ Partial Public Class PerformanceReport
             AggregateByHalfHourOfDay(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strTableName, objAllCounterInstanceList)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectHourofDay")
+            Throw
         End Try
     End Sub
 #End Region

@@ -265,6 +265,7 @@ Partial Public Class PerformanceReport
         Catch ex As Exception
 
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectHourofDay")
+            Throw
 
         End Try
 

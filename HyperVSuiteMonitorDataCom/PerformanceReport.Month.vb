@@ -231,6 +231,7 @@ Partial Public Class PerformanceReport
             AggregateByMonth(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strCollectionTable)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectMonthReport")
+            Throw
         End Try
     End Sub
 #End Region

@@ -241,6 +241,7 @@ Partial Public Class PerformanceReport
             FillDataTableInDB(summaryTable, _connectionString, strReportTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "SummarizeReport")
+            Throw
         End Try
 
 

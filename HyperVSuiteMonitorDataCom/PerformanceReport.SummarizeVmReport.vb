@@ -154,6 +154,7 @@ Partial Public Class PerformanceReport
             FillDataTableInDB(dtSummary, _connectionString, strReportTableName)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "SummarizeVMSummaryReport")
+            Throw
         End Try
         Return Valuelist
     End Function

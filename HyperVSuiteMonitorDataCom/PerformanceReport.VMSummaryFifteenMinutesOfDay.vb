@@ -248,9 +248,10 @@ Partial Public Class PerformanceReport
             ' that point.
             AggregateVMSummaryByFifteenMinutes(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, TableName, ListFifteenMinutesofDay)
         Catch ex As Exception
-            ' Errors are logged and not rethrown. Rows stored before the failure remain in the
+            ' Errors are logged and rethrown. Rows stored before the failure remain in the
             ' summary table.
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectFifteenMinutesofDay")
+            Throw
         End Try
     End Sub
 

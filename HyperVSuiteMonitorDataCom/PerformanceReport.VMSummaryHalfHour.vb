@@ -206,6 +206,7 @@ Partial Public Class PerformanceReport
             AggregateVMSummaryByHalfHour(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, strTableName, lstTime)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryHourofDay")
+            Throw
         End Try
     End Sub
 End Class

@@ -314,9 +314,10 @@ Partial Public Class PerformanceReport
 
 
         Catch ex As Exception
-            ' Any exception abandons the whole report, including the aggregation step, and is only
-            ' logged.
+            ' Any exception abandons the whole report, including the aggregation step, and is
+            ' logged and rethrown.
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectHourofDay")
+            Throw
         End Try
 
     End Sub

@@ -193,6 +193,7 @@ Partial Public Class PerformanceReport
             AggregateVMSummaryByMonth(lstPerformanceCollection, CounterInstance, blnIsFromVM, strReportTableName, monthlyTableName)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-PerformanceReports", "CollectVMSummaryMonthReport")
+            Throw
         End Try
     End Sub
   
