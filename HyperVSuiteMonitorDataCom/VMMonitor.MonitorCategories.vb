@@ -138,13 +138,13 @@ Partial Public Class VMMonitor
     ''' of that category; columns of other categories stay unset.
     ''' </summary>
     Private Sub MonitorVMMemory(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DataCollectionDatabasename As String, ByVal AgentVersionNumber As String, ByVal DSNasDatabase As String, ByVal ShowActvMonitorVM As Boolean, ByVal lstActiveVMs As List(Of String))
+        Dim objTable As Object = Nothing
+        Dim objRS As Object = Nothing
+        Dim IsStoragePercentUsed As Boolean = False
+        Dim flag As Boolean = False
         Try
             Dim objCounterColl As ArrayList = New ArrayList
-            Dim objTable As Object = Nothing
-            Dim objRS As Object = Nothing
-            Dim IsStoragePercentUsed As Boolean = False
             Dim pingTime As Long = 0
-            Dim flag As Boolean = False
 
             If (IsHostPinging(HostName, pingTime)) Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
@@ -223,6 +223,7 @@ Partial Public Class VMMonitor
                                                         varCounterValuefloat = countPerf.NextValue()
                                                     End If
                                                     varCounterValue = varCounterValuefloat
+                                                    countPerf.Dispose()
 
                                                     objRS(countervarible) = varCounterValue
                                                 End If
@@ -236,12 +237,14 @@ Partial Public Class VMMonitor
                             End If
 
                         Next
+                        flag = False
                         If (ADConnectionManager.BackEndDatabase = 0) Then
                             CloseRecordset(objRS, True)
                         Else
                             CloseRecordsetEx(objRS)
                         End If
                     End If
+                    IsStoragePercentUsed = False
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseConnection(objTable)
                     Else
@@ -251,6 +254,20 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMMemory", "")
+            If IsStoragePercentUsed Then
+                If flag Then
+                    If (ADConnectionManager.BackEndDatabase = 0) Then
+                        CloseRecordset(objRS, True)
+                    Else
+                        CloseRecordsetEx(objRS)
+                    End If
+                End If
+                If (ADConnectionManager.BackEndDatabase = 0) Then
+                    CloseConnection(objTable)
+                Else
+                    CloseDBConnectionEx(objTable)
+                End If
+            End If
         End Try
     End Sub
 
@@ -261,16 +278,16 @@ Partial Public Class VMMonitor
     ''' Processor" on the host. Unlike memory and network, all VMs share the same counter set.
     ''' </summary>
     Private Sub MonitorVMProcessor(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DSNasDatabase As String, ByVal ShowActvMonitorVM As Boolean, ByVal lstActiveVMs As List(Of String))
+        Dim objTable As Object = Nothing
+        Dim objRS As Object = Nothing
+        Dim IsStoragePercentUsed As Boolean = False
+        Dim flag As Boolean = False
         Try
             Dim objPerfCounterCatNames As PerformanceCounterCategory
             Dim instances() As String
 
             Dim vmName As String
-            Dim objTable As Object = Nothing
-            Dim objRS As Object = Nothing
-            Dim IsStoragePercentUsed As Boolean = False
             Dim pingTime As Long = 0
-            Dim flag As Boolean = False
             If (IsHostPinging(HostName, pingTime)) Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     strDSN = ""
@@ -340,12 +357,14 @@ Partial Public Class VMMonitor
                                 Next
                             Next
                         End If
+                        flag = False
                         If (ADConnectionManager.BackEndDatabase = 0) Then
                             CloseRecordset(objRS, True)
                         Else
                             CloseRecordsetEx(objRS)
                         End If
                     End If
+                    IsStoragePercentUsed = False
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseConnection(objTable)
                     Else
@@ -355,6 +374,20 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMProcessor", "")
+            If IsStoragePercentUsed Then
+                If flag Then
+                    If (ADConnectionManager.BackEndDatabase = 0) Then
+                        CloseRecordset(objRS, True)
+                    Else
+                        CloseRecordsetEx(objRS)
+                    End If
+                End If
+                If (ADConnectionManager.BackEndDatabase = 0) Then
+                    CloseConnection(objTable)
+                Else
+                    CloseDBConnectionEx(objTable)
+                End If
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -438,6 +471,7 @@ Partial Public Class VMMonitor
                                                     varCounterValuefloat = countPerf.NextValue()
                                                 End If
                                                 varCounterValue = varCounterValuefloat
+                                                countPerf.Dispose()
                                                 If (countervarible.Contains(".")) Then
                                                     countervarible = countervarible.Replace(".", "")
                                                 End If

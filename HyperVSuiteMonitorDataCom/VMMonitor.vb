@@ -255,6 +255,7 @@ mHandler:
                                 If itemcnt = 0 Then
                                     itemcnt = categoryCounter.NextValue()
                                 End If
+                                categoryCounter.Dispose()
                                 Dim Value As Double = CType(itemcnt, Double)
                                 ' Column names are the counter names without dots. For example
                                 ' "Avg. Disk sec/Read" becomes column "Avg Disk sec/Read".
@@ -387,6 +388,7 @@ mHandler:
                                                 System.Threading.Thread.Sleep(50)
                                                 item = prctr.NextValue()
                                             End If
+                                            prctr.Dispose()
                                             strPcount = strPrcCnt(0).ToString()
 
                                             strPcount = strPcount.Replace(".", "")
@@ -502,6 +504,7 @@ mHandler:
                                         If itemcnt = 0 Then
                                             itemcnt = categoryCounter.NextValue()
                                         End If
+                                        categoryCounter.Dispose()
                                         Dim Value As Double = CType(itemcnt, Double)
                                         If Counter.Contains(".") Then
                                             Counter = Counter.Replace(".", "")
