@@ -113,9 +113,7 @@ Partial Public Class VMSnapshotsInfo
 
                 VurtualSystemSvc.Connect()
 
-                ' If the scope fails to connect, lngMaxCount stays 0 and the code goes on with an
-                ' empty state map. Lookups by VM name then throw and are logged by the Catch
-                ' blocks.
+                ' If the scope fails to connect, lngMaxCount stays 0 and collection ends below.
                 If (VurtualSystemSvc.IsConnected) Then
 
                     ' The VM's current state is taken once here. The same value is stored as State
@@ -133,6 +131,11 @@ Partial Public Class VMSnapshotsInfo
 
                 End If
 
+            End If
+
+            If lngMaxCount = 0 Then
+                Call Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, "Unable to connect to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsAllInfoForVM")
+                Exit Sub
             End If
 
             objProcessingDlg.SetMaxProgressBarValue(lngMaxCount)

@@ -103,6 +103,10 @@ Partial Public Class VMSnapshotsInfo
                 WriteToLog(Err.Number, "Unable to Bind to computer -" & strComputer, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReportForVM")
                 Exit Sub
             End If
+            If lngFctReturn = 0 Then
+                WriteToLog(Err.Number, "Unable to connect to computer -" & strComputer, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReportForVM")
+                Exit Sub
+            End If
             objProcessingDlg.SetMaxProgressBarValue(lngFctReturn)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngErrNo, lngFctReturn)
@@ -312,6 +316,10 @@ NextVMResultinSnapshotsReport:
                 End If
             Else
                 WriteToLog(Err.Number, "Unable to Bind to computer -" & strComputer, "DataCollection-VMSnapshotsInfo", "GetSnapshotsManagementReportForVM")
+                Exit Sub
+            End If
+            If lngFctReturn = 0 Then
+                WriteToLog(Err.Number, "Unable to connect to computer -" & strComputer, "DataCollection-VMSnapshotsInfo", "GetSnapshotsManagementReportForVM")
                 Exit Sub
             End If
             objProcessingDlg.SetMaxProgressBarValue(lngFctReturn)

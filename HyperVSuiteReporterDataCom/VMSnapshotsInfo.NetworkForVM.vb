@@ -37,7 +37,6 @@ Partial Public Class VMSnapshotsInfo
         Dim strAdapter As String
         Dim strConnection As String
         Dim strPrevSnapName As String = String.Empty
-        Dim strPrevVMName As String = String.Empty
         Dim objNic As ManagementBaseObject()
         Dim objSnapData As ManagementBaseObject
         Dim strWinVersion As String = ""
@@ -102,6 +101,10 @@ Partial Public Class VMSnapshotsInfo
             Else
                 ' Finally still runs on this exit, with objResultSet and objDBEx still Nothing.
                 WriteToLog(Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForVM")
+                Exit Sub
+            End If
+            If lngProgressMaxValue = 0 Then
+                WriteToLog(Err.Number, "Unable to connect to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForVM")
                 Exit Sub
             End If
 
@@ -182,7 +185,6 @@ Partial Public Class VMSnapshotsInfo
                                     strAdapter = ""
                                     strConnection = ""
                                     strConnectionType = ""
-                                    strPrevVMName = ""
                                     strMacSpoofing = ""
                                     strDHCPGuard = ""
                                     strRouterGuard = ""
@@ -206,7 +208,7 @@ Partial Public Class VMSnapshotsInfo
                                             Else
                                                 VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapName, objWMIPathScope, strAdapter)
                                                 VMSummaryInformation.GetSnapShotNetworkAdvancedFeaturesV(strSnapName, objWMIPathScope, strMacSpoofing, strDHCPGuard, strRouterGuard, strPortMirroringMode, strNICTeaming)
-                                                VMSummaryInformation.GetVirtualSwitchForV(strSnapName, objWMIPathScope, strConnection, strPrevVMName)
+                                                VMSummaryInformation.GetVirtualSwitchForV(strSnapName, objWMIPathScope, strConnection, strConnectionType)
                                             End If
                                         Catch ex As Exception
                                             ' A failure is recorded through SetErrorInfo, and the
