@@ -278,6 +278,7 @@ Partial Public Class VMSnapshotsInfo
             End If
 
         Catch ex As Exception
+            mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport")
         End Try
     End Sub
 
