@@ -137,17 +137,23 @@ Public Class PerformanceReportTests
     Public Sub EveryFifteenMinutesOfTheDay()
         ' 10:00-10:15: 10 on Monday, 40 on Tuesday; 10:15-10:30: 20 on Monday.
         Check("Every 15 minutes of the day", #3/31/2026 11:59:59 PM#, {(Slot(10, 0, 15), (10 + 40) / 2), (Slot(10, 15, 15), 20)}, True, {})
+        ' An end at 2:50 PM keeps the row of 2:40 PM.
+        Check("Every 15 minutes of the day", #4/1/2026 2:50:00 PM#, {(Slot(10, 0, 15), (10 + 40) / 2), (Slot(10, 15, 15), 20), (Slot(14, 30, 15), 60)}, True, {})
     End Sub
 
     <Fact>
     Public Sub EveryHalfHourOfTheDay()
         ' The average of each day's half hour: (10 + 20) / 2 on Monday, 40 on Tuesday.
         Check("Every Half hour of the day", #3/31/2026 11:59:59 PM#, {(Slot(10, 0, 30), (15 + 40) / 2)}, True, {})
+        ' An end at 2:50 PM keeps the row of 2:40 PM.
+        Check("Every Half hour of the day", #4/1/2026 2:50:00 PM#, {(Slot(10, 0, 30), (15 + 40) / 2), (Slot(14, 30, 30), 60)}, True, {})
     End Sub
 
     <Fact>
     Public Sub EveryHourOfTheDay()
         Check("Every Hour of the day", #4/1/2026 11:59:59 PM#, {(Slot(10, 0, 60), (15 + 40) / 2), (Slot(14, 0, 60), 60)}, True, {})
+        ' An end on the hour, 2 PM, leaves out the row of 2:40 PM.
+        Check("Every Hour of the day", #4/1/2026 2:00:00 PM#, {(Slot(10, 0, 60), (15 + 40) / 2)}, True, {})
     End Sub
 
     <Fact>
