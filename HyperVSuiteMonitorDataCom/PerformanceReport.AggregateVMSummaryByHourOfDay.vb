@@ -123,23 +123,23 @@ Partial Public Class PerformanceReport
                                                     flgreccnt = flgreccnt + 1
                                                     Flag = True
                                                 End If
-                                                Dim No As Double = CDbl(row(0))
+                                                Dim dblAverage As Double = CDbl(row(0))
                                                 ' Valuelist is never cleared here, so it collects
                                                 ' every hour and average pair across all VMs and
                                                 ' counters.
-                                                Valuelist.Add(New KeyValuePair(Of String, Double)(Col, No))
+                                                Valuelist.Add(New KeyValuePair(Of String, Double)(Col, dblAverage))
                                                 ' flgreccnt and cnt stay equal after each new row.
                                                 ' For example, for hour "01" with counters A (no
                                                 ' data), B (2.5) and C (4): A is skipped, B adds a
                                                 ' row and sets cnt to 1, and C writes 4 into row 0.
                                                 If flgreccnt <= cnt Then
-                                                    repTable2.Rows(cnt - 1)(strKey) = No
+                                                    repTable2.Rows(cnt - 1)(strKey) = dblAverage
                                                 Else
                                                     '3.each rows added include one selected vm
                                                     If blnIsFromVM Then
-                                                        repTable2.Rows.Add(HostDescription, ReportDescription, objCorderInstance.InstanceName, Col).Item(strKey) = No
+                                                        repTable2.Rows.Add(HostDescription, ReportDescription, objCorderInstance.InstanceName, Col).Item(strKey) = dblAverage
                                                     Else
-                                                        repTable2.Rows.Add(HostDescription, objCorderInstance.InstanceName, Col).Item(strKey) = No
+                                                        repTable2.Rows.Add(HostDescription, objCorderInstance.InstanceName, Col).Item(strKey) = dblAverage
                                                     End If
                                                     cnt = cnt + 1
                                                 End If
@@ -195,16 +195,16 @@ Partial Public Class PerformanceReport
                                             flgreccnt = flgreccnt + 1
                                             Flag = True
                                         End If
-                                        Dim No As Double = CDbl(row(0))
-                                        Valuelist.Add(New KeyValuePair(Of String, Double)(Col, No))
+                                        Dim dblAverage As Double = CDbl(row(0))
+                                        Valuelist.Add(New KeyValuePair(Of String, Double)(Col, dblAverage))
                                         If flgreccnt <= cnt Then
-                                            repTable2.Rows(cnt - 1)(strKey) = No
+                                            repTable2.Rows(cnt - 1)(strKey) = dblAverage
                                         Else
                                             '3.each rows added include one selected vm
                                             If blnIsFromVM Then
-                                                repTable2.Rows.Add(HostDescription, ReportDescription, "", Col).Item(strKey) = No
+                                                repTable2.Rows.Add(HostDescription, ReportDescription, "", Col).Item(strKey) = dblAverage
                                             Else
-                                                repTable2.Rows.Add(HostDescription, "", Col).Item(strKey) = No
+                                                repTable2.Rows.Add(HostDescription, "", Col).Item(strKey) = dblAverage
                                             End If
                                             cnt = cnt + 1
                                         End If

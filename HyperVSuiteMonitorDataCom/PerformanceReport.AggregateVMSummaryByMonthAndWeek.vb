@@ -18,7 +18,7 @@ Partial Public Class PerformanceReport
 
             Dim dt As DataTable
 
-            Dim ni As Double
+            Dim dblAverage As Double
             Dim r As Integer = 0
             Dim i As Integer
             Dim sqlcon As Object = Nothing
@@ -147,17 +147,17 @@ Partial Public Class PerformanceReport
                                                     r = r + 1
                                                     IsFirstCounterread = True
                                                 End If
-                                                ni = CDbl(hvdatarow(0))
+                                                dblAverage = CDbl(hvdatarow(0))
                                                 ' Once the current group's row exists (r equals
                                                 ' recno), later counters fill their own column in
                                                 ' the last added row instead of adding another.
                                                 If r <= recno Then
-                                                    overallreport.Rows(recno - 1)(countername_Replace) = ni
+                                                    overallreport.Rows(recno - 1)(countername_Replace) = dblAverage
                                                 Else
                                                     If blnIsFromVM Then
-                                                        overallreport.Rows.Add(ComputerNames, VMName, perfCounter.InstanceName, Month, ni)
+                                                        overallreport.Rows.Add(ComputerNames, VMName, perfCounter.InstanceName, Month, dblAverage)
                                                     Else
-                                                        overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, Month, ni)
+                                                        overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, Month, dblAverage)
                                                     End If
 
 
@@ -233,14 +233,14 @@ Partial Public Class PerformanceReport
                                         r = r + 1
                                         IsFirstCounterread = True
                                     End If
-                                    ni = CDbl(hvdatarow(0))
+                                    dblAverage = CDbl(hvdatarow(0))
                                     If r <= recno Then
-                                        overallreport.Rows(recno - 1)(countername_Replace) = ni
+                                        overallreport.Rows(recno - 1)(countername_Replace) = dblAverage
                                     Else
                                         If blnIsFromVM Then
-                                            overallreport.Rows.Add(ComputerNames, VMName, "", Month, ni)
+                                            overallreport.Rows.Add(ComputerNames, VMName, "", Month, dblAverage)
                                         Else
-                                            overallreport.Rows.Add(ComputerNames, "", Month, ni)
+                                            overallreport.Rows.Add(ComputerNames, "", Month, dblAverage)
                                         End If
                                         recno = recno + 1
                                     End If
@@ -292,7 +292,7 @@ Partial Public Class PerformanceReport
             Dim dt As DataTable
             Dim datecolumn As Boolean = False
             Dim c As Integer
-            Dim ni As Double
+            Dim dblAverage As Double
             Dim r As Integer = 0
             Dim i As Integer
             Dim sqlcon As Object = Nothing
@@ -401,17 +401,17 @@ Partial Public Class PerformanceReport
                                                     r = r + 1
                                                     IsFirstCounterread = True
                                                 End If
-                                                ni = CDbl(hvdatarow(0))
+                                                dblAverage = CDbl(hvdatarow(0))
                                                 ' If the row for this instance and week already
                                                 ' exists, this counter fills its own column in the
                                                 ' last added row.
                                                 If r <= recno Then
-                                                    overallreport.Rows(recno - 1)(countername_Replace) = ni
+                                                    overallreport.Rows(recno - 1)(countername_Replace) = dblAverage
                                                 Else
                                                     If blnIsFromVM Then
-                                                        overallreport.Rows.Add(ComputerNames, VM_Name, perfCounter.InstanceName, WeekNames, ni)
+                                                        overallreport.Rows.Add(ComputerNames, VM_Name, perfCounter.InstanceName, WeekNames, dblAverage)
                                                     Else
-                                                        overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, WeekNames, ni)
+                                                        overallreport.Rows.Add(ComputerNames, perfCounter.InstanceName, WeekNames, dblAverage)
                                                     End If
                                                     recno = recno + 1
                                                 End If
@@ -487,14 +487,14 @@ Partial Public Class PerformanceReport
                                         r = r + 1
                                         IsFirstCounterread = True
                                     End If
-                                    ni = CDbl(hvdatarow(0))
+                                    dblAverage = CDbl(hvdatarow(0))
                                     If r <= recno Then
-                                        overallreport.Rows(recno - 1)(countername_Replace) = ni
+                                        overallreport.Rows(recno - 1)(countername_Replace) = dblAverage
                                     Else
                                         If blnIsFromVM Then
-                                            overallreport.Rows.Add(ComputerNames, VM_Name, "", WeekNames, ni)
+                                            overallreport.Rows.Add(ComputerNames, VM_Name, "", WeekNames, dblAverage)
                                         Else
-                                            overallreport.Rows.Add(ComputerNames, "", WeekNames, ni)
+                                            overallreport.Rows.Add(ComputerNames, "", WeekNames, dblAverage)
                                         End If
 
                                         recno = recno + 1

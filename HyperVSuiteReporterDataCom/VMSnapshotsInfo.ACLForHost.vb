@@ -162,10 +162,10 @@ Partial Public Class VMSnapshotsInfo
 
                                         Dim dirinfo As New IO.DirectoryInfo(fileDirectory)
 
-                                        Dim d7 As System.Security.AccessControl.DirectorySecurity = dirinfo.GetAccessControl()
+                                        Dim objDirectorySecurity As System.Security.AccessControl.DirectorySecurity = dirinfo.GetAccessControl()
                                         ' This includes both explicit and inherited rules, with
                                         ' identities left as SIDs rather than account names.
-                                        Dim rules As System.Security.AccessControl.AuthorizationRuleCollection = d7.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
+                                        Dim rules As System.Security.AccessControl.AuthorizationRuleCollection = objDirectorySecurity.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
 
                                         ' A folder with no rules produces no row for that
                                         ' snapshot.

@@ -22,7 +22,7 @@ Partial Public Class VMSnapshotsInfo
         Dim objCon As Object = Nothing
         Dim objRs As Object = Nothing
         Dim blnDBConnected As Boolean = False
-        Dim R As Integer
+        Dim intProcessedVMs As Integer
         ' Integer = Nothing gives 0. It becomes 1 only when the scope connects and GetVMState
         ' returns at least one VM, and it serves as the progress bar maximum.
         Dim VMNum As Integer = Nothing
@@ -106,7 +106,7 @@ Partial Public Class VMSnapshotsInfo
 
             objProcessingDlg.SetMaxProgressBarValue(VMNum)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
-            objProcessingDlg.SetProgress(R, VMNum)
+            objProcessingDlg.SetProgress(intProcessedVMs, VMNum)
 
             '''''  Initializing the connection
             If ADConnectionManager.BackEndDatabase = BackEndDatabaseTypes.SQLServer Then
@@ -138,7 +138,7 @@ Partial Public Class VMSnapshotsInfo
                         If GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                         strVMName = mstrVMName
                         ' Nothing is written when the VM name equals the host name, compared
-                        ' case-insensitively, or when collection was canceled. R is still
+                        ' case-insensitively, or when collection was canceled. intProcessedVMs is still
                         ' advanced below.
                         If Not String.Equals(strVMName, strHostName, StringComparison.InvariantCultureIgnoreCase) And mblnReportCollectionCanceled = False Then
                             ' Reset so that a failed GetSnapshotsInformation call leaves
@@ -235,10 +235,10 @@ Partial Public Class VMSnapshotsInfo
 
                         End If
 
-                        ' R reaches 1 for the single VM even when the name check above skipped
+                        ' intProcessedVMs reaches 1 for the single VM even when the name check above skipped
                         ' writing, so the bar completes.
-                        R = R + 1
-                        objProcessingDlg.SetProgress(R, VMNum)
+                        intProcessedVMs = intProcessedVMs + 1
+                        objProcessingDlg.SetProgress(intProcessedVMs, VMNum)
 
                     Catch ex As Exception
                         WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForVM")
