@@ -40,7 +40,6 @@ Partial Public Class VMMonitor
 
         Dim ListOfVM As List(Of String)
 
-        Dim V As New Dictionary(Of String, String)
 
         ListOfVM = Nothing
 

@@ -44,7 +44,6 @@ Partial Public Class VMSnapshotsInfo : Inherits DataCollectionBase
             Dim ms As Management.ManagementScope = Nothing
             Dim msGone As Management.ManagementScope = Nothing
 
-            Dim ob As Management.ManagementPath = Nothing
 
             Dim svcs As ManagementBaseObject
             Dim bIsWindows8Host As Boolean
