@@ -19,7 +19,8 @@ Public Class SnapshotsTests
     ''' but is not in the lab; hv-lab-99.invalid does not resolve) and runs one tab.
     ''' </summary>
     Private Function Collect(ByVal strTab As String, ByVal strScope As String, Optional ByVal intScan As Short = 0, Optional ByVal strProfile As String = "",
-                             Optional ByVal intEnumMode As Integer = 1, Optional ByVal strVM As String = "lab-web01", Optional ByVal intWindow As Integer = 0) As String
+                             Optional ByVal intEnumMode As Integer = 1, Optional ByVal strVM As String = "lab-web01", Optional ByVal intWindow As Integer = 0,
+                             Optional ByVal strHostName As String = "hv-lab-02") As String
         Dim strDb As String = "SnapshotsTests" & Guid.NewGuid().ToString("N")
         UseSqlServerStandIn()
         ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
@@ -33,7 +34,7 @@ Public Class SnapshotsTests
         Rows(strDb, "INSERT INTO VMSnapshotsInfotblProfileComputerList ([Profile Name], [Domain Name], [Host Name]) VALUES ('P2', 'LAB', @p0)", "hv-lab-01")
 
         Dim objReport As New VMSnapshotsInfo With {.AppPath = NewTempFolder(), .EnumMode = intEnumMode, .ConnectAsUser = "LAB\hvadmin", .ConnectAsPassword = "Lab!Pass1",
-                                                   .DomainName = "LAB", .HostName = "hv-lab-02", .VMName = strVM, .ScheduleVMCollection = Nothing,
+                                                   .DomainName = "LAB", .HostName = strHostName, .VMName = strVM, .ScheduleVMCollection = Nothing,
                                                    .IS_RESOURCE_DOMAIN = strScope = "domain", .IS_RESOURCE_HOST = strScope = "host", .IS_RESOURCE_VM = strScope = "vm"}
         objReport.CollectData("Snapshots", "Snapshots", strTab, strDb, intScan, False, intWindow, strProfile)
         Return strDb
@@ -167,6 +168,17 @@ Public Class SnapshotsTests
         Dim strDb As String = Collect("Show All", "host")
         Assert.Equal({"Before patching|6", "lab-web01 - (1/12/2024 - 8:15:00 AM)|6", "|1"},
                      Rows(strDb, "SELECT [Snapshot Name], COUNT(*) FROM VMSnapshotsInfotblSnapshotAllInfo GROUP BY [Snapshot Name]"))
+    End Sub
+
+    <Fact>
+    Public Sub AVMOfAHostWithoutHyperVGetsNoRow()
+        ' hv-lab-09 answers ping but runs no Hyper-V.
+        For Each strTab As String In {"Summary|tblSnapshotsInfo", "Permissions|tblSnapshotsACLInfo", "Memory|tblSnapshotMemoryInfo", "Network|tblSnapshotNetworkInfo",
+                                      "Processor|tblSnapshotProcessorInfo", "Replication|tblSnapshotReplicationInfo", "Integration Services|tblSnapshotIntegrationInfo",
+                                      "Management Actions|tblSnapshotManagementInfo", "Show All|tblSnapshotAllInfo"}
+            Dim strDb As String = Collect(strTab.Split("|"c)(0), "vm", strHostName:="hv-lab-09")
+            Assert.Equal(New String() {}, Rows(strDb, "SELECT [Host Name] FROM VMSnapshotsInfo" & strTab.Split("|"c)(1)).Select(Function(r) strTab & ": " & r))
+        Next
     End Sub
 
     <Fact>
