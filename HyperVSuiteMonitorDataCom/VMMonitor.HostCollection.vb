@@ -183,13 +183,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMStorage", "")
-            If ADConnectionManager.BackEndDatabase = Enumeration.BackEndDB.Access Then
-                CloseRecordset(rs_HYMON_VMMonitor_Storage, True)
-                CloseConnection(HYMON_Conn)
-            Else
-                CloseRecordsetEx(rs_HYMON_VMMonitor_Storage)
-                CloseDBConnectionEx(HYMON_Conn)
-            End If
+            CloseCollectorTable(rs_HYMON_VMMonitor_Storage, HYMON_Conn)
         End Try
 
     End Sub

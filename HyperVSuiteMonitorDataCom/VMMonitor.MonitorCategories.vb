@@ -14,11 +14,11 @@ Partial Public Class VMMonitor
     Private Sub MonitorHostStorage(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DataCollectionDatabasename As String, ByVal AgentVersionNumber As String, ByVal DSNasDatabase As String)
         Dim objTable As Object = Nothing
         Dim objRS As Object = Nothing
-        Dim IsStoragePercentUsed As Boolean = False
-        Dim flag As Boolean = False
         Try
             Dim objCounterColl As ArrayList = New ArrayList
+            Dim IsStoragePercentUsed As Boolean = False
             Dim pingTime As Long = 0
+            Dim flag As Boolean = False
 
 
             If (IsHostPinging(HostName, pingTime)) Then
@@ -99,14 +99,12 @@ Partial Public Class VMMonitor
                                 End If
                             Next
                         End If
-                        flag = False
                         If (ADConnectionManager.BackEndDatabase = 0) Then
                             CloseRecordset(objRS, True)
                         Else
                             CloseRecordsetEx(objRS)
                         End If
                     End If
-                    IsStoragePercentUsed = False
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseConnection(objTable)
                     Else
@@ -116,20 +114,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorHostStorage", "")
-            If IsStoragePercentUsed Then
-                If flag Then
-                    If (ADConnectionManager.BackEndDatabase = 0) Then
-                        CloseRecordset(objRS, True)
-                    Else
-                        CloseRecordsetEx(objRS)
-                    End If
-                End If
-                If (ADConnectionManager.BackEndDatabase = 0) Then
-                    CloseConnection(objTable)
-                Else
-                    CloseDBConnectionEx(objTable)
-                End If
-            End If
+            CloseCollectorTable(objRS, objTable)
         End Try
     End Sub
     ''' <summary>
@@ -140,11 +125,11 @@ Partial Public Class VMMonitor
     Private Sub MonitorVMMemory(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DataCollectionDatabasename As String, ByVal AgentVersionNumber As String, ByVal DSNasDatabase As String, ByVal ShowActvMonitorVM As Boolean, ByVal lstActiveVMs As List(Of String))
         Dim objTable As Object = Nothing
         Dim objRS As Object = Nothing
-        Dim IsStoragePercentUsed As Boolean = False
-        Dim flag As Boolean = False
         Try
             Dim objCounterColl As ArrayList = New ArrayList
+            Dim IsStoragePercentUsed As Boolean = False
             Dim pingTime As Long = 0
+            Dim flag As Boolean = False
 
             If (IsHostPinging(HostName, pingTime)) Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
@@ -237,14 +222,12 @@ Partial Public Class VMMonitor
                             End If
 
                         Next
-                        flag = False
                         If (ADConnectionManager.BackEndDatabase = 0) Then
                             CloseRecordset(objRS, True)
                         Else
                             CloseRecordsetEx(objRS)
                         End If
                     End If
-                    IsStoragePercentUsed = False
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseConnection(objTable)
                     Else
@@ -254,20 +237,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMMemory", "")
-            If IsStoragePercentUsed Then
-                If flag Then
-                    If (ADConnectionManager.BackEndDatabase = 0) Then
-                        CloseRecordset(objRS, True)
-                    Else
-                        CloseRecordsetEx(objRS)
-                    End If
-                End If
-                If (ADConnectionManager.BackEndDatabase = 0) Then
-                    CloseConnection(objTable)
-                Else
-                    CloseDBConnectionEx(objTable)
-                End If
-            End If
+            CloseCollectorTable(objRS, objTable)
         End Try
     End Sub
 
@@ -280,14 +250,14 @@ Partial Public Class VMMonitor
     Private Sub MonitorVMProcessor(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DSNasDatabase As String, ByVal ShowActvMonitorVM As Boolean, ByVal lstActiveVMs As List(Of String))
         Dim objTable As Object = Nothing
         Dim objRS As Object = Nothing
-        Dim IsStoragePercentUsed As Boolean = False
-        Dim flag As Boolean = False
         Try
             Dim objPerfCounterCatNames As PerformanceCounterCategory
             Dim instances() As String
 
             Dim vmName As String
+            Dim IsStoragePercentUsed As Boolean = False
             Dim pingTime As Long = 0
+            Dim flag As Boolean = False
             If (IsHostPinging(HostName, pingTime)) Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     strDSN = ""
@@ -357,14 +327,12 @@ Partial Public Class VMMonitor
                                 Next
                             Next
                         End If
-                        flag = False
                         If (ADConnectionManager.BackEndDatabase = 0) Then
                             CloseRecordset(objRS, True)
                         Else
                             CloseRecordsetEx(objRS)
                         End If
                     End If
-                    IsStoragePercentUsed = False
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseConnection(objTable)
                     Else
@@ -374,20 +342,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMProcessor", "")
-            If IsStoragePercentUsed Then
-                If flag Then
-                    If (ADConnectionManager.BackEndDatabase = 0) Then
-                        CloseRecordset(objRS, True)
-                    Else
-                        CloseRecordsetEx(objRS)
-                    End If
-                End If
-                If (ADConnectionManager.BackEndDatabase = 0) Then
-                    CloseConnection(objTable)
-                Else
-                    CloseDBConnectionEx(objTable)
-                End If
-            End If
+            CloseCollectorTable(objRS, objTable)
         End Try
     End Sub
     ''' <summary>
@@ -398,16 +353,16 @@ Partial Public Class VMMonitor
     Private Sub MonitorVMNetwork(ByVal strDSN As String, ByVal HostName As String, ByVal DomainName As String, ByVal DSNasDatabase As String, ByVal ShowActvMonitorVM As Boolean, ByVal lstActiveVMs As List(Of String))
         Dim objTable As Object = Nothing
         Dim objRS As Object = Nothing
-        Dim IsStoragePercentUsed As Boolean = False
-        Dim flag As Boolean = False
         Try
             Dim instances() As String
             Dim objPerfCounterCat As PerformanceCounterCategory
             Dim objCounterColl As ArrayList = New ArrayList
             Dim iCount As Integer
             Dim vmName As String
+            Dim IsStoragePercentUsed As Boolean = False
 
             Dim pingTime As Long = 0
+            Dim flag As Boolean = False
             ' Unlike the other methods, a failed ping is only logged. The database is still opened
             ' and counters are still read. The log text begins with the pingTime value.
             If (IsHostPinging(HostName, pingTime)) Then
@@ -491,14 +446,12 @@ Partial Public Class VMMonitor
                     Next
 
 
-                    flag = False
                     If (ADConnectionManager.BackEndDatabase = 0) Then
                         CloseRecordset(objRS, True)
                     Else
                         CloseRecordsetEx(objRS)
                     End If
                 End If
-                IsStoragePercentUsed = False
                 If (ADConnectionManager.BackEndDatabase = 0) Then
                     CloseConnection(objTable)
                 Else
@@ -507,21 +460,21 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, "DataCollection-MonitorInfo", "MonitorVMNetwork", "")
-            If IsStoragePercentUsed Then
-                If flag Then
-                    If (ADConnectionManager.BackEndDatabase = 0) Then
-                        CloseRecordset(objRS, True)
-                    Else
-                        CloseRecordsetEx(objRS)
-                    End If
-                End If
-                If (ADConnectionManager.BackEndDatabase = 0) Then
-                    CloseConnection(objTable)
-                Else
-                    CloseDBConnectionEx(objTable)
-                End If
-            End If
+            CloseCollectorTable(objRS, objTable)
         End Try
+    End Sub
+    ''' <summary>
+    ''' Closes a collector table's recordset and connection with the back end's helpers; either may
+    ''' be Nothing or already closed.
+    ''' </summary>
+    Private Sub CloseCollectorTable(ByRef objRS As Object, ByRef objTable As Object)
+        If ADConnectionManager.BackEndDatabase = 0 Then
+            CloseRecordset(objRS, True)
+            CloseConnection(objTable)
+        Else
+            CloseRecordsetEx(objRS)
+            CloseDBConnectionEx(objTable)
+        End If
     End Sub
 #End Region
 End Class
