@@ -342,54 +342,29 @@ Partial Public Class VMSnapshotsInfo
                                 objRsW.MoveNext()
                             Loop
 
-                            ' Handles are closed innermost first: the host recordset, its
-                            ' connection, the output recordset, then its connection. Each is
-                            ' closed only if it opened.
-                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
-                                CloseRecordset(objRsW, True)
-                            Else
-                                CloseRecordsetEx(objRsW)
-                            End If
-
-                        End If
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
-                            CloseConnection(objMapiDBW)
-                        Else
-                            CloseDBConnectionEx(objMapiDBW)
                         End If
 
                     End If
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
-                        CloseRecordset(objRs, True)
-                    Else
-                        CloseRecordsetEx(objRs)
-                    End If
 
-                Else
-                    If bIsRecordSetWOpen Then
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
-                            CloseRecordset(objRsW, True)
-                        Else
-                            CloseRecordsetEx(objRsW)
-                        End If
-                    End If
-                    If bMapiDBWOpen Then
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
-                            CloseConnection(objMapiDBW)
-                        Else
-                            CloseDBConnectionEx(objMapiDBW)
-                        End If
-                    End If
-                End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
-                    CloseConnection(objMapiDB)
-                Else
-                    CloseDBConnectionEx(objMapiDB)
                 End If
             End If
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport")
+        Finally
+            ' Handles are closed innermost first: the host recordset, its connection, the output
+            ' recordset, then its connection. Each is closed only if it opened.
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.eBackEndDatabase.AccessDB Then
+                If bIsRecordSetWOpen Then CloseRecordset(objRsW, True)
+                If bMapiDBWOpen Then CloseConnection(objMapiDBW)
+                If bIsRecordSetOpen Then CloseRecordset(objRs, True)
+                If bMapiDBOpen Then CloseConnection(objMapiDB)
+            Else
+                If bIsRecordSetWOpen Then CloseRecordsetEx(objRsW)
+                If bMapiDBWOpen Then CloseDBConnectionEx(objMapiDBW)
+                If bIsRecordSetOpen Then CloseRecordsetEx(objRs)
+                If bMapiDBOpen Then CloseDBConnectionEx(objMapiDB)
+            End If
         End Try
 
     End Sub

@@ -284,51 +284,27 @@ Partial Public Class VMSnapshotsInfo
                                 adoRSDest.MoveNext()
 
                             End While
-                            ' Resources are closed innermost first, and each one only if it was
-                            ' opened. Each close uses the helper that matches the back end that
-                            ' opened it.
-                            If ADConnectionManager.BackEndDatabase = DBType.SQL Then
-                                CloseRecordset(adoRSDest, True)
-                            Else
-                                CloseRecordsetEx(adoRSDest)
-                            End If
-                        End If
-                        If ADConnectionManager.BackEndDatabase = DBType.SQL Then
-                            CloseConnection(adoCN_2)
-                        Else
-                            CloseDBConnectionEx(adoCN_2)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = DBType.SQL Then
-                        CloseRecordset(adoRSSource, True)
-                    Else
-                        CloseRecordsetEx(adoRSSource)
-                    End If
-                Else
-                    If bOpenADO_Dest2 Then
-                        If ADConnectionManager.BackEndDatabase = DBType.SQL Then
-                            CloseRecordset(adoRSDest, True)
-                        Else
-                            CloseRecordsetEx(adoRSDest)
-                        End If
-                    End If
-                    If bOpenADO_Dest Then
-                        If ADConnectionManager.BackEndDatabase = DBType.SQL Then
-                            CloseConnection(adoCN_2)
-                        Else
-                            CloseDBConnectionEx(adoCN_2)
-                        End If
-                    End If
-                End If
-                If ADConnectionManager.BackEndDatabase = DBType.SQL Then
-                    CloseConnection(adoCN)
-                Else
-                    CloseDBConnectionEx(adoCN)
                 End If
             End If
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReport")
+        Finally
+            ' Resources are closed innermost first, and each one only if it was opened. Each close
+            ' uses the helper that matches the back end that opened it.
+            If ADConnectionManager.BackEndDatabase = DBType.SQL Then
+                If bOpenADO_Dest2 Then CloseRecordset(adoRSDest, True)
+                If bOpenADO_Dest Then CloseConnection(adoCN_2)
+                If bOpenADO_Source2 Then CloseRecordset(adoRSSource, True)
+                If bOpenADO_Source Then CloseConnection(adoCN)
+            Else
+                If bOpenADO_Dest2 Then CloseRecordsetEx(adoRSDest)
+                If bOpenADO_Dest Then CloseDBConnectionEx(adoCN_2)
+                If bOpenADO_Source2 Then CloseRecordsetEx(adoRSSource)
+                If bOpenADO_Source Then CloseDBConnectionEx(adoCN)
+            End If
         End Try
     End Sub
 
