@@ -255,7 +255,9 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' and snapshot names, and rows appended later leave
                                                                         ' them empty. This is harmless because the insert
                                                                         ' loop takes those values from the variables, not
-                                                                        ' from the row.
+                                                                        ' from the row. The previous snapshot's rows are
+                                                                        ' cleared first, also when it failed part-way; the
+                                                                        ' columns are kept.
                                                                         CollectionDataTable.Rows.Clear()
                                                                         CollectionDataTable.Rows.Add(strDomainName, varServerName, strVMName, SnapshotName)
 
@@ -480,10 +482,6 @@ Partial Public Class VMSnapshotsInfo
                                                                             objReportRecordSet.Item("Status Recorded as on") = DateTime.Now
                                                                             objReportRecordSet.Update()
                                                                         Next
-                                                                        ' Clearing after each snapshot stops the next
-                                                                        ' snapshot from inserting these rows again. The
-                                                                        ' columns are kept.
-                                                                        CollectionDataTable.Rows.Clear()
                                                                     Next
                                                                 Else
                                                                     ' This branch is reached when the snapshot lookup
