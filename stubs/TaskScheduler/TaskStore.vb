@@ -30,11 +30,21 @@ Public Module TaskStore
         End Using
     End Function
 
+    ''' <summary>
+    ''' Writes the task beside its file and then moves it over the file, so a reader in another
+    ''' process (the "run now" process records its pid while others read) never sees it half written.
+    ''' </summary>
     Public Sub Save(ByVal objTask As ScheduledTask)
-        Using objWriter As New StreamWriter(FileOf(objTask.Name))
+        Dim strFile As String = FileOf(objTask.Name)
+        Using objWriter As New StreamWriter(strFile & ".tmp")
             Dim objSerializer As New XmlSerializer(GetType(ScheduledTask))
             objSerializer.Serialize(objWriter, objTask)
         End Using
+        If File.Exists(strFile) Then
+            File.Replace(strFile & ".tmp", strFile, Nothing)
+        Else
+            File.Move(strFile & ".tmp", strFile)
+        End If
     End Sub
 
     Public Sub Delete(ByVal strName As String)
