@@ -98,18 +98,17 @@ Partial Public Class VMMonitor
                                 If Not lstCounters.Contains("CPU Usage %") Then
                                     ushrtCPUUsage = 0
                                 End If
-                                If Not lstCounters.Contains("Assigned Memory (MB)") Then
-                                    strAssignedMemory = ""
-                                End If
                                 If Not lstCounters.Contains("Memory Demand (MB)") Then
                                     ulngMemoryDemand = 0
                                 Else
                                     ' Demand is assigned memory times the share not available. For
                                     ' example, 4096 MB assigned with 25 available gives 4096 * 75
-                                    ' / 100 = 3072 MB. If strAssignedMemory is empty, including
-                                    ' when "Assigned Memory (MB)" is not selected, CDbl throws and
-                                    ' demand stays 0.
+                                    ' / 100 = 3072 MB. If the host gives no assigned memory, CDbl
+                                    ' throws and demand stays 0.
                                     ulngMemoryDemand = CULng(CDbl(strAssignedMemory) * (100 - CDbl(strAvailableMemory)) / 100)
+                                End If
+                                If Not lstCounters.Contains("Assigned Memory (MB)") Then
+                                    strAssignedMemory = ""
                                 End If
                             Catch ex As Exception
                             End Try

@@ -57,7 +57,7 @@ Public Class MonitorTests
     ''' As 003 hands a host's selection to 005's CollectDataofPerformanceCounter and 005 to
     ''' CollectPerformanceCounterforHost, with a new VMMonitor for each host.
     ''' </summary>
-    Private Sub CollectHost(ByVal strHost As String, ByVal lstVMs As List(Of String))
+    Private Sub CollectHost(ByVal strHost As String, ByVal lstVMs As List(Of String), Optional ByVal astrSummary As String() = Nothing)
         Dim lstPaths As New List(Of String)
         Dim lstInstances As New List(Of CounterInstance)
         Dim dctCategories As New Dictionary(Of String, String)
@@ -68,7 +68,7 @@ Public Class MonitorTests
             If Not dctCategories.ContainsKey(Selection(i, 1)) Then dctCategories.Add(Selection(i, 1), Selection(i, 0))
         Next
         Dim objMonitor As New Hyper_V_Suite_Monitor_DataCom.VMMonitor With {.ErrorLogFilePath = m_LogFile}
-        objMonitor.CollectPerformanceCounterforHost(TASK, DOMAIN, m_DbName, strHost, USER, PASSWORD, lstVMs, lstPaths, lstInstances, dctCategories, New List(Of String)(SummaryColumns))
+        objMonitor.CollectPerformanceCounterforHost(TASK, DOMAIN, m_DbName, strHost, USER, PASSWORD, lstVMs, lstPaths, lstInstances, dctCategories, New List(Of String)(If(astrSummary, SummaryColumns)))
     End Sub
 
     <Fact>
@@ -106,6 +106,13 @@ Public Class MonitorTests
         Assert.Contains("Unable to connect to the specified computer", strLog)
         Assert.Contains("The RPC server is unavailable", strLog)
         Assert.Empty(Rows("Select * From [CollectorInfo" & TASK & "_tblVMSummaryMonitor] Where [Host Name] = 'hv-lab-09'"))
+    End Sub
+
+    ''' <summary>Memory Demand is worked out from the assigned memory also when Assigned Memory itself is not selected.</summary>
+    <Fact>
+    Public Sub MemoryDemandWithoutAssignedMemoryIsStored()
+        CollectHost("hv-lab-02", New List(Of String) From {"lab-web01"}, {"Memory Demand (MB)"})
+        Assert.Equal({"LAB|hv-lab-02|lab-web01||3072"}, Collected("tblVMSummaryMonitor", "[VM Name], [Assigned Memory (MB)], [Memory Demand (MB)]"))
     End Sub
 
     ''' <summary>
