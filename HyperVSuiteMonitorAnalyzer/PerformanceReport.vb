@@ -9,7 +9,8 @@ Public Class PerformanceReport
     ''' Hands this report's settings to the data-access PerformanceReport and runs its collection
     ''' for the given report, compare field, instance, type and date range. It then copies the
     ''' values and counter instances back. GObj_DataHandler must be set first. With no handler, the
-    ''' first handler access throws, the empty Catch swallows it, and Valuelist keeps its old value.
+    ''' first handler access throws, the Catch logs it, Valuelist keeps its old value and Collect
+    ''' returns False.
     ''' </summary>
     Public Function Collect(ByVal strReportName As String, ByVal strCompareField As String, ByVal strInstanceName As String, ByVal strReportType As String, ByVal StartDate As Date, ByVal EndDate As Date) As Boolean
 
@@ -48,7 +49,7 @@ Public Class PerformanceReport
             ' True: the report was collected; False: the user cancelled it, or it failed.
             Collect = Not objPerformanceReports.ReportCollectionCanceled
         Catch ex As Exception
-
+            WriteToLog(Err.Number, ex.Message, cs_CallerTypeName, "Collect")
         End Try
     End Function
     Public Property lstReport() As Dictionary(Of String, String)

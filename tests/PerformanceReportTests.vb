@@ -218,4 +218,12 @@ Public Class PerformanceReportTests
         Assert.Contains(Hosts(0) & "|" & Slot(10, 0, 15) & "|_total||" & Text((10 + 40 + 80) / 3 + 0.5), lstRows)
         Assert.DoesNotContain(lstRows, Function(r) r.StartsWith(Hosts(1) & "|" & Slot(10, 0, 15) & "|_total|" & Text(1000 + (10 + 40 + 80) / 3)))
     End Sub
+
+    ''' <summary>A Collect that fails (here: no data handler was given) returns False and is logged.</summary>
+    <Fact>
+    Public Sub AFailedCollectIsLogged()
+        Dim objReport As New Hyper_V_Suite_Monitor_Analyzer.PerformanceReport With {.HostName = Hosts(0), .TaskName = TASK}
+        Assert.False(objReport.Collect("Host Storage", "", "", "Week", #3/30/2026#, #4/6/2026#))
+        Assert.Contains("PerformanceReports-Collect", IO.File.ReadAllText(mGlob.CurrentPath("Pelvera Virtualization Management Suite.Log")))
+    End Sub
 End Class
