@@ -267,7 +267,7 @@ Partial Public Class PerformanceReport
                 dattemp.Columns.Add("Host Name", GetType(String))
             End If
 
-            If Not dattemp.Columns.Contains("VM Name") Then
+            If blnIsFromVM AndAlso Not dattemp.Columns.Contains("VM Name") Then
                 dattemp.Columns.Add("VM Name", GetType(String))
             End If
 

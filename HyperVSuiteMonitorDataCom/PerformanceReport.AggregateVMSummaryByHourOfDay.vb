@@ -24,12 +24,12 @@ Partial Public Class PerformanceReport
         Dim ReportDescription As String = String.Empty
         Dim flgreccnt As Integer = 0
         Try
-            ' These four columns must stay first and in this order, because Rows.Add below places
-            ' its values by column position, not by name.
+            ' These columns (VM Name only in a VM report) must stay first and in this order, because
+            ' Rows.Add below places its values by column position, not by name.
             If Not repTable2.Columns.Contains("Host Name") Then
                 repTable2.Columns.Add("Host Name", GetType(String))
             End If
-            If Not repTable2.Columns.Contains("VM Name") Then
+            If blnIsFromVM AndAlso Not repTable2.Columns.Contains("VM Name") Then
                 repTable2.Columns.Add("VM Name", GetType(String))
             End If
             If Not repTable2.Columns.Contains("Hard Disk Name") Then

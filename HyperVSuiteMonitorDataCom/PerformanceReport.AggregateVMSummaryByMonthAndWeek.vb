@@ -39,10 +39,11 @@ Partial Public Class PerformanceReport
 
             Dim recno As Integer = 0
 
-            ' Rows.Add fills columns by position. These four text columns must stay first and in
-            ' this order, so the first value after the period lands in the first counter column.
+            ' Rows.Add fills columns by position. These text columns (VM Name only in a VM report)
+            ' must stay first and in this order, so the first value after the period lands in the
+            ' first counter column.
             If Not overallreport.Columns.Contains("Host Name") Then overallreport.Columns.Add("Host Name", GetType(String))
-            If Not overallreport.Columns.Contains("VM Name") Then overallreport.Columns.Add("VM Name", GetType(String))
+            If blnIsFromVM AndAlso Not overallreport.Columns.Contains("VM Name") Then overallreport.Columns.Add("VM Name", GetType(String))
             If Not overallreport.Columns.Contains("Hard Disk Name") Then overallreport.Columns.Add("Hard Disk Name", GetType(String))
             If Not overallreport.Columns.Contains("Summarize(By Month)") Then overallreport.Columns.Add("Summarize(By Month)", GetType(String))
 
@@ -315,10 +316,10 @@ Partial Public Class PerformanceReport
             Dim c2 As Integer = 0
             Dim recno As Integer = 0
 
-            ' These four text columns must stay first and in this order, because Rows.Add below
-            ' fills by position.
+            ' These text columns (VM Name only in a VM report) must stay first and in this order,
+            ' because Rows.Add below fills by position.
             If Not overallreport.Columns.Contains("Host Name") Then overallreport.Columns.Add("Host Name", GetType(String))
-            If Not overallreport.Columns.Contains("VM Name") Then overallreport.Columns.Add("VM Name", GetType(String))
+            If blnIsFromVM AndAlso Not overallreport.Columns.Contains("VM Name") Then overallreport.Columns.Add("VM Name", GetType(String))
             If Not overallreport.Columns.Contains("Hard Disk Name") Then overallreport.Columns.Add("Hard Disk Name", GetType(String))
             If Not overallreport.Columns.Contains("Summarize(By Week)") Then overallreport.Columns.Add("Summarize(By Week)", GetType(String))
 

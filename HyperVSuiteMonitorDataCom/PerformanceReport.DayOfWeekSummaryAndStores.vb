@@ -230,7 +230,7 @@ Partial Public Class PerformanceReport
                                                     If isVMReport Then
                                                         objTempVMDT.Rows.Add(HostName, VMName, objCounterInstance.InstanceName, Weekdayname, 0.0)
                                                     Else
-                                                        objTempVMDT.Rows.Add(HostName, objCounterInstance.InstanceName, Weekdayname, 0.0)
+                                                        objTempVMDT.Rows.Add(HostName, "", objCounterInstance.InstanceName, Weekdayname, 0.0)
                                                     End If
                                                     rowcount = rowcount + 1
                                                 End If
@@ -330,7 +330,7 @@ Partial Public Class PerformanceReport
                                             If isVMReport Then
                                                 objTempVMDT.Rows.Add(HostName, VMName, "", Weekdayname, copyValue)
                                             Else
-                                                objTempVMDT.Rows.Add(HostName, "", Weekdayname, copyValue)
+                                                objTempVMDT.Rows.Add(HostName, "", "", Weekdayname, copyValue)
                                             End If
                                             rowcount = rowcount + 1
                                         End If
