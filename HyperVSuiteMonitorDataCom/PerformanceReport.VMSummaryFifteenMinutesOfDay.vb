@@ -82,13 +82,17 @@ Partial Public Class PerformanceReport
                 currentTimeInterval = _startTime
                 Dim intProgressCounter As Integer
                 intProgressCounter = 0
-                ' The names are refreshed only when blnIsFromVM is set. Otherwise the previous
-                ' collection's names, or empty strings, are used.
+                ' The VM name is refreshed only when blnIsFromVM is set; a host report keeps it
+                ' empty.
                 If blnIsFromVM Then
                     CurrentVMName = objPerformanceCollection.VMName
                     CurrentHostName = objPerformanceCollection.HostName
                     CurrentTaskName = objPerformanceCollection.TaskName
                     objProcessingDlg.SetReportDescription("Collecting Every 15 minutes of the day summarize report for Selected VM " & mGlob.Quotes(CurrentVMName) & Space(1) & "in" & Space(1) & mGlob.Quotes(CurrentHostName) & "...")
+                Else
+                    CurrentHostName = objPerformanceCollection.HostName
+                    CurrentTaskName = objPerformanceCollection.TaskName
+                    objProcessingDlg.SetReportDescription("Collecting Every 15 minutes of the day summarize report for Selected Host " & mGlob.Quotes(CurrentHostName) & Space(1) & "...")
                 End If
                 objProcessingDlg.SetMaxProgressBarValue(NumElements)
                 strCounters = ""
