@@ -458,58 +458,55 @@ Public Class frmMonitorExport
 
 
     ''' <summary>
-    ''' A repeat pass for one host. It reuses the domain, credentials, VM list and counter
-    ''' selections that CollectPerformanceDataForHost loaded. Changes to the schedule are not read
-    ''' again here.
+    ''' Repeat passes for one host, once per interval until the form closes. They reuse the
+    ''' domain, credentials, VM list and counter selections that CollectPerformanceDataForHost
+    ''' loaded. Changes to the schedule are not read again here.
     ''' </summary>
     Private Sub CollectPerformanceDataForHostAndVm(ByVal strhost As String)
         Dim m_ObjVMMonitor As VMMonitor
         Try
-            ' Restarted at the top so that the elapsed time covers only this pass.
-            m_StopWatch = New Stopwatch
-            m_StopWatch.Start()
+            Do
+                ' Restarted at the top so that the elapsed time covers only this pass.
+                m_StopWatch = New Stopwatch
+                m_StopWatch.Start()
 
-            Call checkandstopservice()
-            If LblStatus.InvokeRequired Then
-                LblStatus.Invoke(New MethodInvoker(Sub() LblStatus.Text = "Collecting data..."))
-            Else
-                LblStatus.Text = "Collecting data..."
-            End If
+                Call checkandstopservice()
+                If LblStatus.InvokeRequired Then
+                    LblStatus.Invoke(New MethodInvoker(Sub() LblStatus.Text = "Collecting data..."))
+                Else
+                    LblStatus.Text = "Collecting data..."
+                End If
 
-            If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Reporter_Analyzer.DataHandler
-            With objDataHandler
-                .GStr_Path = mGlob.CurrentPath()
-                .GStr_Interactive = "N"
-                .GFrm = Me
-            End With
+                If IsNothing(objDataHandler) Then objDataHandler = New Hyper_V_Suite_Reporter_Analyzer.DataHandler
+                With objDataHandler
+                    .GStr_Path = mGlob.CurrentPath()
+                    .GStr_Interactive = "N"
+                    .GFrm = Me
+                End With
 
-            ADConnectionManager.BackEndDatabase = objglob.BackEndDatabase
-            ADConnectionManager.SQLServerName = objglob.sqlServerName
-            ADConnectionManager.SQLServerUserName = objglob.SQLServerUserName
-            ADConnectionManager.SQLServerUserPassword = objglob.SQLServerUserPassword
-            ADConnectionManager.CurrentAuthMode = objglob.CurrentAuthMode
+                ADConnectionManager.BackEndDatabase = objglob.BackEndDatabase
+                ADConnectionManager.SQLServerName = objglob.sqlServerName
+                ADConnectionManager.SQLServerUserName = objglob.SQLServerUserName
+                ADConnectionManager.SQLServerUserPassword = objglob.SQLServerUserPassword
+                ADConnectionManager.CurrentAuthMode = objglob.CurrentAuthMode
 
-            m_ObjVMMonitor = New VMMonitor()
-            m_ObjVMMonitor.ErrorLogFilePath = m_result & "\Pelvera Virtualization Management Suite.Log"
+                m_ObjVMMonitor = New VMMonitor()
+                m_ObjVMMonitor.ErrorLogFilePath = m_result & "\Pelvera Virtualization Management Suite.Log"
 
-            objDataHandler.GStr_Host = strhost
-            m_ObjVMMonitor.GObj_DataHandler = objDataHandler
-            m_ObjVMMonitor.CollectDataofPerformanceCounter(m_TasName, m_DomainName, strhost, m_UserName, m_Password, m_SelectedHostVMs, m_SelectedVms, m_SelectedCounterList, m_SelectedCounterListWithInstancenames, m_SelectedInstance)
+                objDataHandler.GStr_Host = strhost
+                m_ObjVMMonitor.GObj_DataHandler = objDataHandler
+                m_ObjVMMonitor.CollectDataofPerformanceCounter(m_TasName, m_DomainName, strhost, m_UserName, m_Password, m_SelectedHostVMs, m_SelectedVms, m_SelectedCounterList, m_SelectedCounterListWithInstancenames, m_SelectedInstance)
 
-            m_ObjVMMonitor = Nothing
+                m_ObjVMMonitor = Nothing
 
-            m_StopWatch.Stop()
-            Dim TIme2 As New TimeSpan(m_StopWatch.Elapsed.Hours, m_StopWatch.Elapsed.Minutes, m_StopWatch.Elapsed.Seconds)
-            Dim supposedInterval As New TimeSpan(m_Hours, m_Minutes, m_Seconds)
+                m_StopWatch.Stop()
+                Dim TIme2 As New TimeSpan(m_StopWatch.Elapsed.Hours, m_StopWatch.Elapsed.Minutes, m_StopWatch.Elapsed.Seconds)
+                Dim supposedInterval As New TimeSpan(m_Hours, m_Minutes, m_Seconds)
 
-            If TIme2 > supposedInterval Then
-                CollectPerformanceDataForHostAndVm(strhost)
-            Else
-                Dim Time3 As TimeSpan = supposedInterval - TIme2
-                Thread.Sleep(Time3)
-                CollectPerformanceDataForHostAndVm(strhost)
-            End If
+                ' The next pass starts at once when this one took longer than the interval.
+                If TIme2 < supposedInterval Then Thread.Sleep(supposedInterval - TIme2)
 
+            Loop Until Me.IsDisposed
         Catch ex As Exception
         End Try
     End Sub
