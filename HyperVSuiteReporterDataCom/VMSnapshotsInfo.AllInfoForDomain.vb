@@ -269,11 +269,12 @@ Partial Public Class VMSnapshotsInfo
                                                                         End Try
 
                                                                         Try
-                                                                            ' This scope always points at root\virtualization.
-                                                                            ' Any error while connecting or reading is
-                                                                            ' swallowed, and the start, stop and snapshot action
-                                                                            ' values then keep their reset defaults.
-                                                                            objWMIService = New Management.ManagementScope("\\" & varServerName & "\root\virtualization")
+                                                                            ' This scope points at the host's virtualization
+                                                                            ' namespace, as objReportWMIService does. Any error
+                                                                            ' while connecting or reading is swallowed, and the
+                                                                            ' start, stop and snapshot action values then keep
+                                                                            ' their reset defaults.
+                                                                            objWMIService = New Management.ManagementScope(objReportWMIService.Path.Path)
                                                                             If Not varServerName.Equals(Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                                                                                 objWMIService.Options.Username = mstrUserName
                                                                                 objWMIService.Options.Password = mstrPassword

@@ -209,13 +209,15 @@ Partial Public Class VMSnapshotsInfo
                                         Catch ex As Exception
                                         End Try
                                         Try
-                                            ' This scope always uses the older root\virtualization
-                                            ' namespace, whatever the host version. Any failure is
-                                            ' ignored, and the management action lines then show
-                                            ' the reset values.
-                                            mgmtScope_2 = New Management.ManagementScope("\\" & strServerName & "\root\virtualization")
-                                            mgmtScope_2.Options.Username = mstrUserName
-                                            mgmtScope_2.Options.Password = mstrPassword
+                                            ' This scope uses the host's virtualization namespace,
+                                            ' as mgmtScope does, with the credentials only for a
+                                            ' remote host. Any failure is ignored, and the
+                                            ' management action lines then show the reset values.
+                                            mgmtScope_2 = New Management.ManagementScope(mgmtScope.Path.Path)
+                                            If Not strServerName.Equals(Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                                                mgmtScope_2.Options.Username = mstrUserName
+                                                mgmtScope_2.Options.Password = mstrPassword
+                                            End If
                                             mgmtScope_2.Connect()
                                             If mgmtScope_2.IsConnected Then
                                                 GetSnapshotManagementActionsForV(snaphotName, mgmtScope_2, strStartAction, startDelayTimeSpan, strStopAction, strSmartPagingfilepath, strStartTime, strCurrentMemory)

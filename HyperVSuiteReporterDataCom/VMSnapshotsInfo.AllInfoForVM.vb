@@ -292,18 +292,20 @@ Partial Public Class VMSnapshotsInfo
 
                                     End Try
 
-                                    ' Management actions are read through a separate scope that
-                                    ' always carries the stored credentials and always targets
-                                    ' root\virtualization. Any failure here is swallowed, leaving
-                                    ' the start and stop actions and the delay at their
-                                    ' per-snapshot reset values.
+                                    ' Management actions are read through a separate scope on the
+                                    ' host's virtualization namespace, as VurtualSystemSvc, with the
+                                    ' stored credentials only for a remote host. Any failure here is
+                                    ' swallowed, leaving the start and stop actions and the delay at
+                                    ' their per-snapshot reset values.
                                     Try
 
-                                        ms = New Management.ManagementScope("\\" & strHostName & "\root\virtualization")
+                                        ms = New Management.ManagementScope(VurtualSystemSvc.Path.Path)
+                                        If Not strHostName.Equals(Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
 
-                                        ms.Options.Username = mstrUserName
+                                            ms.Options.Username = mstrUserName
 
-                                        ms.Options.Password = mstrPassword
+                                            ms.Options.Password = mstrPassword
+                                        End If
                                         ms.Connect()
                                         If ms.IsConnected Then
 

@@ -160,11 +160,11 @@ Public Class SnapshotsTests
 
     <Fact>
     Public Sub ShowAllGivesSixDetailRowsPerSnapshot()
-        ' The first detail row of each snapshot; the management actions are read from root\virtualization only.
+        ' The first detail row of each snapshot; the management actions come from the host's own namespace.
         CheckTab("Show All", "tblSnapshotAllInfo", "[Host Name], [VM Name], [Snapshot Name], [State], [Memory], [Processor], [Integration Services], [Management Actions]", "[Memory] LIKE 'Startup%'",
                  {"hv-lab-01|lab-dc01|lab-dc01 - (1/10/2024 - 10:30:00 AM)|Running|Startup Memory (MB) =2048|Number of Processors =1|Operating system shutdown =Enabled|Automatic Start Action =Start",
-                  "hv-lab-02|lab-web01|Before patching|Running|Startup Memory (MB) =4096|Number of Processors =2|Operating system shutdown =Enabled|Automatic Start Action =",
-                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|Running|Startup Memory (MB) =2048|Number of Processors =2|Operating system shutdown =Enabled|Automatic Start Action ="})
+                  "hv-lab-02|lab-web01|Before patching|Running|Startup Memory (MB) =4096|Number of Processors =2|Operating system shutdown =Enabled|Automatic Start Action =StartIfRunning",
+                  "hv-lab-02|lab-web01|lab-web01 - (1/12/2024 - 8:15:00 AM)|Running|Startup Memory (MB) =2048|Number of Processors =2|Operating system shutdown =Enabled|Automatic Start Action =StartIfRunning"})
         Dim strDb As String = Collect("Show All", "host")
         Assert.Equal({"Before patching|6", "lab-web01 - (1/12/2024 - 8:15:00 AM)|6", "|1"},
                      Rows(strDb, "SELECT [Snapshot Name], COUNT(*) FROM VMSnapshotsInfotblSnapshotAllInfo GROUP BY [Snapshot Name]"))
