@@ -22,8 +22,8 @@ Partial Public Class PerformanceReport
         Dim query As String = ""
         Dim messageText As String = ""
         Dim resultText As String = ""
-        Dim rowCount As Integer = 0
-        Dim firstRow As Integer = 0
+        ' The current instance's rows by recorded time.
+        Dim timeRows As New Dictionary(Of String, DataRow)
         Dim hasValues As Boolean = False
         Dim summaryTable As DataTable = New DataTable
         Dim currentHost As String = String.Empty
@@ -98,8 +98,7 @@ Partial Public Class PerformanceReport
                 Next
                 If instanceNames.Count > 0 Then
                     For Each instanceName As String In instanceNames
-                        rowCount = 0
-                        firstRow = summaryTable.Rows.Count
+                        timeRows.Clear()
                         hasValues = False
                         For Each counterKey As String In Counters.Keys
                             counterName = counterKey
@@ -135,10 +134,8 @@ Partial Public Class PerformanceReport
 
 
                             If resultTable.Rows.Count > 0 Then
-                                Dim rowIndex As Integer = 0
                                 For Each valueRow As DataRow In resultTable.Rows
                                     If IsDBNull(valueRow(0)) = False Then
-                                        rowIndex = rowIndex + 1
                                         valueCount = valueCount + 1
                                         If hasValues = False Then
                                             hasValues = True
@@ -149,8 +146,11 @@ Partial Public Class PerformanceReport
                                         valueLabel = startTime.ToShortDateString & "(" & recordedTime & ")"
                                         Valuelist.Add(New KeyValuePair(Of String, Double)(valueLabel, counterValue))
 
-                                        If rowIndex <= rowCount Then
-                                            summaryTable.Rows(firstRow + rowIndex - 1).Item(columnName) = counterValue
+                                        ' Each value goes into the row of its recorded time, so a
+                                        ' counter without a value at some time fills no other
+                                        ' time's row.
+                                        If timeRows.ContainsKey(recordedTime) Then
+                                            timeRows(recordedTime).Item(columnName) = counterValue
 
                                         Else
                                             If blnIsFromVM = True Then
@@ -159,7 +159,7 @@ Partial Public Class PerformanceReport
                                                 summaryTable.Rows.Add(currentHost, instanceName, recordedTime).Item(columnName) = counterValue
                                             End If
 
-                                            rowCount = rowCount + 1
+                                            timeRows(recordedTime) = summaryTable.Rows(summaryTable.Rows.Count - 1)
                                         End If
                                     End If
 
@@ -170,8 +170,7 @@ Partial Public Class PerformanceReport
                     Next
 
                 Else
-                    rowCount = 0
-                    firstRow = summaryTable.Rows.Count
+                    timeRows.Clear()
                     For Each counterKey As String In Counters.Keys
                         counterName = counterKey
                         columnName = counterName
@@ -203,10 +202,8 @@ Partial Public Class PerformanceReport
                         End If
                         FillChartDataFromDB(resultTable, query, currentHost)
                         If resultTable.Rows.Count > 0 Then
-                            Dim valueIndex As Integer = 0
                             For Each valueRow As DataRow In resultTable.Rows
                                 If IsDBNull(valueRow(0)) = False Then
-                                    valueIndex = valueIndex + 1
                                     valueCount = valueCount + 1
                                     If hasValues = False Then
                                         hasValues = True
@@ -217,8 +214,8 @@ Partial Public Class PerformanceReport
                                     valueLabel = startTime.ToShortDateString & "(" & recordedTime & ")"
                                     Valuelist.Add(New KeyValuePair(Of String, Double)(valueLabel, counterValue))
 
-                                    If valueIndex <= rowCount Then
-                                        summaryTable.Rows(firstRow + valueIndex - 1).Item(columnName) = counterValue
+                                    If timeRows.ContainsKey(recordedTime) Then
+                                        timeRows(recordedTime).Item(columnName) = counterValue
 
                                     Else
                                         If blnIsFromVM = True Then
@@ -227,7 +224,7 @@ Partial Public Class PerformanceReport
                                             summaryTable.Rows.Add(currentHost, String.Empty, recordedTime).Item(columnName) = counterValue
                                         End If
 
-                                        rowCount = rowCount + 1
+                                        timeRows(recordedTime) = summaryTable.Rows(summaryTable.Rows.Count - 1)
                                     End If
                                 End If
                             Next

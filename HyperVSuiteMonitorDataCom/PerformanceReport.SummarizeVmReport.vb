@@ -11,10 +11,10 @@ Partial Public Class PerformanceReport
             Dim HyperV As Object = Nothing : Dim Table As Object = Nothing
             Dim Hasrowvalue As Boolean = False : Dim HadPerformancevalue As Boolean = False
             Dim TempTable As String = String.Empty : dtHardDisk = New DataTable
-            Dim calc As Integer = 0 : Dim lstdiskNames As List(Of String)
+            Dim timeRows As New Dictionary(Of String, DataRow) : Dim lstdiskNames As List(Of String)
             Dim StarDateTime As DateTime = _startTime : Dim EndDateTime As DateTime = _endTime
             Dim strSummary As String = "" : Dim strDate As String = "" : Dim ChartDateTime As String = "" : Dim HardDiskName As String = ""
-            Dim i As Integer = 0 : Dim count As Integer = 0 : Dim Coldata As Boolean = False : dtSummary = New DataTable
+            Dim i As Integer = 0 : Dim Coldata As Boolean = False : dtSummary = New DataTable
             Dim diskname As String = String.Empty : Dim strVMName As String = String.Empty : Dim strHostName As String = String.Empty
             lstdiskNames = New List(Of String)
             If Not dtSummary.Columns.Contains("Host Name") Then
@@ -60,7 +60,7 @@ Partial Public Class PerformanceReport
                 Next
                 If lstdiskNames.Count > 0 Then
                     For Each diskName2 As String In lstdiskNames
-                        calc = 0 : Hasrowvalue = False
+                        timeRows.Clear() : Hasrowvalue = False
                         For Each CounterName As String In Counters.Keys
                             HardDiskName = CounterName
                             If CounterName.Contains(".") Then CounterName = CounterName.Replace(".", " ")
@@ -80,24 +80,25 @@ Partial Public Class PerformanceReport
                             End If
                             FillChartDataFromDB(dtHardDisk, StrSQL, strHostName)
                             If dtHardDisk.Rows.Count > 0 Then
-                                count = 0
                                 For Each ldrDate As DataRow In dtHardDisk.Rows
                                     If Not IsDBNull(ldrDate.Item(0)) Then
-                                        count = count + 1 : i = i + 1
+                                        i = i + 1
                                         If Hasrowvalue = False Then Hasrowvalue = True
                                         Dim numvalue As Double = CDbl(ldrDate.Item(0))
                                         Dim DatTimevalue As String = CStr(ldrDate.Item(1))
                                         ChartDateTime = StarDateTime.ToShortDateString & "(" & DatTimevalue & ")"
                                         Valuelist.Add(New KeyValuePair(Of String, Double)(ChartDateTime, numvalue))
-                                        If count <= calc Then
-                                            dtSummary.Rows(dtSummary.Rows.Count - calc + count - 1).Item(HardDiskName) = numvalue
+                                        ' Each value goes into the row of its recorded time in
+                                        ' this disk's rows.
+                                        If timeRows.ContainsKey(DatTimevalue) Then
+                                            timeRows(DatTimevalue).Item(HardDiskName) = numvalue
                                         Else
                                             If blnIsFromVM Then
                                                 dtSummary.Rows.Add(strHostName, strVMName, diskName2, DatTimevalue).Item(HardDiskName) = numvalue
                                             Else
                                                 dtSummary.Rows.Add(strHostName, diskName2, DatTimevalue).Item(HardDiskName) = numvalue
                                             End If
-                                            calc = calc + 1
+                                            timeRows(DatTimevalue) = dtSummary.Rows(dtSummary.Rows.Count - 1)
                                         End If
                                     End If
                                 Next
@@ -106,6 +107,8 @@ Partial Public Class PerformanceReport
                         Next
                     Next
                 Else
+                    ' This VM's rows by recorded time.
+                    timeRows.Clear()
                     For Each CounterName As String In Counters.Keys
                         HardDiskName = CounterName
                         If CounterName.Contains(".") Then CounterName = CounterName.Replace(".", " ")
@@ -125,24 +128,23 @@ Partial Public Class PerformanceReport
                         End If
                         FillChartDataFromDB(dtHardDisk, StrSQL, strHostName)
                         If dtHardDisk.Rows.Count > 0 Then
-                            count = 0
                             For Each ldrDate As DataRow In dtHardDisk.Rows
                                 If Not IsDBNull(ldrDate.Item(0)) Then
-                                    count = count + 1 : i = i + 1
+                                    i = i + 1
                                     If Not Hasrowvalue Then Hasrowvalue = True
                                     Dim numvalue As Double = CDbl(ldrDate.Item(0))
                                     Dim DatTimevalue As String = CStr(ldrDate.Item(1))
                                     ChartDateTime = StarDateTime.ToShortDateString & "(" & DatTimevalue & ")"
                                     Valuelist.Add(New KeyValuePair(Of String, Double)(ChartDateTime, numvalue))
-                                    If count < calc Then
-                                        dtSummary.Rows(count - 1).Item(HardDiskName) = numvalue
+                                    If timeRows.ContainsKey(DatTimevalue) Then
+                                        timeRows(DatTimevalue).Item(HardDiskName) = numvalue
                                     Else
                                         If blnIsFromVM Then
                                             dtSummary.Rows.Add(strHostName, strVMName, "", DatTimevalue).Item(HardDiskName) = numvalue
                                         Else
                                             dtSummary.Rows.Add(strHostName, "", DatTimevalue).Item(HardDiskName) = numvalue
                                         End If
-                                        calc = calc + 1
+                                        timeRows(DatTimevalue) = dtSummary.Rows(dtSummary.Rows.Count - 1)
                                     End If
                                 End If
                             Next

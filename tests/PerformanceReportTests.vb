@@ -194,6 +194,31 @@ Public Class PerformanceReportTests
     End Sub
 
     ''' <summary>
+    ''' Raw data puts each value into the row of its recorded time: hv-lab-02's first counter
+    ''' without a value on 31 March leaves only that cell empty, and two VMs whose summary rows have
+    ''' no hard disk (in May) each keep rows of their own.
+    ''' </summary>
+    <Fact>
+    Public Sub DoNotSummarizeKeepsEachValueInItsTimesRow()
+        SqlRows(m_DbName, "Update [CollectorInfo" & TASK & "_tblHostMonitorStorage] Set [Avg Disk sec/Read] = Null Where [Host Name] = @p0 And [Time Stamped Recorded] = @p1", Hosts(1), Recorded(2))
+        Dim lstExpected As New List(Of String)
+        For i As Integer = 0 To 1
+            For k As Integer = 0 To 1
+                SqlRows(m_DbName, "Insert Into [CollectorInfo" & TASK & "_tblVMSummaryMonitor] ([Domain Name], [Host Name], [VM Name], [Time Stamped Recorded], [CPU Usage %], [Assigned Memory (MB)]) Values ('LAB', @p0, @p1, @p2, @p3, @p4)",
+                        Hosts(i), VMs(i), Recorded(k).AddMonths(2), If(k = 0, DBNull.Value, CObj(10 * i + k)), 100 * i + k)
+                lstExpected.Add(Hosts(i) & "|" & VMs(i) & "|" & CStr(Recorded(k).AddMonths(2)) & "||" & If(k = 0, "", Text(10 * i + k)) & "|" & Text(100 * i + k))
+            Next
+        Next
+        Dim objType As New Hyper_V_Suite_Monitor_DataCom.PerformanceReport
+        Dim blnCollected As Boolean
+        Collect("Host Storage", "Do Not Summarize", #3/30/2026#, #4/6/2026 11:59:59 PM#, blnCollected)
+        Assert.Equal(Enumerable.Range(0, Recorded.Length).Select(Function(k) Hosts(1) & "|" & CStr(Recorded(k)) & "|_total|" & If(k = 2, "", Text(Values(k) + 1000)) & "|" & Text(Values(k) + 1000.5)).OrderBy(Function(r) r),
+                     Rows(objType.GetTableNameForSelectedReport("Host Storage") & objType.GetTableNameForReportType("Do Not Summarize")).Where(Function(r) r.StartsWith(Hosts(1)) AndAlso r.Contains("|_total|")).OrderBy(Function(r) r))
+        Collect("VM Summary", "Do Not Summarize", #5/1/2026#, #5/31/2026 11:59:59 PM#, blnCollected)
+        Assert.Equal(lstExpected.OrderBy(Function(r) r), Rows(objType.GetTableNameForSelectedReport("VM Summary") & objType.GetTableNameForReportType("Do Not Summarize")).OrderBy(Function(r) r))
+    End Sub
+
+    ''' <summary>
     ''' Cancel in the progress dialog while the second host is collected: the collection stops there
     ''' (the first host's report is whole, the second host's rows of 6 April are never read) and
     ''' Collect says so.
