@@ -28,8 +28,8 @@ Partial Public Class PerformanceReport
     ''' Builds one report row per host or VM, disk instance and 15-minute slot, holding the average
     ''' of every counter in Me.Counters over the readings in strMonitorTableName for that slot. The
     ''' table then goes to DecorateExcelFile. lstTimeSlots holds the slot labels, matched as text
-    ''' against FifteenMinutesofDay. With an empty lstCounterInstance no disk filter is applied and
-    ''' the disk column is left blank.
+    ''' against FifteenMinutesofDay. For a host or VM without instances in lstCounterInstance no disk
+    ''' filter is applied and the disk column is left blank.
     ''' </summary>
     Private Sub AggregateVMSummaryByFifteenMinutes(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal lstTimeSlots As List(Of String))
         Dim dtResult As New DataTable
@@ -86,7 +86,7 @@ Partial Public Class PerformanceReport
                     ' itemfound is cleared per slot and again per instance, so each instance can
                     ' start its own row.
                     itemfound = False
-                    If lstCounterInstance.Count > 0 Then
+                    If lstCounterInstance.Exists(Function(i) String.Equals(i.HostName, strHostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(i.VMName, strVMName, StringComparison.InvariantCultureIgnoreCase)) Then
                         For Each iname As Hyper_V_Suite_Common.CounterInstance In lstCounterInstance
                             ' An instance is used when either its host name or its VM name matches
                             ' the current collection, compared case-insensitively.
@@ -247,9 +247,8 @@ Partial Public Class PerformanceReport
 
 #Region "AggregateVMSummaryByHalfHour"
     ''' <summary>
-    ''' Same flow as the 15-minute aggregation, but slots are matched against HalfanHour. The VM
-    ''' Name column is added in host mode as well, and the no-instance query keeps the disk
-    ''' placeholder.
+    ''' Same flow as the 15-minute aggregation, but slots are matched against HalfanHour. The
+    ''' no-instance query keeps the disk placeholder.
     ''' </summary>
     Private Sub AggregateVMSummaryByHalfHour(ByVal lstPerformanceCollection As List(Of PerformanceCollection), ByVal lstCounterInstance As List(Of Hyper_V_Suite_Common.CounterInstance), ByVal blnIsFromVM As Boolean, ByVal strReportTableName As String, ByVal strMonitorTableName As String, ByVal lstTimeSlots As List(Of String))
         Dim dtResult As New DataTable
@@ -295,7 +294,7 @@ Partial Public Class PerformanceReport
                 For Each interval As String In lstTimeSlots
                     Me.objProcessingDlg.SetProgress(RowsAffected, _itemscount)
                     itemfound = False
-                    If lstCounterInstance.Count > 0 Then
+                    If lstCounterInstance.Exists(Function(i) String.Equals(i.HostName, strHostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(i.VMName, strVMName, StringComparison.InvariantCultureIgnoreCase)) Then
                         For Each iname As Hyper_V_Suite_Common.CounterInstance In lstCounterInstance
                             If String.Equals(iname.HostName, strHostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(iname.VMName, strVMName, StringComparison.InvariantCultureIgnoreCase) Then
                                 itemfound = False

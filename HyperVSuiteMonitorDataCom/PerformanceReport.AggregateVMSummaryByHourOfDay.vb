@@ -54,7 +54,7 @@ Partial Public Class PerformanceReport
                     ' reset here and per instance, so the first non-null average in each group
                     ' starts a new row.
                     Flag = False
-                    If lstCounterInstance.Count > 0 Then
+                    If lstCounterInstance.Exists(Function(i) String.Equals(i.HostName, HostDescription, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(i.VMName, ReportDescription, StringComparison.InvariantCultureIgnoreCase)) Then
                         For Each objCorderInstance As CounterInstance In lstCounterInstance
                             ' Uses Or, so an instance matches when either its host or its VM name
                             ' matches, ignoring case.
@@ -151,8 +151,8 @@ Partial Public Class PerformanceReport
                             End If
                         Next
                     Else
-                        ' With no counter instances, the query has no hard-disk filter and the
-                        ' disk column is left empty.
+                        ' With no counter instances of this host or VM, the query has no
+                        ' hard-disk filter and the disk column is left empty.
                         For Each Key As String In Counters.Keys
                             'Exists Column will be avoided
                             Dim strKey As String = Key

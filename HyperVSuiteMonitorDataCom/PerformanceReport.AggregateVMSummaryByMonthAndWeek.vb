@@ -78,9 +78,9 @@ Partial Public Class PerformanceReport
                     ' actually added. Resetting this flag lets the first counter result of the
                     ' next group add a new row.
                     IsFirstCounterread = False
-                    ' If any disk instances exist, averages come per instance and the host-or-VM
-                    ' level query after the loop is skipped for this month.
-                    If lstCounterInstance.Count > 0 Then
+                    ' If this host or VM has disk instances, averages come per instance and the
+                    ' host-or-VM level query after the loop is skipped for this month.
+                    If lstCounterInstance.Exists(Function(p) String.Equals(ComputerNames, p.HostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(VMName, p.VMName, StringComparison.InvariantCultureIgnoreCase)) Then
                         For Each perfCounter As CounterInstance In lstCounterInstance
                             ' An instance is included when either its host name or its VM name
                             ' matches, ignoring case.
@@ -190,7 +190,7 @@ Partial Public Class PerformanceReport
                         ' still reaches the progress step.
                         GoTo 1121
                     End If
-                    ' Used only when there are no disk instances. The average covers every row for
+                    ' Used only when this host or VM has no disk instances. The average covers every row for
                     ' the host and VM in this month, and Hard Disk Name is left empty.
                     For Each CounterName As String In Counters.Keys
                         Dim countername_Replace As String = CounterName
@@ -348,9 +348,9 @@ Partial Public Class PerformanceReport
                     IsFirstCounterread = False
                     WeekNames = Weeknumber.ToString
                     objProcessingDlg.SetProgress(c, TotalRecordNumber)
-                    ' When disk instances exist, per-instance averages replace the host-or-VM
-                    ' level query for this week.
-                    If lstCounterInstance.Count > 0 Then
+                    ' When this host or VM has disk instances, per-instance averages replace the
+                    ' host-or-VM level query for this week.
+                    If lstCounterInstance.Exists(Function(p) String.Equals(p.HostName, ComputerNames, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(p.VMName, VM_Name, StringComparison.InvariantCultureIgnoreCase)) Then
                         For Each perfCounter As CounterInstance In lstCounterInstance
                             If (String.Equals(perfCounter.HostName, ComputerNames, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(perfCounter.VMName, VM_Name, StringComparison.InvariantCultureIgnoreCase)) Then
                                 ' Reset for each matching instance, so each instance gets its own
@@ -442,7 +442,7 @@ Partial Public Class PerformanceReport
                         ' after the label still runs.
                         GoTo 1120
                     End If
-                    ' Used only when there are no disk instances. The average covers every row for
+                    ' Used only when this host or VM has no disk instances. The average covers every row for
                     ' the host and VM in this week, and Hard Disk Name is left empty.
                     For Each CounterName As String In Counters.Keys
                         Dim countername_Replace As String = CounterName

@@ -100,7 +100,7 @@ Partial Public Class PerformanceReport
                     ' Reset for each weekday so the first counter result of a new weekday opens a
                     ' new row instead of filling the previous one.
                     instancevalue = False
-                    If objlstCounterInstance.Count > 0 Then
+                    If objlstCounterInstance.Exists(Function(i) String.Equals(HostName, i.HostName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(VMName, i.VMName, StringComparison.InvariantCultureIgnoreCase)) Then
                         'For all the counters that have instances
                         Dim objCounterInstance As CounterInstance
                         For Each objCounterInstance In objlstCounterInstance
@@ -243,7 +243,7 @@ Partial Public Class PerformanceReport
                     Else
                         'get the infocollection for the counters without instances
                         Dim objInfoCollnData As Object
-                        ' Used only when no counter instances exist at all. Each weekday then
+                        ' Used only when this host or VM has no counter instances. Each weekday then
                         ' gives a single row per host or VM, with an empty Hard Disk Name.
                         For Each objInfoCollnData In objlstInfoCollection
                             Dim CounterColName As String = objInfoCollnData.Key

@@ -219,6 +219,30 @@ Public Class PerformanceReportTests
     End Sub
 
     ''' <summary>
+    ''' A VM whose summary rows have no hard disk (lab-web01, in May) keeps its rows in every
+    ''' summarized VM Summary type beside a VM with a disk.
+    ''' </summary>
+    <Fact>
+    Public Sub VMSummaryKeepsAVMWithoutDisksBesideOneWithDisks()
+        For i As Integer = 0 To 1
+            For k As Integer = 0 To 1
+                SqlRows(m_DbName, "Insert Into [CollectorInfo" & TASK & "_tblVMSummaryMonitor] ([Domain Name], [Host Name], [VM Name], [Hard Disk Name], [Time Stamped Recorded], [CPU Usage %], [Assigned Memory (MB)]) Values ('LAB', @p0, @p1, @p2, @p3, @p4, @p5)",
+                        Hosts(i), VMs(i), If(i = 0, CObj(Reports("VM Summary")(1)(0)), DBNull.Value), Recorded(k).AddMonths(2), 10 * i + k, 150)
+            Next
+        Next
+        Dim objType As New Hyper_V_Suite_Monitor_DataCom.PerformanceReport
+        Dim blnCollected As Boolean
+        For Each strType As String In {"Every 15 minutes of the day", "Every Half hour of the day", "Every Hour of the day", "Day of week", "Week", "Month"}
+            Collect("VM Summary", strType, #5/1/2026#, #5/31/2026 11:59:59 PM#, blnCollected)
+            Dim lstRows As List(Of String) = Rows(objType.GetTableNameForSelectedReport("VM Summary") & objType.GetTableNameForReportType(strType))
+            For i As Integer = 0 To 1
+                Dim strDisk As String = If(i = 0, Reports("VM Summary")(1)(0), "")
+                Assert.True(lstRows.Any(Function(r) r.StartsWith(Hosts(i) & "|" & VMs(i) & "|") AndAlso r.Split("|"c)(3) = strDisk AndAlso r.EndsWith("|150")), strType & ": " & VMs(i))
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Cancel in the progress dialog while the second host is collected: the collection stops there
     ''' (the first host's report is whole, the second host's rows of 6 April are never read) and
     ''' Collect says so.
