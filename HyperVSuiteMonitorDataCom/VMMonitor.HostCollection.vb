@@ -134,9 +134,10 @@ Partial Public Class VMMonitor
                                                 mycounter = New PerformanceCounter(vmname, variable, myInstanceNames(intloop), strHostName)
                                                 ' A calculated counter needs two samples, so its
                                                 ' first NextValue returns 0; one more read is made
-                                                ' in that case.
+                                                ' a second later in that case.
                                                 myCounterValue = mycounter.NextValue()
                                                 If myCounterValue = 0 Then
+                                                    System.Threading.Thread.Sleep(1000)
                                                     myCounterValue = mycounter.NextValue()
                                                 End If
                                                 mycounter.Dispose()

@@ -77,9 +77,11 @@ Partial Public Class VMMonitor
                                         countPerf = New PerformanceCounter(varCaption, countervarible, instances(iCount), HostName)
                                         varCounterValuefloat = countPerf.NextValue()
                                         ' A computed counter needs two samples and returns 0 on
-                                        ' its first read, so a zero reading is taken once more. A
-                                        ' value that is truly zero is simply read twice.
+                                        ' its first read, so a zero reading is taken once more a
+                                        ' second later. A value that is truly zero is simply read
+                                        ' twice.
                                         If (varCounterValuefloat = 0.0) Then
+                                            System.Threading.Thread.Sleep(1000)
                                             varCounterValuefloat = countPerf.NextValue()
                                         End If
                                         varCounterValue = varCounterValuefloat
@@ -205,6 +207,7 @@ Partial Public Class VMMonitor
                                                     varCounterValuefloat = countPerf.NextValue()
 
                                                     If (varCounterValuefloat = 0.0) Then
+                                                        System.Threading.Thread.Sleep(1000)
                                                         varCounterValuefloat = countPerf.NextValue()
                                                     End If
                                                     varCounterValue = varCounterValuefloat
@@ -307,6 +310,7 @@ Partial Public Class VMMonitor
                                                 varCounterValuefloat = countPerf.NextValue()
 
                                                 If (varCounterValuefloat = 0.0) Then
+                                                    System.Threading.Thread.Sleep(1000)
                                                     varCounterValuefloat = countPerf.NextValue()
                                                 End If
                                                 varCounterValue = varCounterValuefloat
@@ -423,6 +427,7 @@ Partial Public Class VMMonitor
                                                 varCounterValuefloat = countPerf.NextValue()
 
                                                 If (varCounterValuefloat = 0.0) Then
+                                                    System.Threading.Thread.Sleep(1000)
                                                     varCounterValuefloat = countPerf.NextValue()
                                                 End If
                                                 varCounterValue = varCounterValuefloat

@@ -249,10 +249,11 @@ mHandler:
                                 categoryCounter = New PerformanceCounter(categoryName:=mem_counter, counterName:=Counter, instanceName:="", machineName:=strHost)
                                 ' NextValue returns a Single. A calculated counter gives 0 on
                                 ' its first read because it needs two samples, so a 0 is read
-                                ' once more. A counter that really reads 0 just costs one
-                                ' extra read.
+                                ' once more a second later. A counter that really reads 0 just
+                                ' costs one extra read.
                                 itemcnt = categoryCounter.NextValue()
                                 If itemcnt = 0 Then
+                                    System.Threading.Thread.Sleep(1000)
                                     itemcnt = categoryCounter.NextValue()
                                 End If
                                 categoryCounter.Dispose()
@@ -384,7 +385,7 @@ mHandler:
                                             If item = 0 Then
                                                 ' The 50 ms pause gives the counter a sampling
                                                 ' interval before the second read. The memory and
-                                                ' network readers re-read with no pause.
+                                                ' network readers pause a second.
                                                 System.Threading.Thread.Sleep(50)
                                                 item = prctr.NextValue()
                                             End If
@@ -502,6 +503,7 @@ mHandler:
                                         categoryCounter = New PerformanceCounter(categoryName:=networkname, counterName:=Counter, instanceName:=Instances(ivar), machineName:=strHost)
                                         itemcnt = categoryCounter.NextValue()
                                         If itemcnt = 0 Then
+                                            System.Threading.Thread.Sleep(1000)
                                             itemcnt = categoryCounter.NextValue()
                                         End If
                                         categoryCounter.Dispose()
