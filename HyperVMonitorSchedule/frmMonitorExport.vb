@@ -396,7 +396,7 @@ Public Class frmMonitorExport
                 StartScheduler()
             End If
         Catch ex As Exception
-
+            objglob.WriteToLogFile(m_result & "\Pelvera Virtualization Management Suite.Log", Err.Number, ex.Message, "Monitor -Schedule", "StartScheduler", "")
         End Try
     End Sub
 
@@ -508,6 +508,7 @@ Public Class frmMonitorExport
 
             Loop Until Me.IsDisposed
         Catch ex As Exception
+            objglob.WriteToLogFile(m_result & "\Pelvera Virtualization Management Suite.Log", Err.Number, ex.Message, "Monitor -Schedule", "CollectPerformanceDataForHostAndVm", "")
         End Try
     End Sub
 
