@@ -190,8 +190,8 @@ Partial Public Class PerformanceReport
                         ' still reaches the progress step.
                         GoTo 1121
                     End If
-                    ' Used only when this host or VM has no disk instances. The average covers every row for
-                    ' the host and VM in this month, and Hard Disk Name is left empty.
+                    ' Used only when this host or VM has no disk instances. The average covers
+                    ' every row for the host and VM in this month, and Hard Disk Name is left empty.
                     For Each CounterName As String In Counters.Keys
                         Dim countername_Replace As String = CounterName
                         If countername_Replace.Contains(".") Or countername_Replace.Contains("\") Or countername_Replace.Contains("/") Then
@@ -442,8 +442,8 @@ Partial Public Class PerformanceReport
                         ' after the label still runs.
                         GoTo 1120
                     End If
-                    ' Used only when this host or VM has no disk instances. The average covers every row for
-                    ' the host and VM in this week, and Hard Disk Name is left empty.
+                    ' Used only when this host or VM has no disk instances. The average covers
+                    ' every row for the host and VM in this week, and Hard Disk Name is left empty.
                     For Each CounterName As String In Counters.Keys
                         Dim countername_Replace As String = CounterName
                         If countername_Replace.Contains(".") Or countername_Replace.Contains("\") Or countername_Replace.Contains("/") Then
